@@ -165,7 +165,7 @@ Namespace Helpers
         ''' <summary>
         ''' Generates a Random Number where both Min and Max can be returned.
         ''' </summary>
-        Private Function CreateRandomInt_Small(ByVal min As Integer, ByVal max As Integer) As Integer
+        Public Function CreateRandomInt_Small(ByVal min As Integer, ByVal max As Integer) As Integer
             Static globalRandomNumberGenerator As New Random
             Dim result As Integer
             Dim buffer As Byte()

@@ -340,7 +340,7 @@ Public Class GameSession
     ''' <summary>
     ''' An IndexOverride of -1 means the player whose turn it is.
     ''' </summary>
-    Public ReadOnly Property GetPlayerTurn(Optional IndexOverride As Integer = -1) As String
+    Default Public ReadOnly Property GetPlayerTurn(IndexOverride As Integer) As String
         Get
             Dim Temp As Integer
             If IndexOverride = -1 Then Temp = WhosTurn Else Temp = IndexOverride

@@ -31,7 +31,7 @@ Namespace WldeeskG2qrrbp8ON9
             delay = GetTurnDelay()
             delayText = CStr(TrimText(delay.ToString()))
             ' The base for the next action time is the current moment. Case 6 may push it later.
-            _nextActionTicks = GetCurrentTicks()
+            _nextActionTicks = GetUnixTimestamp()
             _currentPhase = e
             _commandLabel = ""
             Try
@@ -61,7 +61,7 @@ Namespace WldeeskG2qrrbp8ON9
                         announcement = ""
                         ' The end-game announcement is only considered within 900 ticks of
                         ' GameEndTime.
-                        If CType(ActiveSession, GameSession).GameEndTime - GetCurrentTicks() < 900 Then
+                        If CType(ActiveSession, GameSession).GameEndTime - GetUnixTimestamp() < 900 Then
                             players = CType(InvokeGetPlayersRandomOrder(ActiveSession), GameSession.PlayerData())
                             lastPlayer = GetArrayUpperBound(players, 1)
                             For playerIndex = 0 To lastPlayer
@@ -102,7 +102,7 @@ Namespace WldeeskG2qrrbp8ON9
 
                     Case 7
                         ' Values other than 0 and 1 send nothing, so this phase may stay silent.
-                        choice = NextRandomInt(0, 2)
+                        choice = CreateRandomInt_Small(0, 2)
                         If choice = 0 Then
                             SendMessageWithRetry(ToBoxedInt(5552), False, -1, 100, 200)
                         ElseIf choice = 1 Then
@@ -131,7 +131,7 @@ Namespace WldeeskG2qrrbp8ON9
                         End If
                         _remainingMoves = turnMoves
                         ' This occasionally takes one move away, so a count of 2 can become 1.
-                        If NextRandomInt(0, 6) = 0 Then
+                        If CreateRandomInt_Small(0, 6) = 0 Then
                             _remainingMoves -= 1
                         End If
                         ' When exactly one move remains, the closing text takes the first branch
@@ -159,7 +159,7 @@ Namespace WldeeskG2qrrbp8ON9
                             End If
                         End If
                         _remainingMoves = targetMoves
-                        If NextRandomInt(0, 4) = 0 Then
+                        If CreateRandomInt_Small(0, 4) = 0 Then
                             _remainingMoves -= 1
                         End If
                         SendMessageWithRetry(ToStringValue(ConcatenateValues(ConcatenateValues(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CType(ActiveSession, GameSession).GetPlayerTurnSML(_targetPlayerIndex), CStr(ToBoxedInt(528)), delayText, CStr(ToBoxedInt(5656)), delayText, CStr(ToBoxedInt(3598)), CStr(TrimText(_remainingMoves.ToString())), CStr(ToBoxedInt(528)), delayText, CStr(ToBoxedInt(5702))}), SelectValue(_remainingMoves = 1, ConcatTwo(ToBoxedInt(528), delayText), ConcatTwo(ToBoxedInt(5732), delayText))), ToBoxedInt(1522))), False, -1, 100, 200)
@@ -182,7 +182,7 @@ Namespace WldeeskG2qrrbp8ON9
                         reply = GetTurnDelay()
                         delayText = CStr(TrimText(reply.ToString()))
                         ' Only 0 and 1 produce the middle reply. Any other value skips it.
-                        reply = NextRandomInt(0, 3)
+                        reply = CreateRandomInt_Small(0, 3)
                         If reply = 0 Then
                             SendMessageWithRetry(ConcatThree(ToBoxedInt(5886), delayText, ToBoxedInt(1522)), False, -1, 100, 200)
                         ElseIf reply = 1 Then

@@ -43,12 +43,12 @@ Namespace WldeeskG2qrrbp8ON9
                 Return
             End If
             ActiveSession = New OVEMU_Server.GameSession(entries, _sessionOption, _sessionFlag)
-            SendMessageWithRetry(DirectCast(ToBoxedInt(6222), String) & DirectCast(GetSessionReference(), String) & DirectCast(ToBoxedInt(6256), String) & DirectCast(DeserializeValue(TrimText(Split(ConvertLongToObject(CType(ActiveSession, OVEMU_Server.GameSession).GameEndTime - GetCurrentTicks()), ToBoxedInt(478))(0))), String) & DirectCast(ToBoxedInt(6284), String), False, -1L, 100, 200)
+            SendMessageWithRetry(DirectCast(ToBoxedInt(6222), String) & DirectCast(GetSessionReference(), String) & DirectCast(ToBoxedInt(6256), String) & DirectCast(GetStatusText(TrimText(Split(FormatMinutes(CType(ActiveSession, OVEMU_Server.GameSession).GameEndTime - GetUnixTimestamp()), ToBoxedInt(478))(0))), String) & DirectCast(ToBoxedInt(6284), String), False, -1L, 100, 200)
             ' Keeps only the text before the first separator, the same figure announced above.
-            _level = CInt(ParseLong(TrimText(Split(ConvertLongToObject(CType(ActiveSession, OVEMU_Server.GameSession).GameEndTime - GetCurrentTicks()), ToBoxedInt(478))(0))))
+            _level = CInt(ParseLong(TrimText(Split(FormatMinutes(CType(ActiveSession, OVEMU_Server.GameSession).GameEndTime - GetUnixTimestamp()), ToBoxedInt(478))(0))))
             SendMessageWithRetry(GetStatusPrefix(0) & ToBoxedInt(1522), False, -1L, 100, 200)
             SleepThread(250)
-            ScheduleAction(DelayedAction.PromptingMap)
+            RunTurn(DelayedAction.PromptingMap)
             StartTimer(ReadStoredValue())
         End Sub
     End Module

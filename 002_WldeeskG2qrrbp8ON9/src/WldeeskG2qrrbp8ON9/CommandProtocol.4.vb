@@ -5,7 +5,7 @@ Namespace WldeeskG2qrrbp8ON9
         ''' <summary>
         ''' Runs once per timer tick. It retries stalled setup phases, queues and sends time, probe
         ''' and sector announcements, sends results when time runs out, and restarts the timer at
-        ''' the end. Times are compared in the same units that GetCurrentTicks returns.
+        ''' the end. Times are compared in the same units that GetUnixTimestamp returns.
         ''' </summary>
         <System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)>
         Private Sub ProcessGameTurn(e As Object, o As Object)
@@ -20,68 +20,68 @@ Namespace WldeeskG2qrrbp8ON9
                 If _currentPhase = DelayedAction.Opening Or _currentPhase = DelayedAction.Hint Or _currentPhase = DelayedAction.Input Or _currentPhase = DelayedAction.Summary Then
                     ' A setup phase counts as stalled after more than 15 ticks without action. It
                     ' is only retried when no command label is pending.
-                    If GetCurrentTicks() - _lastActionTime > 15 Then
+                    If GetUnixTimestamp() - _nextActionTicks > 15 Then
                         If _commandLabel = "" Then
                             ' Each stalled phase raises its own counter, then tries the other
                             ' phases in a fixed cycle: Opening, Input, Summary, Hint, and back to
                             ' Opening. The stalled phase is tried last. A phase qualifies only
                             ' while its counter is under 2 and its text is shorter than 2
                             ' characters. If none qualify, the game state is reset. Example:
-                            ' Opening stalls, _retryCount goes from 0 to 1, and with _inputCount 0
+                            ' Opening stalls, _retryCount goes from 0 to 1, and with _inputRetryCount 0
                             ' and an empty _lastInput, Input is scheduled next. These counters are
                             ' never lowered here.
                             Select Case _currentPhase
                                 Case DelayedAction.Opening
                                     _retryCount = _retryCount + 1
-                                    If _inputCount < 2 And GetTextLength(_lastInput) < 2 Then
-                                        ScheduleAction(DelayedAction.Input)
+                                    If _inputRetryCount < 2 And GetTextLength(_lastInput) < 2 Then
+                                        RunTurn(DelayedAction.Input)
                                     ElseIf _receiveIndex < 2 And GetTextLength(_lastSummary) < 2 Then
-                                        ScheduleAction(DelayedAction.Summary)
+                                        RunTurn(DelayedAction.Summary)
                                     ElseIf _pollCount < 2 And GetTextLength(_hintText) < 2 Then
-                                        ScheduleAction(DelayedAction.Hint)
+                                        RunTurn(DelayedAction.Hint)
                                     ElseIf _retryCount < 2 And GetTextLength(_cachedOpeningText) < 2 Then
-                                        ScheduleAction(DelayedAction.Opening)
+                                        RunTurn(DelayedAction.Opening)
                                     Else
-                                        ResetGameState()
+                                        RunSetup()
                                     End If
                                 Case DelayedAction.Input
-                                    _inputCount = _inputCount + 1
+                                    _inputRetryCount = _inputRetryCount + 1
                                     If _receiveIndex < 2 And GetTextLength(_lastSummary) < 2 Then
-                                        ScheduleAction(DelayedAction.Summary)
+                                        RunTurn(DelayedAction.Summary)
                                     ElseIf _pollCount < 2 And GetTextLength(_hintText) < 2 Then
-                                        ScheduleAction(DelayedAction.Hint)
+                                        RunTurn(DelayedAction.Hint)
                                     ElseIf _retryCount < 2 And GetTextLength(_cachedOpeningText) < 2 Then
-                                        ScheduleAction(DelayedAction.Opening)
-                                    ElseIf _inputCount < 2 And GetTextLength(_lastInput) < 2 Then
-                                        ScheduleAction(DelayedAction.Input)
+                                        RunTurn(DelayedAction.Opening)
+                                    ElseIf _inputRetryCount < 2 And GetTextLength(_lastInput) < 2 Then
+                                        RunTurn(DelayedAction.Input)
                                     Else
-                                        ResetGameState()
+                                        RunSetup()
                                     End If
                                 Case DelayedAction.Summary
                                     _receiveIndex = _receiveIndex + 1
                                     If _pollCount < 2 And GetTextLength(_hintText) < 2 Then
-                                        ScheduleAction(DelayedAction.Hint)
+                                        RunTurn(DelayedAction.Hint)
                                     ElseIf _retryCount < 2 And GetTextLength(_cachedOpeningText) < 2 Then
-                                        ScheduleAction(DelayedAction.Opening)
-                                    ElseIf _inputCount < 2 And GetTextLength(_lastInput) < 2 Then
-                                        ScheduleAction(DelayedAction.Input)
+                                        RunTurn(DelayedAction.Opening)
+                                    ElseIf _inputRetryCount < 2 And GetTextLength(_lastInput) < 2 Then
+                                        RunTurn(DelayedAction.Input)
                                     ElseIf _receiveIndex < 2 And GetTextLength(_lastSummary) < 2 Then
-                                        ScheduleAction(DelayedAction.Summary)
+                                        RunTurn(DelayedAction.Summary)
                                     Else
-                                        ResetGameState()
+                                        RunSetup()
                                     End If
                                 Case DelayedAction.Hint
                                     _pollCount = _pollCount + 1
                                     If _retryCount < 2 And GetTextLength(_cachedOpeningText) < 2 Then
-                                        ScheduleAction(DelayedAction.Opening)
-                                    ElseIf _inputCount < 2 And GetTextLength(_lastInput) < 2 Then
-                                        ScheduleAction(DelayedAction.Input)
+                                        RunTurn(DelayedAction.Opening)
+                                    ElseIf _inputRetryCount < 2 And GetTextLength(_lastInput) < 2 Then
+                                        RunTurn(DelayedAction.Input)
                                     ElseIf _receiveIndex < 2 And GetTextLength(_lastSummary) < 2 Then
-                                        ScheduleAction(DelayedAction.Summary)
+                                        RunTurn(DelayedAction.Summary)
                                     ElseIf _pollCount < 2 And GetTextLength(_hintText) < 2 Then
-                                        ScheduleAction(DelayedAction.Hint)
+                                        RunTurn(DelayedAction.Hint)
                                     Else
-                                        ResetGameState()
+                                        RunSetup()
                                     End If
                             End Select
                         End If
@@ -90,8 +90,8 @@ Namespace WldeeskG2qrrbp8ON9
 
                 If ActiveSession IsNot Nothing Then
                     If _currentPhase <> DelayedAction.None Then
-                        Dim elapsedTime As Long = GetCurrentTicks() - CType(ActiveSession, GameSession).GameStartTime
-                        Dim remainingTime As Long = CType(ActiveSession, GameSession).GameEndTime - GetCurrentTicks()
+                        Dim elapsedTime As Long = GetUnixTimestamp() - CType(ActiveSession, GameSession).GameStartTime
+                        Dim remainingTime As Long = CType(ActiveSession, GameSession).GameEndTime - GetUnixTimestamp()
                         Dim timeMessageSent As Boolean = False
 
                         ' A message queued on an earlier tick goes out only in the Playing phase
@@ -113,7 +113,7 @@ Namespace WldeeskG2qrrbp8ON9
                         If remainingTime Mod 300 = 0 Then
                             If Not _enableRetry Then
                                 If Not timeMessageSent Then
-                                    _timeMessage = ConcatArray(New String() {CStr(ToBoxedInt(6222)), CStr(GetSessionReference()), CStr(ToBoxedInt(6256)), CStr(DeserializeValue(TrimText(CType(SplitText(ConvertLongToObject(CType(ActiveSession, GameSession).GameEndTime - GetCurrentTicks()), ToBoxedInt(478), -1, CompareMethod.Binary), Object())(0)))), CStr(ToBoxedInt(6284)), GetLineSuffix(0), CStr(ToBoxedInt(1522))})
+                                    _timeMessage = ConcatArray(New String() {CStr(ToBoxedInt(6222)), CStr(GetSessionReference()), CStr(ToBoxedInt(6256)), CStr(GetStatusText(TrimText(CType(SplitText(FormatMinutes(CType(ActiveSession, GameSession).GameEndTime - GetUnixTimestamp()), ToBoxedInt(478), -1, CompareMethod.Binary), Object())(0)))), CStr(ToBoxedInt(6284)), GetLineSuffix(0), CStr(ToBoxedInt(1522))})
                                 End If
                             End If
                         End If
@@ -132,14 +132,14 @@ Namespace WldeeskG2qrrbp8ON9
                         If remainingTime < 180 Then
                             If Not warnedThreeMinutes Then
                                 warnedThreeMinutes = True
-                                _timeMessage = ConcatThree(ToBoxedInt(6356), DeserializeValue(TrimText(CType(SplitText(ConvertLongToObject(CType(ActiveSession, GameSession).GameEndTime - GetCurrentTicks()), ToBoxedInt(478), -1, CompareMethod.Binary), Object())(0))), ToBoxedInt(6284))
+                                _timeMessage = ConcatThree(ToBoxedInt(6356), GetStatusText(TrimText(CType(SplitText(FormatMinutes(CType(ActiveSession, GameSession).GameEndTime - GetUnixTimestamp()), ToBoxedInt(478), -1, CompareMethod.Binary), Object())(0))), ToBoxedInt(6284))
                             End If
                         End If
 
                         If remainingTime < 120 Then
                             If Not warnedTwoMinutes Then
                                 warnedTwoMinutes = True
-                                _timeMessage = ConcatThree(ToBoxedInt(6356), DeserializeValue(TrimText(CType(SplitText(ConvertLongToObject(CType(ActiveSession, GameSession).GameEndTime - GetCurrentTicks()), ToBoxedInt(478), -1, CompareMethod.Binary), Object())(0))), ToBoxedInt(6284))
+                                _timeMessage = ConcatThree(ToBoxedInt(6356), GetStatusText(TrimText(CType(SplitText(FormatMinutes(CType(ActiveSession, GameSession).GameEndTime - GetUnixTimestamp()), ToBoxedInt(478), -1, CompareMethod.Binary), Object())(0))), ToBoxedInt(6284))
                             End If
                         End If
 
@@ -153,7 +153,7 @@ Namespace WldeeskG2qrrbp8ON9
                         ' Probe handling only runs in the last 480 ticks. Every player loop here
                         ' steps through the array by 2, so only even slots are counted, cleared,
                         ' or reported. Keep the strides the same.
-                        If CType(ActiveSession, GameSession).GameEndTime - GetCurrentTicks() < 480 Then
+                        If CType(ActiveSession, GameSession).GameEndTime - GetUnixTimestamp() < 480 Then
                             Dim probesFound As Integer = 0
                             For countIndex As Integer = 0 To GetArrayUpperBound(CType(ActiveSession, GameSession).Players, 1) Step 2
                                 If CType(ActiveSession, GameSession).Players(countIndex).ProbeFound Then
@@ -180,7 +180,7 @@ Namespace WldeeskG2qrrbp8ON9
                                             Next
                                             If CType(ActiveSession, GameSession).Players(CType(ActiveSession, GameSession).WhosTurn).IsProbe And CType(ActiveSession, GameSession).Players(CType(ActiveSession, GameSession).WhosTurn).Color = GameSession.Colors.Red Then
                                                 AdvanceTurn(ActiveSession)
-                                                ScheduleAction(DelayedAction.Playing)
+                                                RunTurn(DelayedAction.Playing)
                                             End If
                                         ElseIf FindTextIndex(ToLowerText(_probeMessage), ToBoxedInt(534), CompareMethod.Binary) > 0 Then
                                             For yellowIndex As Integer = 0 To GetArrayUpperBound(CType(ActiveSession, GameSession).Players, 1) Step 2
@@ -190,7 +190,7 @@ Namespace WldeeskG2qrrbp8ON9
                                             Next
                                             If CType(ActiveSession, GameSession).Players(CType(ActiveSession, GameSession).WhosTurn).IsProbe And CType(ActiveSession, GameSession).Players(CType(ActiveSession, GameSession).WhosTurn).Color = GameSession.Colors.Yellow Then
                                                 AdvanceTurn(ActiveSession)
-                                                ScheduleAction(DelayedAction.Playing)
+                                                RunTurn(DelayedAction.Playing)
                                             End If
                                         ElseIf FindTextIndex(ToLowerText(_probeMessage), ToBoxedInt(550), CompareMethod.Binary) > 0 Then
                                             For greenIndex As Integer = 0 To GetArrayUpperBound(CType(ActiveSession, GameSession).Players, 1) Step 2
@@ -200,7 +200,7 @@ Namespace WldeeskG2qrrbp8ON9
                                             Next
                                             If CType(ActiveSession, GameSession).Players(CType(ActiveSession, GameSession).WhosTurn).IsProbe And CType(ActiveSession, GameSession).Players(CType(ActiveSession, GameSession).WhosTurn).Color = GameSession.Colors.Green Then
                                                 AdvanceTurn(ActiveSession)
-                                                ScheduleAction(DelayedAction.Playing)
+                                                RunTurn(DelayedAction.Playing)
                                             End If
                                         ElseIf FindTextIndex(ToLowerText(_probeMessage), ToBoxedInt(564), CompareMethod.Binary) > 0 Then
                                             For blueIndex As Integer = 0 To GetArrayUpperBound(CType(ActiveSession, GameSession).Players, 1) Step 2
@@ -210,7 +210,7 @@ Namespace WldeeskG2qrrbp8ON9
                                             Next
                                             If CType(ActiveSession, GameSession).Players(CType(ActiveSession, GameSession).WhosTurn).IsProbe And CType(ActiveSession, GameSession).Players(CType(ActiveSession, GameSession).WhosTurn).Color = GameSession.Colors.Blue Then
                                                 AdvanceTurn(ActiveSession)
-                                                ScheduleAction(DelayedAction.Playing)
+                                                RunTurn(DelayedAction.Playing)
                                             End If
                                         End If
                                         _probeMessage = ""
@@ -219,7 +219,7 @@ Namespace WldeeskG2qrrbp8ON9
                             End If
 
                             If Not probeMessageSent Then
-                                Dim probeCheckTime As Long = GetCurrentTicks()
+                                Dim probeCheckTime As Long = GetUnixTimestamp()
                                 ' In Visual Basic, And binds tighter than Or, so each pair reads
                                 ' as (time under X And count = N). The thresholds are 1 found
                                 ' under 240, 2 under 300, 3 under 420 and 4 under 480. With 0
@@ -230,7 +230,7 @@ Namespace WldeeskG2qrrbp8ON9
                                     ' player whose ProbeFound is set. probesFound being at least 1
                                     ' means such a player exists among the even slots.
                                     Do While Not probeChosen
-                                        Dim randomColor As Integer = NextRandomInt(0, 4)
+                                        Dim randomColor As Integer = CreateRandomInt_Small(0, 4)
                                         For probeIndex As Integer = 0 To GetArrayUpperBound(CType(ActiveSession, GameSession).Players, 1) Step 2
                                             If CInt(CType(ActiveSession, GameSession).Players(probeIndex).Color) = randomColor And CType(ActiveSession, GameSession).Players(probeIndex).ProbeFound Then
                                                 probeChosen = True
@@ -247,7 +247,7 @@ Namespace WldeeskG2qrrbp8ON9
 
                         ' Sector handling runs only while _shutdownCheckCount is under 2 and fewer
                         ' than 540 ticks remain.
-                        If _shutdownCheckCount < 2 And CType(ActiveSession, GameSession).GameEndTime - GetCurrentTicks() < 540 Then
+                        If _shutdownCheckCount < 2 And CType(ActiveSession, GameSession).GameEndTime - GetUnixTimestamp() < 540 Then
                             Dim shutdownCount As Integer = 0
                             If CType(ActiveSession, GameSession).RedSectorShutdown Then
                                 shutdownCount = shutdownCount + 1
@@ -286,13 +286,13 @@ Namespace WldeeskG2qrrbp8ON9
                             End If
 
                             If Not sectorMessageSent Then
-                                Dim sectorCheckTime As Long = GetCurrentTicks()
+                                Dim sectorCheckTime As Long = GetUnixTimestamp()
                                 Dim sectorChosen As Boolean = False
                                 ' Thresholds by sectors already shut are 0 under 540, 1 under 360
                                 ' and 2 under 180. With 3 or 4 shut, nothing new is chosen.
                                 If CType(ActiveSession, GameSession).GameEndTime - sectorCheckTime < 180 And shutdownCount = 2 Or CType(ActiveSession, GameSession).GameEndTime - sectorCheckTime < 360 And shutdownCount = 1 Or CType(ActiveSession, GameSession).GameEndTime - sectorCheckTime < 540 And shutdownCount = 0 Then
                                     Do While Not sectorChosen
-                                        Dim randomSector As Integer = NextRandomInt(0, 4)
+                                        Dim randomSector As Integer = CreateRandomInt_Small(0, 4)
                                         ' A sector is skipped if it is the sector of the virus
                                         ' room for the current player's colour. It is also skipped
                                         ' if it is already shut. Sectors 0 to 3 line up with red,
@@ -329,7 +329,7 @@ Namespace WldeeskG2qrrbp8ON9
                         ' remainingTime was measured at the start of this tick. The blocks above
                         ' read the clock again, so their figures can differ slightly from it.
                         If remainingTime <= 0 Then
-                            ScheduleAction(DelayedAction.None)
+                            RunTurn(DelayedAction.None)
                             SendMessageWithRetry(ToBoxedInt(6970), False, -1, 100, 200)
                             SendMessageWithRetry(ToBoxedInt(6178), False, -1, 100, 200)
                             SendMessageWithRetry(ConcatTwo(GetSessionReference(), ToBoxedInt(1522)), False, -1, 100, 200)
@@ -344,16 +344,16 @@ Namespace WldeeskG2qrrbp8ON9
                         ' During the first 30 ticks after the game starts, a quiet Playing phase
                         ' is left alone. After that, more than 10 ticks without action reschedules
                         ' it.
-                        If GetCurrentTicks() - CType(ActiveSession, GameSession).GameStartTime > 30 Then
-                            If _currentPhase = DelayedAction.Playing And GetCurrentTicks() - _lastActionTime > 10 Then
-                                ScheduleAction(DelayedAction.Playing)
+                        If GetUnixTimestamp() - CType(ActiveSession, GameSession).GameStartTime > 30 Then
+                            If _currentPhase = DelayedAction.Playing And GetUnixTimestamp() - _nextActionTicks > 10 Then
+                                RunTurn(DelayedAction.Playing)
                             End If
                         End If
 
                         ' A pending round or turn is pushed forward after more than 10 ticks
                         ' without action.
                         If _currentPhase = DelayedAction.RoundPending Or _currentPhase = DelayedAction.TurnPending Then
-                            If GetCurrentTicks() - _lastActionTime > 10 Then
+                            If GetUnixTimestamp() - _nextActionTicks > 10 Then
                                 ProcessTurn("", 0, True)
                             End If
                         End If

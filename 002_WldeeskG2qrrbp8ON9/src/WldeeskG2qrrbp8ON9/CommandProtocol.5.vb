@@ -15,7 +15,7 @@ Partial Module CommandProtocol
         Dim chatText As String
         ' The second field of clientId, split on the ToBoxedInt(1308) separator, decides the
         ' branch: zero takes the command path below.
-        If ParseLong(SplitText(ConvertToObject(ParseInteger(clientId)), ToBoxedInt(1308), -1, CompareMethod.Binary)(1)) = 0 Then
+        If ParseLong(SplitText(LookupRowName(ParseInteger(clientId)), ToBoxedInt(1308), -1, CompareMethod.Binary)(1)) = 0 Then
             If CompareTextValues(GetLeftText(ToLowerText(message), 1), ToBoxedInt(9052), False) = 0 Then
                 ' An empty or one-character message only sends the 9070 marker back and stops.
                 If GetTextLength(message) <= 1 Then
@@ -43,9 +43,9 @@ Partial Module CommandProtocol
                 ' The same 100000 threshold picks the console suffix here and the reply route
                 ' below.
                 If ParseLong(clientId) <= 100000 Then
-                    WriteConsoleLine(ConcatTwo(ConvertToObject(ParseInteger(clientId)), ToBoxedInt(9120)))
+                    WriteConsoleLine(ConcatTwo(LookupRowName(ParseInteger(clientId)), ToBoxedInt(9120)))
                 Else
-                    WriteConsoleLine(ConcatTwo(ConvertToObject(ParseInteger(clientId)), ToBoxedInt(9082)))
+                    WriteConsoleLine(ConcatTwo(LookupRowName(ParseInteger(clientId)), ToBoxedInt(9082)))
                 End If
                 ' Without an active session no status is sent, but the message has already been
                 ' dispatched and logged.
@@ -65,8 +65,8 @@ Partial Module CommandProtocol
                 End If
             End If
         Else
-            If CompareTextValues(GetLeftText(ConvertToObject(ParseInteger(clientId)), 1), ToBoxedInt(9070), False) = 0 Then
-                chatText = SplitText(ConvertToObject(ParseInteger(clientId)), ToBoxedInt(1308), -1, CompareMethod.Binary)(0)
+            If CompareTextValues(GetLeftText(LookupRowName(ParseInteger(clientId)), 1), ToBoxedInt(9070), False) = 0 Then
+                chatText = SplitText(LookupRowName(ParseInteger(clientId)), ToBoxedInt(1308), -1, CompareMethod.Binary)(0)
                 chatText = ConcatTwo(chatText, message)
                 ' Cleaning runs before the cut, so 40 characters holding 3 markers leave 37, and
                 ' the first 25 of those are sent.
@@ -78,9 +78,9 @@ Partial Module CommandProtocol
                     chatText = ReplaceText(chatText, ToBoxedInt(9076), "", 1, -1, CompareMethod.Binary)
                     DispatchMessage(ParseInteger(clientId), GetLeftText(chatText, 25))
                     If ParseLong(clientId) <= 100000 Then
-                        WriteConsoleLine(ConcatTwo(ConvertToObject(ParseInteger(clientId)), ToBoxedInt(9120)))
+                        WriteConsoleLine(ConcatTwo(LookupRowName(ParseInteger(clientId)), ToBoxedInt(9120)))
                     Else
-                        WriteConsoleLine(ConcatTwo(ConvertToObject(ParseInteger(clientId)), ToBoxedInt(9082)))
+                        WriteConsoleLine(ConcatTwo(LookupRowName(ParseInteger(clientId)), ToBoxedInt(9082)))
                     End If
                 ElseIf FindTextIndex(chatText, ToBoxedInt(1522), CompareMethod.Binary) > 0 Then
                     chatText = GetLeftText(chatText, FindTextIndex(chatText, ToBoxedInt(1522), CompareMethod.Binary) - 1)
@@ -91,15 +91,15 @@ Partial Module CommandProtocol
                     chatText = ReplaceText(chatText, ToBoxedInt(9076), "", 1, -1, CompareMethod.Binary)
                     DispatchMessage(ParseInteger(clientId), chatText)
                     If ParseLong(clientId) <= 100000 Then
-                        WriteConsoleLine(ConcatTwo(ConvertToObject(ParseInteger(clientId)), ToBoxedInt(9120)))
+                        WriteConsoleLine(ConcatTwo(LookupRowName(ParseInteger(clientId)), ToBoxedInt(9120)))
                     Else
-                        WriteConsoleLine(ConcatTwo(ConvertToObject(ParseInteger(clientId)), ToBoxedInt(9082)))
+                        WriteConsoleLine(ConcatTwo(LookupRowName(ParseInteger(clientId)), ToBoxedInt(9082)))
                     End If
                 Else
                     ' Short text with no terminator is relayed uncleaned and not logged.
                     DispatchMessage(ParseInteger(clientId), chatText)
                 End If
-                If CompareTextValues(GetLeftText(ConvertToObject(ParseInteger(clientId)), 1), ToBoxedInt(9070), False) = 0 Then
+                If CompareTextValues(GetLeftText(LookupRowName(ParseInteger(clientId)), 1), ToBoxedInt(9070), False) = 0 Then
                     Exit Sub
                 End If
                 If ActiveSession Is Nothing Then

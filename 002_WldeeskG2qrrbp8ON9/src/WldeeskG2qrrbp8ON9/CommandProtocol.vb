@@ -5,7 +5,7 @@ Namespace WldeeskG2qrrbp8ON9
 
         ''' <summary>
         ''' Handles one input from a player and dispatches on _currentPhase. Each phase either waits
-        ''' for more characters or calls ScheduleAction to set the next phase. The source number is
+        ''' for more characters or calls RunTurn to set the next phase. The source number is
         ''' echoed in replies. When immediate is set, the sequence and challenge entries finish at
         ''' once regardless of length, and the per-character echo is skipped.
         ''' </summary>
@@ -65,7 +65,7 @@ Namespace WldeeskG2qrrbp8ON9
                 _receiveIndex = 0
                 _pollCount = 0
                 _commandLabel = ""
-                _targetPlayer = -1
+                _targetPlayerIndex = -1
                 _lastResponse = ""
                 _enableRetry = True
                 _failedAttempts = 0
@@ -88,35 +88,35 @@ Namespace WldeeskG2qrrbp8ON9
                     modeChosen = False
                     modeInput = CStr(command)
                     If CompareTextValues(modeInput, ToBoxedInt(0), False) = 0 Then
-                        SendMessageWithRetry(ConcatThree(ToBoxedInt(2042), ConvertToObject(CInt(source)), ToBoxedInt(2056)), False, -1, 100, 200)
+                        SendMessageWithRetry(ConcatThree(ToBoxedInt(2042), LookupRowName(CInt(source)), ToBoxedInt(2056)), False, -1, 100, 200)
                         ' The three choices map to modes 0-2, or to 3-5 once _isBusy is set. For
                         ' example, the second choice gives 1, or 4 when busy.
-                        _gameMode = ToIntValue(AddValues(0, SelectValue(_isBusy, 3, 0)))
+                        _sessionOption = ToIntValue(AddValues(0, SelectValue(_isBusy, 3, 0)))
                         modeChosen = True
                     ElseIf CompareTextValues(modeInput, ToBoxedInt(6), False) = 0 Then
-                        SendMessageWithRetry(ConcatThree(ToBoxedInt(2042), ConvertToObject(CInt(source)), ToBoxedInt(2146)), False, -1, 100, 200)
-                        _gameMode = ToIntValue(AddValues(1, SelectValue(_isBusy, 3, 0)))
+                        SendMessageWithRetry(ConcatThree(ToBoxedInt(2042), LookupRowName(CInt(source)), ToBoxedInt(2146)), False, -1, 100, 200)
+                        _sessionOption = ToIntValue(AddValues(1, SelectValue(_isBusy, 3, 0)))
                         modeChosen = True
                     ElseIf CompareTextValues(modeInput, ToBoxedInt(12), False) = 0 Then
-                        SendMessageWithRetry(ConcatThree(ToBoxedInt(2042), ConvertToObject(CInt(source)), ToBoxedInt(2234)), False, -1, 100, 200)
-                        _gameMode = ToIntValue(AddValues(2, SelectValue(_isBusy, 3, 0)))
+                        SendMessageWithRetry(ConcatThree(ToBoxedInt(2042), LookupRowName(CInt(source)), ToBoxedInt(2234)), False, -1, 100, 200)
+                        _sessionOption = ToIntValue(AddValues(2, SelectValue(_isBusy, 3, 0)))
                         modeChosen = True
                     ElseIf CompareTextValues(modeInput, ToBoxedInt(2036), False) = 0 Then
                         ' _failedAttempts is only cleared by the reset command, so from the third
                         ' skip onward _isBusy stays True until a reset. That shifts the mode
                         ' numbers and turns on InvokeVirusJump after a wrong virus code.
                         _failedAttempts += 1
-                        SendMessageWithRetry(ConcatThree(ToBoxedInt(2042), ConvertToObject(CInt(source)), ToBoxedInt(2322)), False, -1, 100, 200)
+                        SendMessageWithRetry(ConcatThree(ToBoxedInt(2042), LookupRowName(CInt(source)), ToBoxedInt(2322)), False, -1, 100, 200)
                         If _failedAttempts < 3 Then
                             _isBusy = False
                         Else
                             _isBusy = True
                             SendMessageWithRetry(ConcatTwo(GetPhrase(1), ToBoxedInt(1522)), False, -1, 100, 200)
                         End If
-                        ScheduleAction(DelayedAction.SelectMode)
+                        RunTurn(DelayedAction.SelectMode)
                     End If
                     If modeChosen Then
-                        ScheduleAction(DelayedAction.FirstEntry)
+                        RunTurn(DelayedAction.FirstEntry)
                     End If
                     Exit Sub
 
@@ -126,7 +126,7 @@ Namespace WldeeskG2qrrbp8ON9
                     If Not (CompareTextValues(command, ToBoxedInt(0), False) = 0 Or CompareTextValues(command, ToBoxedInt(6), False) = 0 Or CompareTextValues(command, ToBoxedInt(12), False) = 0 Or CompareTextValues(ToLowerText(command), ToBoxedInt(2036), False) = 0) Then
                         Exit Sub
                     End If
-                    SendMessageWithRetry(ToStringValue(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatThree(ToBoxedInt(2042), ConvertToObject(CInt(source)), ToBoxedInt(2380)), SelectValue(CompareTextValues(ToLowerText(command), ToBoxedInt(2036), False) = 0, command, ToBoxedInt(2404))), ToBoxedInt(1522)), ToBoxedInt(2426)), ToBoxedInt(1522))), False, -1, 100, 200)
+                    SendMessageWithRetry(ToStringValue(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatThree(ToBoxedInt(2042), LookupRowName(CInt(source)), ToBoxedInt(2380)), SelectValue(CompareTextValues(ToLowerText(command), ToBoxedInt(2036), False) = 0, command, ToBoxedInt(2404))), ToBoxedInt(1522)), ToBoxedInt(2426)), ToBoxedInt(1522))), False, -1, 100, 200)
                     ' Each setup entry collects exactly two characters in its own buffer. The skip
                     ' token empties the buffer and counts one skip for that entry.
                     _cachedOpeningText = ConcatTwo(_cachedOpeningText, command)
@@ -142,15 +142,15 @@ Namespace WldeeskG2qrrbp8ON9
                     ' fewer than 2 characters and it has been skipped fewer than 2 times. When
                     ' none is open, the game state is reset.
                     If _inputRetryCount < 2 And GetTextLength(_lastInput) < 2 Then
-                        ScheduleAction(DelayedAction.SecondEntry)
+                        RunTurn(DelayedAction.SecondEntry)
                     ElseIf _receiveIndex < 2 And GetTextLength(_lastSummary) < 2 Then
-                        ScheduleAction(DelayedAction.ThirdEntry)
+                        RunTurn(DelayedAction.ThirdEntry)
                     ElseIf _pollCount < 2 And GetTextLength(_hintText) < 2 Then
-                        ScheduleAction(DelayedAction.FourthEntry)
+                        RunTurn(DelayedAction.FourthEntry)
                     ElseIf _retryCount < 2 And GetTextLength(_cachedOpeningText) < 2 Then
-                        ScheduleAction(DelayedAction.FirstEntry)
+                        RunTurn(DelayedAction.FirstEntry)
                     Else
-                        ResetGameState()
+                        RunSetup()
                     End If
                     Exit Sub
 
@@ -160,7 +160,7 @@ Namespace WldeeskG2qrrbp8ON9
                     If Not (CompareTextValues(command, ToBoxedInt(0), False) = 0 Or CompareTextValues(command, ToBoxedInt(6), False) = 0 Or CompareTextValues(command, ToBoxedInt(12), False) = 0 Or CompareTextValues(ToLowerText(command), ToBoxedInt(2036), False) = 0) Then
                         Exit Sub
                     End If
-                    SendMessageWithRetry(ToStringValue(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatThree(ToBoxedInt(2042), ConvertToObject(CInt(source)), ToBoxedInt(2380)), SelectValue(CompareTextValues(ToLowerText(command), ToBoxedInt(2036), False) = 0, command, ToBoxedInt(2404))), ToBoxedInt(1522)), ToBoxedInt(2426)), ToBoxedInt(1522))), False, -1, 100, 200)
+                    SendMessageWithRetry(ToStringValue(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatThree(ToBoxedInt(2042), LookupRowName(CInt(source)), ToBoxedInt(2380)), SelectValue(CompareTextValues(ToLowerText(command), ToBoxedInt(2036), False) = 0, command, ToBoxedInt(2404))), ToBoxedInt(1522)), ToBoxedInt(2426)), ToBoxedInt(1522))), False, -1, 100, 200)
                     _lastInput = ConcatTwo(_lastInput, command)
                     If Not (GetTextLength(_lastInput) = 2 Or CompareTextValues(ToLowerText(command), ToBoxedInt(2036), False) = 0) Then
                         Exit Sub
@@ -172,15 +172,15 @@ Namespace WldeeskG2qrrbp8ON9
                     ' Same rotation as the first entry, starting from the third entry and ending
                     ' with this one.
                     If _receiveIndex < 2 And GetTextLength(_lastSummary) < 2 Then
-                        ScheduleAction(DelayedAction.ThirdEntry)
+                        RunTurn(DelayedAction.ThirdEntry)
                     ElseIf _pollCount < 2 And GetTextLength(_hintText) < 2 Then
-                        ScheduleAction(DelayedAction.FourthEntry)
+                        RunTurn(DelayedAction.FourthEntry)
                     ElseIf _retryCount < 2 And GetTextLength(_cachedOpeningText) < 2 Then
-                        ScheduleAction(DelayedAction.FirstEntry)
+                        RunTurn(DelayedAction.FirstEntry)
                     ElseIf _inputRetryCount < 2 And GetTextLength(_lastInput) < 2 Then
-                        ScheduleAction(DelayedAction.SecondEntry)
+                        RunTurn(DelayedAction.SecondEntry)
                     Else
-                        ResetGameState()
+                        RunSetup()
                     End If
                     Exit Sub
 
@@ -189,7 +189,7 @@ Namespace WldeeskG2qrrbp8ON9
                     If Not (CompareTextValues(command, ToBoxedInt(0), False) = 0 Or CompareTextValues(command, ToBoxedInt(6), False) = 0 Or CompareTextValues(command, ToBoxedInt(12), False) = 0 Or CompareTextValues(ToLowerText(command), ToBoxedInt(2036), False) = 0) Then
                         Exit Sub
                     End If
-                    SendMessageWithRetry(ToStringValue(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatThree(ToBoxedInt(2042), ConvertToObject(CInt(source)), ToBoxedInt(2380)), SelectValue(CompareTextValues(ToLowerText(command), ToBoxedInt(2036), False) = 0, command, ToBoxedInt(2404))), ToBoxedInt(1522)), ToBoxedInt(2426)), ToBoxedInt(1522))), False, -1, 100, 200)
+                    SendMessageWithRetry(ToStringValue(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatThree(ToBoxedInt(2042), LookupRowName(CInt(source)), ToBoxedInt(2380)), SelectValue(CompareTextValues(ToLowerText(command), ToBoxedInt(2036), False) = 0, command, ToBoxedInt(2404))), ToBoxedInt(1522)), ToBoxedInt(2426)), ToBoxedInt(1522))), False, -1, 100, 200)
                     _lastSummary = ConcatTwo(_lastSummary, command)
                     If Not (GetTextLength(_lastSummary) = 2 Or CompareTextValues(ToLowerText(command), ToBoxedInt(2036), False) = 0) Then
                         Exit Sub
@@ -200,15 +200,15 @@ Namespace WldeeskG2qrrbp8ON9
                     End If
                     ' Same rotation, starting from the fourth entry and wrapping back to this one.
                     If _pollCount < 2 And GetTextLength(_hintText) < 2 Then
-                        ScheduleAction(DelayedAction.FourthEntry)
+                        RunTurn(DelayedAction.FourthEntry)
                     ElseIf _retryCount < 2 And GetTextLength(_cachedOpeningText) < 2 Then
-                        ScheduleAction(DelayedAction.FirstEntry)
+                        RunTurn(DelayedAction.FirstEntry)
                     ElseIf _inputRetryCount < 2 And GetTextLength(_lastInput) < 2 Then
-                        ScheduleAction(DelayedAction.SecondEntry)
+                        RunTurn(DelayedAction.SecondEntry)
                     ElseIf _receiveIndex < 2 And GetTextLength(_lastSummary) < 2 Then
-                        ScheduleAction(DelayedAction.ThirdEntry)
+                        RunTurn(DelayedAction.ThirdEntry)
                     Else
-                        ResetGameState()
+                        RunSetup()
                     End If
                     Exit Sub
 
@@ -217,7 +217,7 @@ Namespace WldeeskG2qrrbp8ON9
                     If Not (CompareTextValues(command, ToBoxedInt(0), False) = 0 Or CompareTextValues(command, ToBoxedInt(6), False) = 0 Or CompareTextValues(command, ToBoxedInt(12), False) = 0 Or CompareTextValues(ToLowerText(command), ToBoxedInt(2036), False) = 0) Then
                         Exit Sub
                     End If
-                    SendMessageWithRetry(ToStringValue(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatThree(ToBoxedInt(2042), ConvertToObject(CInt(source)), ToBoxedInt(2380)), SelectValue(CompareTextValues(ToLowerText(command), ToBoxedInt(2036), False) = 0, command, ToBoxedInt(2404))), ToBoxedInt(1522)), ToBoxedInt(2426)), ToBoxedInt(1522))), False, -1, 100, 200)
+                    SendMessageWithRetry(ToStringValue(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatThree(ToBoxedInt(2042), LookupRowName(CInt(source)), ToBoxedInt(2380)), SelectValue(CompareTextValues(ToLowerText(command), ToBoxedInt(2036), False) = 0, command, ToBoxedInt(2404))), ToBoxedInt(1522)), ToBoxedInt(2426)), ToBoxedInt(1522))), False, -1, 100, 200)
                     _hintText = ConcatTwo(_hintText, command)
                     If Not (GetTextLength(_hintText) = 2 Or CompareTextValues(ToLowerText(command), ToBoxedInt(2036), False) = 0) Then
                         Exit Sub
@@ -228,15 +228,15 @@ Namespace WldeeskG2qrrbp8ON9
                     End If
                     ' Same rotation, wrapping from the first entry round to this one.
                     If _retryCount < 2 And GetTextLength(_cachedOpeningText) < 2 Then
-                        ScheduleAction(DelayedAction.FirstEntry)
+                        RunTurn(DelayedAction.FirstEntry)
                     ElseIf _inputRetryCount < 2 And GetTextLength(_lastInput) < 2 Then
-                        ScheduleAction(DelayedAction.SecondEntry)
+                        RunTurn(DelayedAction.SecondEntry)
                     ElseIf _receiveIndex < 2 And GetTextLength(_lastSummary) < 2 Then
-                        ScheduleAction(DelayedAction.ThirdEntry)
+                        RunTurn(DelayedAction.ThirdEntry)
                     ElseIf _pollCount < 2 And GetTextLength(_hintText) < 2 Then
-                        ScheduleAction(DelayedAction.FourthEntry)
+                        RunTurn(DelayedAction.FourthEntry)
                     Else
-                        ResetGameState()
+                        RunSetup()
                     End If
                     Exit Sub
 
@@ -246,15 +246,15 @@ Namespace WldeeskG2qrrbp8ON9
                     ' challenge, and the third starts a room check. Any other input leaves the
                     ' phase unchanged.
                     If CompareTextValues(menuInput, ToBoxedInt(0), False) = 0 Then
-                        SendMessageWithRetry(ConcatThree(ToBoxedInt(2042), ConvertToObject(CInt(source)), ToBoxedInt(2454)), False, -1, 100, 200)
+                        SendMessageWithRetry(ConcatThree(ToBoxedInt(2042), LookupRowName(CInt(source)), ToBoxedInt(2454)), False, -1, 100, 200)
                         AdvanceTurn(ActiveSession)
-                        ScheduleAction(DelayedAction.MainMenu)
+                        RunTurn(DelayedAction.MainMenu)
                     ElseIf CompareTextValues(menuInput, ToBoxedInt(6), False) = 0 Then
-                        SendMessageWithRetry(ConcatThree(ToBoxedInt(2042), ConvertToObject(CInt(source)), ToBoxedInt(2512)), False, -1, 100, 200)
-                        ScheduleAction(DelayedAction.ChooseTarget)
+                        SendMessageWithRetry(ConcatThree(ToBoxedInt(2042), LookupRowName(CInt(source)), ToBoxedInt(2512)), False, -1, 100, 200)
+                        RunTurn(DelayedAction.ChooseTarget)
                     ElseIf CompareTextValues(menuInput, ToBoxedInt(12), False) = 0 Then
-                        SendMessageWithRetry(ConcatThree(ToBoxedInt(2042), ConvertToObject(CInt(source)), ToBoxedInt(2570)), False, -1, 100, 200)
-                        ScheduleAction(DelayedAction.EnterRoom)
+                        SendMessageWithRetry(ConcatThree(ToBoxedInt(2042), LookupRowName(CInt(source)), ToBoxedInt(2570)), False, -1, 100, 200)
+                        RunTurn(DelayedAction.EnterRoom)
                     End If
                     Exit Sub
 
@@ -264,12 +264,12 @@ Namespace WldeeskG2qrrbp8ON9
                     ' same phase, and any other input is dropped silently.
                     If CompareTextValues(roomInput, ToBoxedInt(0), False) <> 0 AndAlso CompareTextValues(roomInput, ToBoxedInt(6), False) <> 0 AndAlso CompareTextValues(roomInput, ToBoxedInt(12), False) <> 0 Then
                         If CompareTextValues(roomInput, ToBoxedInt(2036), False) = 0 Then
-                            ScheduleAction(DelayedAction.EnterRoom)
+                            RunTurn(DelayedAction.EnterRoom)
                         End If
                         Exit Sub
                     End If
                     _commandLabel = ConcatTwo(_commandLabel, command)
-                    SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(2042)), CStr(ConvertToObject(CInt(source))), CStr(ToBoxedInt(2380)), CStr(command), CStr(ToBoxedInt(2818)), CStr(DeserializeValue(command)), CStr(ToBoxedInt(1522))}), False, -1, 100, 200)
+                    SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(2042)), CStr(LookupRowName(CInt(source))), CStr(ToBoxedInt(2380)), CStr(command), CStr(ToBoxedInt(2818)), CStr(GetStatusText(command)), CStr(ToBoxedInt(1522))}), False, -1, 100, 200)
                     ' Waits until three characters have been collected. The buffer is cleared
                     ' before validation, so a rejected code starts fresh.
                     If GetTextLength(_commandLabel) <> 3 Then
@@ -281,7 +281,7 @@ Namespace WldeeskG2qrrbp8ON9
                     ' the menu without using up the turn.
                     If GetRoomIndex2(ActiveSession, roomCode) > 23 Then
                         SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(2746)), pause, CStr(ToBoxedInt(2812)), GetPhrase(1), CStr(ToBoxedInt(1522))}), False, -1, 100, 200)
-                        ScheduleAction(DelayedAction.MainMenu)
+                        RunTurn(DelayedAction.MainMenu)
                         Exit Sub
                     End If
                     ' The room is looked up relative to the colour of the player whose turn it is,
@@ -310,14 +310,14 @@ Namespace WldeeskG2qrrbp8ON9
                         CType(ActiveSession, GameSession).Players(player).LastCheckedRoom = GetRoomIndex2(ActiveSession, roomCode)
                         SendMessageWithRetry(ToBoxedInt(3976), False, -1, 100, 200)
                         AdvanceTurn(ActiveSession)
-                        ScheduleAction(DelayedAction.MainMenu)
+                        RunTurn(DelayedAction.MainMenu)
                         Exit Sub
                     End If
                     ' Virus code entry is offered only to a non-probe slot whose paired inventory
                     ' holds the Disruptor, the Negatron and the Decoder. Otherwise the room is
                     ' handled like any other.
                     If room.HasVirus And Not CType(ActiveSession, GameSession).Players(CType(ActiveSession, GameSession).WhosTurn).IsProbe And CType(ActiveSession, GameSession).Players(player).HasDisruptor And CType(ActiveSession, GameSession).Players(player).HasNegatron And CType(ActiveSession, GameSession).Players(player).HasDecoder Then
-                        ScheduleAction(DelayedAction.EnterVirusCode)
+                        RunTurn(DelayedAction.EnterVirusCode)
                         Exit Sub
                     End If
                     sectorClosed = False
@@ -346,16 +346,16 @@ Namespace WldeeskG2qrrbp8ON9
                         CType(ActiveSession, GameSession).Players(player).LastCheckedRoom = GetRoomIndex2(ActiveSession, roomCode)
                         SendMessageWithRetry(ToBoxedInt(3976), False, -1, 100, 200)
                         AdvanceTurn(ActiveSession)
-                        ScheduleAction(DelayedAction.MainMenu)
+                        RunTurn(DelayedAction.MainMenu)
                         Exit Sub
                     End If
                     If Not room.IsPositive Then
                         ' On a roll of 1 the player must enter a sequence. The room is recorded,
                         ' but the turn is not advanced until the sequence has been judged.
-                        If NextRandomInt(0, 2) = 1 Then
+                        If CreateRandomInt_Small(0, 2) = 1 Then
                             SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3542)), pause, CStr(ToBoxedInt(3598)), room.Number, CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(3630))}), False, -1, 100, 200)
                             CType(ActiveSession, GameSession).Players(player).LastCheckedRoom = GetRoomIndex2(ActiveSession, roomCode)
-                            ScheduleAction(DelayedAction.EnterSequence)
+                            RunTurn(DelayedAction.EnterSequence)
                             Exit Sub
                         End If
                         SendMessageWithRetry(ToBoxedInt(3664), False, -1, 100, 200)
@@ -363,7 +363,7 @@ Namespace WldeeskG2qrrbp8ON9
                         ' Repeats until it draws a sector that is not shut down, so at least one
                         ' sector must be open for this to finish.
                         Do While Not hintSent
-                            hintRoll = NextRandomInt(0, 4)
+                            hintRoll = CreateRandomInt_Small(0, 4)
                             Select Case hintRoll
                                 Case 0
                                     If Not CType(ActiveSession, GameSession).RedSectorShutdown Then
@@ -392,7 +392,7 @@ Namespace WldeeskG2qrrbp8ON9
                         ' removed.
                         SendMessageWithRetry(ConcatThree(ToBoxedInt(3482), ReplaceText(InvokeGetRoomCode(ActiveSession), ToBoxedInt(478), "", 1, -1, CompareMethod.Binary), ToBoxedInt(1522)), False, -1, 100, 200)
                         AdvanceTurn(ActiveSession)
-                        ScheduleAction(DelayedAction.MainMenu)
+                        RunTurn(DelayedAction.MainMenu)
                         ' Only this outcome adds 4 to _timeBonus. Sequence and challenge outcomes
                         ' add 10.
                         _timeBonus += 4
@@ -407,12 +407,12 @@ Namespace WldeeskG2qrrbp8ON9
                         ' or fewer ticks left neither counts nor awards, so it just redraws.
                         Do While Not (attempts > 4 Or itemGiven)
                             RandomizeSeed()
-                            itemRoll = NextRandomInt(0, 4)
+                            itemRoll = CreateRandomInt_Small(0, 4)
                             Select Case itemRoll
                                 Case 0
                                     If CType(ActiveSession, GameSession).Players(player).ProbeFound Then
                                         attempts += 1
-                                    ElseIf CType(ActiveSession, GameSession).GameEndTime - GetCurrentTicks() > 600 Then
+                                    ElseIf CType(ActiveSession, GameSession).GameEndTime - GetUnixTimestamp() > 600 Then
                                         CType(ActiveSession, GameSession).Players(player).ProbeFound = True
                                         SendMessageWithRetry(ToBoxedInt(2926), False, -1, 100, 200)
                                         itemGiven = True
@@ -491,7 +491,7 @@ Namespace WldeeskG2qrrbp8ON9
                         InvokeGetRoomCode(ActiveSession)
                         SendMessageWithRetry(ConcatThree(ToBoxedInt(3482), ReplaceText(InvokeGetRoomCode(ActiveSession), ToBoxedInt(478), "", 1, -1, CompareMethod.Binary), ToBoxedInt(1522)), False, -1, 100, 200)
                         AdvanceTurn(ActiveSession)
-                        ScheduleAction(DelayedAction.MainMenu)
+                        RunTurn(DelayedAction.MainMenu)
                         Exit Sub
                     End If
                     jumpAnnounced = True
@@ -499,7 +499,7 @@ Namespace WldeeskG2qrrbp8ON9
                 Case DelayedAction.EnterSequence
                     _commandLabel = ConcatTwo(_commandLabel, command)
                     If Not immediate Then
-                        SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(2042)), CStr(ConvertToObject(CInt(source))), CStr(ToBoxedInt(2380)), CStr(command), CStr(ToBoxedInt(2710))}), False, -1, 100, 200)
+                        SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(2042)), CStr(LookupRowName(CInt(source))), CStr(ToBoxedInt(2380)), CStr(command), CStr(ToBoxedInt(2710))}), False, -1, 100, 200)
                     End If
                     ' Collects characters until their count equals _remainingMoves, or until an
                     ' immediate call ends the entry early.
@@ -510,7 +510,7 @@ Namespace WldeeskG2qrrbp8ON9
                     ' buffer is cleared so the next entry starts empty.
                     Dim entered As Object = ReplaceText(ToLowerText(_commandLabel), ToBoxedInt(2036), ToBoxedInt(4416), 1, -1, CompareMethod.Binary)
                     _commandLabel = ""
-                    roll = NextRandomInt(0, 4)
+                    roll = CreateRandomInt_Small(0, 4)
                     ' Success means the entered text contains the rolled digit. Only a failure
                     ' costs the player anything.
                     If FindTextIndex(entered, TrimText(roll.ToString()), CompareMethod.Binary) > 0 Then
@@ -528,7 +528,7 @@ Namespace WldeeskG2qrrbp8ON9
                             ' draws again. Draw 6 always ends the loop with a sector jump, so an
                             ' empty inventory still ends here.
                             Do While Not penaltyDone
-                                roll = NextRandomInt(0, 7)
+                                roll = CreateRandomInt_Small(0, 7)
                                 Select Case roll
                                     Case 0
                                         If CType(ActiveSession, GameSession).Players(CType(ActiveSession, GameSession).WhosTurn).HasRedCard Then
@@ -571,7 +571,7 @@ Namespace WldeeskG2qrrbp8ON9
                                         penaltyDone = True
                                         sectorAnnounced = False
                                         Do While Not sectorAnnounced
-                                            sectorRoll = NextRandomInt(0, 4)
+                                            sectorRoll = CreateRandomInt_Small(0, 4)
                                             Select Case sectorRoll
                                                 Case 0
                                                     If Not CType(ActiveSession, GameSession).RedSectorShutdown Then
@@ -601,17 +601,17 @@ Namespace WldeeskG2qrrbp8ON9
                     End If
                     SendMessageWithRetry(ConcatThree(ToBoxedInt(3482), ReplaceText(InvokeGetRoomCode(ActiveSession), ToBoxedInt(478), "", 1, -1, CompareMethod.Binary), ToBoxedInt(1522)), False, -1, 100, 200)
                     AdvanceTurn(ActiveSession)
-                    ScheduleAction(DelayedAction.MainMenu)
+                    RunTurn(DelayedAction.MainMenu)
                     ' The time bonus of 10 is added whether the sequence succeeded or failed.
                     _timeBonus += 10
                     Exit Sub
 
                 Case DelayedAction.EnterVirusCode
-                    SendMessageWithRetry(ConcatThree(ToBoxedInt(2042), ConvertToObject(CInt(source)), ToBoxedInt(4030)), False, -1, 100, 200)
+                    SendMessageWithRetry(ConcatThree(ToBoxedInt(2042), LookupRowName(CInt(source)), ToBoxedInt(4030)), False, -1, 100, 200)
                     ' The code comparison ignores case. A match moves to Finished, after which
                     ' every input except reset or quit is ignored.
                     If CompareTextValues(ToLowerText(GetVirusCode(ActiveSession)), ToLowerText(command), False) = 0 Then
-                        ScheduleAction(DelayedAction.Finished)
+                        RunTurn(DelayedAction.Finished)
                         SendMessageWithRetry(ToBoxedInt(4104), False, -1, 100, 200)
                     Else
                         SendMessageWithRetry(ConcatThree(ToBoxedInt(4350), GetPhrase(1), ToBoxedInt(1522)), False, -1, 100, 200)
@@ -621,17 +621,17 @@ Namespace WldeeskG2qrrbp8ON9
                             InvokeVirusJump(ActiveSession)
                         End If
                         AdvanceTurn(ActiveSession)
-                        ScheduleAction(DelayedAction.MainMenu)
+                        RunTurn(DelayedAction.MainMenu)
                     End If
                     Exit Sub
 
                 Case DelayedAction.ChooseTarget
-                    SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(2042)), CStr(ConvertToObject(CInt(source))), CStr(ToBoxedInt(2380)), CStr(command), CStr(ToBoxedInt(2710))}), False, -1, 100, 200)
+                    SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(2042)), CStr(LookupRowName(CInt(source))), CStr(ToBoxedInt(2380)), CStr(command), CStr(ToBoxedInt(2710))}), False, -1, 100, 200)
                     ' The skip token cancels target selection and empties the buffer, without
                     ' using up the turn.
                     If CompareTextValues(ToLowerText(command), ToBoxedInt(2036), False) = 0 Then
                         _commandLabel = ""
-                        ScheduleAction(DelayedAction.MainMenu)
+                        RunTurn(DelayedAction.MainMenu)
                         Exit Sub
                     End If
                     _commandLabel = ConcatTwo(_commandLabel, command)
@@ -642,52 +642,52 @@ Namespace WldeeskG2qrrbp8ON9
                     End If
                     Dim entered As Object = _commandLabel
                     _commandLabel = ""
-                    number = ResolveRoomCount(entered)
+                    number = DecodeTwoDigits(entered)
                     ' Values 0-3 select red, blue, green or yellow with False, and 4-7 select the
                     ' same colours with True. Any other value means no target.
                     Select Case number
                         Case 0
-                            _targetPlayer = GetPlayerIndex(ActiveSession, GameSession.Colors.Red, False)
+                            _targetPlayerIndex = GetPlayerIndex(ActiveSession, GameSession.Colors.Red, False)
                         Case 1
-                            _targetPlayer = GetPlayerIndex(ActiveSession, GameSession.Colors.Blue, False)
+                            _targetPlayerIndex = GetPlayerIndex(ActiveSession, GameSession.Colors.Blue, False)
                         Case 2
-                            _targetPlayer = GetPlayerIndex(ActiveSession, GameSession.Colors.Green, False)
+                            _targetPlayerIndex = GetPlayerIndex(ActiveSession, GameSession.Colors.Green, False)
                         Case 3
-                            _targetPlayer = GetPlayerIndex(ActiveSession, GameSession.Colors.Yellow, False)
+                            _targetPlayerIndex = GetPlayerIndex(ActiveSession, GameSession.Colors.Yellow, False)
                         Case 4
-                            _targetPlayer = GetPlayerIndex(ActiveSession, GameSession.Colors.Red, True)
+                            _targetPlayerIndex = GetPlayerIndex(ActiveSession, GameSession.Colors.Red, True)
                         Case 5
-                            _targetPlayer = GetPlayerIndex(ActiveSession, GameSession.Colors.Blue, True)
+                            _targetPlayerIndex = GetPlayerIndex(ActiveSession, GameSession.Colors.Blue, True)
                         Case 6
-                            _targetPlayer = GetPlayerIndex(ActiveSession, GameSession.Colors.Green, True)
+                            _targetPlayerIndex = GetPlayerIndex(ActiveSession, GameSession.Colors.Green, True)
                         Case 7
-                            _targetPlayer = GetPlayerIndex(ActiveSession, GameSession.Colors.Yellow, True)
+                            _targetPlayerIndex = GetPlayerIndex(ActiveSession, GameSession.Colors.Yellow, True)
                         Case Else
-                            _targetPlayer = -1
+                            _targetPlayerIndex = -1
                     End Select
-                    If _targetPlayer = -1 Then
+                    If _targetPlayerIndex = -1 Then
                         SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(2746)), pause, CStr(ToBoxedInt(2812)), GetPhrase(1), CStr(ToBoxedInt(1522))}), False, -1, 100, 200)
-                        ScheduleAction(DelayedAction.MainMenu)
-                    ElseIf CType(ActiveSession, GameSession).Players(CType(ActiveSession, GameSession).WhosTurn).Color = CType(ActiveSession, GameSession).Players(_targetPlayer).Color Then
+                        RunTurn(DelayedAction.MainMenu)
+                    ElseIf CType(ActiveSession, GameSession).Players(CType(ActiveSession, GameSession).WhosTurn).Color = CType(ActiveSession, GameSession).Players(_targetPlayerIndex).Color Then
                         SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(2746)), pause, CStr(ToBoxedInt(2812)), GetPhrase(1), CStr(ToBoxedInt(1522))}), False, -1, 100, 200)
-                        ScheduleAction(DelayedAction.MainMenu)
+                        RunTurn(DelayedAction.MainMenu)
                     Else
-                        ScheduleAction(DelayedAction.ChallengeSetup)
+                        RunTurn(DelayedAction.ChallengeSetup)
                     End If
                     Exit Sub
 
                 Case DelayedAction.ChallengeSetup
-                    SendMessageWithRetry(ConcatThree(ToBoxedInt(2042), ConvertToObject(CInt(source)), ToBoxedInt(2628)), False, -1, 100, 200)
+                    SendMessageWithRetry(ConcatThree(ToBoxedInt(2042), LookupRowName(CInt(source)), ToBoxedInt(2628)), False, -1, 100, 200)
                     ' Stores the lowercase response that the challenge entry is later checked
                     ' against.
                     _lastResponse = ToLowerText(command)
-                    ScheduleAction(DelayedAction.ChallengeResponse)
+                    RunTurn(DelayedAction.ChallengeResponse)
                     Exit Sub
 
                 Case DelayedAction.ChallengeResponse
                     _commandLabel = ConcatTwo(_commandLabel, command)
                     If Not immediate Then
-                        SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(2042)), CStr(ConvertToObject(CInt(source))), CStr(ToBoxedInt(2380)), CStr(command), CStr(ToBoxedInt(2710))}), False, -1, 100, 200)
+                        SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(2042)), CStr(LookupRowName(CInt(source))), CStr(ToBoxedInt(2380)), CStr(command), CStr(ToBoxedInt(2710))}), False, -1, 100, 200)
                     End If
                     ' Same length rule as the sequence entry: _remainingMoves characters, or
                     ' immediate.
@@ -701,7 +701,7 @@ Namespace WldeeskG2qrrbp8ON9
                     If FindTextIndex(ToLowerText(entered), ToLowerText(_lastResponse), CompareMethod.Binary) > 0 Then
                         SendMessageWithRetry(ToStringValue(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatTwo(ToBoxedInt(4940), DirectCast(SplitText(TrimText(GetPlayerName(CType(ActiveSession, GameSession)(-1))), ToBoxedInt(478), -1, CompareMethod.Binary), Object())(0)), SelectValue(FindTextIndex(CType(ActiveSession, GameSession)(-1), ToBoxedInt(3728), CompareMethod.Binary) > 0, ConcatThree(ToBoxedInt(528), pause, ToBoxedInt(382)), "")), ToBoxedInt(528)), pause), ToBoxedInt(4988)), pause)), False, -1, 100, 200)
                         AdvanceTurn(ActiveSession)
-                        ScheduleAction(DelayedAction.MainMenu)
+                        RunTurn(DelayedAction.MainMenu)
                         _timeBonus += 10
                         Exit Sub
                     End If
@@ -714,11 +714,11 @@ Namespace WldeeskG2qrrbp8ON9
                     End If
                     ' When the target slot is a probe, the failed defence clears ProbeFound on the
                     ' slot just below it, and nothing is stolen.
-                    If CType(ActiveSession, GameSession).Players(_targetPlayer).IsProbe Then
-                        CType(ActiveSession, GameSession).Players(_targetPlayer - 1).ProbeFound = False
-                        SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CStr(DirectCast(SplitText(TrimText(GetPlayerName(CType(ActiveSession, GameSession)(_targetPlayer))), ToBoxedInt(478), -1, CompareMethod.Binary), Object())(0)), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(3742)), pause, CStr(ToBoxedInt(4694)), pause}), False, -1, 100, 200)
+                    If CType(ActiveSession, GameSession).Players(_targetPlayerIndex).IsProbe Then
+                        CType(ActiveSession, GameSession).Players(_targetPlayerIndex - 1).ProbeFound = False
+                        SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CStr(DirectCast(SplitText(TrimText(GetPlayerName(CType(ActiveSession, GameSession)(_targetPlayerIndex))), ToBoxedInt(478), -1, CompareMethod.Binary), Object())(0)), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(3742)), pause, CStr(ToBoxedInt(4694)), pause}), False, -1, 100, 200)
                         AdvanceTurn(ActiveSession)
-                        ScheduleAction(DelayedAction.MainMenu)
+                        RunTurn(DelayedAction.MainMenu)
                         _timeBonus += 10
                         Exit Sub
                     End If
@@ -736,25 +736,25 @@ Namespace WldeeskG2qrrbp8ON9
             ' loop, so every later draw in the same turn destroys instead of transferring.
             Do While Not stolen
                 RandomizeSeed()
-                If NextRandomInt(0, 2) = 1 Then
+                If CreateRandomInt_Small(0, 2) = 1 Then
                     destroyItem = True
                 End If
                 ' Draws 0-5 pick an item kind. A draw only ends the loop when the target holds
                 ' that kind, and, for a transfer, when the opponent does not already hold it. Draw
                 ' 6 always ends the loop.
-                stealRoll = NextRandomInt(0, 7)
+                stealRoll = CreateRandomInt_Small(0, 7)
                 Select Case stealRoll
                     Case 0
                         ' A transfer needs the opponent to lack the card. A destroy ignores what
                         ' the opponent holds, because nothing is added to the opponent.
                         If destroyItem Or Not CType(ActiveSession, GameSession).Players(opponent).HasRedCard Then
-                            If CType(ActiveSession, GameSession).Players(_targetPlayer).HasRedCard Then
+                            If CType(ActiveSession, GameSession).Players(_targetPlayerIndex).HasRedCard Then
                                 stolen = True
                                 If destroyItem Then
-                                    CType(ActiveSession, GameSession).Players(_targetPlayer).HasRedCard = False
-                                    SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CStr(DirectCast(SplitText(CType(ActiveSession, GameSession).GetPlayerTurnSML(_targetPlayer), ToBoxedInt(5056), -1, CompareMethod.Binary), Object())(0)), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(4606)), pause, CStr(ToBoxedInt(4652)), pause, CStr(ToBoxedInt(4694)), pause}), False, -1, 100, 200)
+                                    CType(ActiveSession, GameSession).Players(_targetPlayerIndex).HasRedCard = False
+                                    SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CStr(DirectCast(SplitText(CType(ActiveSession, GameSession).GetPlayerTurnSML(_targetPlayerIndex), ToBoxedInt(5056), -1, CompareMethod.Binary), Object())(0)), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(4606)), pause, CStr(ToBoxedInt(4652)), pause, CStr(ToBoxedInt(4694)), pause}), False, -1, 100, 200)
                                 Else
-                                    CType(ActiveSession, GameSession).Players(_targetPlayer).HasRedCard = False
+                                    CType(ActiveSession, GameSession).Players(_targetPlayerIndex).HasRedCard = False
                                     CType(ActiveSession, GameSession).Players(opponent).HasRedCard = True
                                     SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CType(ActiveSession, GameSession).GetPlayerTurnSML(-1), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(5020)), pause, CStr(ToBoxedInt(3818)), pause, CStr(ToBoxedInt(4652)), pause, CStr(ToBoxedInt(1522))}), False, -1, 100, 200)
                                 End If
@@ -762,13 +762,13 @@ Namespace WldeeskG2qrrbp8ON9
                         End If
                     Case 1
                         If destroyItem Or Not CType(ActiveSession, GameSession).Players(opponent).HasYellowCard Then
-                            If CType(ActiveSession, GameSession).Players(_targetPlayer).HasYellowCard Then
+                            If CType(ActiveSession, GameSession).Players(_targetPlayerIndex).HasYellowCard Then
                                 stolen = True
                                 If destroyItem Then
-                                    CType(ActiveSession, GameSession).Players(_targetPlayer).HasYellowCard = False
-                                    SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CStr(DirectCast(SplitText(CType(ActiveSession, GameSession).GetPlayerTurnSML(_targetPlayer), ToBoxedInt(5056), -1, CompareMethod.Binary), Object())(0)), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(4732)), pause, CStr(ToBoxedInt(4652)), pause, CStr(ToBoxedInt(4694)), pause}), False, -1, 100, 200)
+                                    CType(ActiveSession, GameSession).Players(_targetPlayerIndex).HasYellowCard = False
+                                    SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CStr(DirectCast(SplitText(CType(ActiveSession, GameSession).GetPlayerTurnSML(_targetPlayerIndex), ToBoxedInt(5056), -1, CompareMethod.Binary), Object())(0)), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(4732)), pause, CStr(ToBoxedInt(4652)), pause, CStr(ToBoxedInt(4694)), pause}), False, -1, 100, 200)
                                 Else
-                                    CType(ActiveSession, GameSession).Players(_targetPlayer).HasYellowCard = False
+                                    CType(ActiveSession, GameSession).Players(_targetPlayerIndex).HasYellowCard = False
                                     CType(ActiveSession, GameSession).Players(opponent).HasYellowCard = True
                                     SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CType(ActiveSession, GameSession).GetPlayerTurnSML(-1), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(5020)), pause, CStr(ToBoxedInt(3886)), pause, CStr(ToBoxedInt(4652)), pause, CStr(ToBoxedInt(1522))}), False, -1, 100, 200)
                                 End If
@@ -776,13 +776,13 @@ Namespace WldeeskG2qrrbp8ON9
                         End If
                     Case 2
                         If destroyItem Or Not CType(ActiveSession, GameSession).Players(opponent).HasBlueCard Then
-                            If CType(ActiveSession, GameSession).Players(_targetPlayer).HasBlueCard Then
+                            If CType(ActiveSession, GameSession).Players(_targetPlayerIndex).HasBlueCard Then
                                 stolen = True
                                 If destroyItem Then
-                                    CType(ActiveSession, GameSession).Players(_targetPlayer).HasBlueCard = False
-                                    SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CStr(DirectCast(SplitText(CType(ActiveSession, GameSession).GetPlayerTurnSML(_targetPlayer), ToBoxedInt(5056), -1, CompareMethod.Binary), Object())(0)), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(4784)), pause, CStr(ToBoxedInt(4652)), pause, CStr(ToBoxedInt(4694)), pause}), False, -1, 100, 200)
+                                    CType(ActiveSession, GameSession).Players(_targetPlayerIndex).HasBlueCard = False
+                                    SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CStr(DirectCast(SplitText(CType(ActiveSession, GameSession).GetPlayerTurnSML(_targetPlayerIndex), ToBoxedInt(5056), -1, CompareMethod.Binary), Object())(0)), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(4784)), pause, CStr(ToBoxedInt(4652)), pause, CStr(ToBoxedInt(4694)), pause}), False, -1, 100, 200)
                                 Else
-                                    CType(ActiveSession, GameSession).Players(_targetPlayer).HasBlueCard = False
+                                    CType(ActiveSession, GameSession).Players(_targetPlayerIndex).HasBlueCard = False
                                     CType(ActiveSession, GameSession).Players(opponent).HasBlueCard = True
                                     SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CType(ActiveSession, GameSession).GetPlayerTurnSML(-1), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(5020)), pause, CStr(ToBoxedInt(3948)), pause, CStr(ToBoxedInt(4652)), pause, CStr(ToBoxedInt(1522))}), False, -1, 100, 200)
                                 End If
@@ -790,13 +790,13 @@ Namespace WldeeskG2qrrbp8ON9
                         End If
                     Case 3
                         If destroyItem Or Not CType(ActiveSession, GameSession).Players(opponent).HasNegatron Then
-                            If CType(ActiveSession, GameSession).Players(_targetPlayer).HasNegatron Then
+                            If CType(ActiveSession, GameSession).Players(_targetPlayerIndex).HasNegatron Then
                                 stolen = True
                                 If destroyItem Then
-                                    CType(ActiveSession, GameSession).Players(_targetPlayer).HasNegatron = False
-                                    SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CStr(DirectCast(SplitText(CType(ActiveSession, GameSession).GetPlayerTurnSML(_targetPlayer), ToBoxedInt(5056), -1, CompareMethod.Binary), Object())(0)), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(4832)), pause, CStr(ToBoxedInt(4694)), pause}), False, -1, 100, 200)
+                                    CType(ActiveSession, GameSession).Players(_targetPlayerIndex).HasNegatron = False
+                                    SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CStr(DirectCast(SplitText(CType(ActiveSession, GameSession).GetPlayerTurnSML(_targetPlayerIndex), ToBoxedInt(5056), -1, CompareMethod.Binary), Object())(0)), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(4832)), pause, CStr(ToBoxedInt(4694)), pause}), False, -1, 100, 200)
                                 Else
-                                    CType(ActiveSession, GameSession).Players(_targetPlayer).HasNegatron = False
+                                    CType(ActiveSession, GameSession).Players(_targetPlayerIndex).HasNegatron = False
                                     CType(ActiveSession, GameSession).Players(opponent).HasNegatron = True
                                     SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CType(ActiveSession, GameSession).GetPlayerTurnSML(-1), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(5020)), pause, CStr(ToBoxedInt(4832)), pause, CStr(ToBoxedInt(1522))}), False, -1, 100, 200)
                                 End If
@@ -804,13 +804,13 @@ Namespace WldeeskG2qrrbp8ON9
                         End If
                     Case 4
                         If destroyItem Or Not CType(ActiveSession, GameSession).Players(opponent).HasDecoder Then
-                            If CType(ActiveSession, GameSession).Players(_targetPlayer).HasDecoder Then
+                            If CType(ActiveSession, GameSession).Players(_targetPlayerIndex).HasDecoder Then
                                 stolen = True
                                 If destroyItem Then
-                                    CType(ActiveSession, GameSession).Players(_targetPlayer).HasDecoder = False
-                                    SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CStr(DirectCast(SplitText(CType(ActiveSession, GameSession).GetPlayerTurnSML(_targetPlayer), ToBoxedInt(5056), -1, CompareMethod.Binary), Object())(0)), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(4868)), pause, CStr(ToBoxedInt(4694)), pause}), False, -1, 100, 200)
+                                    CType(ActiveSession, GameSession).Players(_targetPlayerIndex).HasDecoder = False
+                                    SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CStr(DirectCast(SplitText(CType(ActiveSession, GameSession).GetPlayerTurnSML(_targetPlayerIndex), ToBoxedInt(5056), -1, CompareMethod.Binary), Object())(0)), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(4868)), pause, CStr(ToBoxedInt(4694)), pause}), False, -1, 100, 200)
                                 Else
-                                    CType(ActiveSession, GameSession).Players(_targetPlayer).HasDecoder = False
+                                    CType(ActiveSession, GameSession).Players(_targetPlayerIndex).HasDecoder = False
                                     CType(ActiveSession, GameSession).Players(opponent).HasDecoder = True
                                     SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CType(ActiveSession, GameSession).GetPlayerTurnSML(-1), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(5020)), pause, CStr(ToBoxedInt(4868)), pause, CStr(ToBoxedInt(1522))}), False, -1, 100, 200)
                                 End If
@@ -818,13 +818,13 @@ Namespace WldeeskG2qrrbp8ON9
                         End If
                     Case 5
                         If destroyItem Or Not CType(ActiveSession, GameSession).Players(opponent).HasDisruptor Then
-                            If CType(ActiveSession, GameSession).Players(_targetPlayer).HasDisruptor Then
+                            If CType(ActiveSession, GameSession).Players(_targetPlayerIndex).HasDisruptor Then
                                 stolen = True
                                 If destroyItem Then
-                                    CType(ActiveSession, GameSession).Players(_targetPlayer).HasDisruptor = False
-                                    SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CStr(DirectCast(SplitText(CType(ActiveSession, GameSession).GetPlayerTurnSML(_targetPlayer), ToBoxedInt(5056), -1, CompareMethod.Binary), Object())(0)), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(4902)), pause, CStr(ToBoxedInt(4694)), pause}), False, -1, 100, 200)
+                                    CType(ActiveSession, GameSession).Players(_targetPlayerIndex).HasDisruptor = False
+                                    SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CStr(DirectCast(SplitText(CType(ActiveSession, GameSession).GetPlayerTurnSML(_targetPlayerIndex), ToBoxedInt(5056), -1, CompareMethod.Binary), Object())(0)), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(4902)), pause, CStr(ToBoxedInt(4694)), pause}), False, -1, 100, 200)
                                 Else
-                                    CType(ActiveSession, GameSession).Players(_targetPlayer).HasDisruptor = False
+                                    CType(ActiveSession, GameSession).Players(_targetPlayerIndex).HasDisruptor = False
                                     CType(ActiveSession, GameSession).Players(opponent).HasDisruptor = True
                                     SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CType(ActiveSession, GameSession).GetPlayerTurnSML(-1), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(5020)), pause, CStr(ToBoxedInt(4902)), pause, CStr(ToBoxedInt(1522))}), False, -1, 100, 200)
                                 End If
@@ -839,26 +839,26 @@ Namespace WldeeskG2qrrbp8ON9
                         ' Repeats until it draws a sector that is not shut down, so at least one
                         ' of the four sectors must be open for this to finish.
                         Do While Not jumpAnnounced
-                            jumpRoll = NextRandomInt(0, 4)
+                            jumpRoll = CreateRandomInt_Small(0, 4)
                             Select Case jumpRoll
                                 Case 0
                                     If Not CType(ActiveSession, GameSession).RedSectorShutdown Then
-                                        SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CType(ActiveSession, GameSession).GetPlayerTurnSML(_targetPlayer), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(3772)), pause, CStr(ToBoxedInt(3818)), pause, CStr(ToBoxedInt(3844)), pause, CStr(ToBoxedInt(1522))}), False, -1, 100, 200)
+                                        SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CType(ActiveSession, GameSession).GetPlayerTurnSML(_targetPlayerIndex), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(3772)), pause, CStr(ToBoxedInt(3818)), pause, CStr(ToBoxedInt(3844)), pause, CStr(ToBoxedInt(1522))}), False, -1, 100, 200)
                                         jumpAnnounced = True
                                     End If
                                 Case 1
                                     If Not CType(ActiveSession, GameSession).YellowSectorShutdown Then
-                                        SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CType(ActiveSession, GameSession).GetPlayerTurnSML(_targetPlayer), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(3772)), pause, CStr(ToBoxedInt(3886)), pause, CStr(ToBoxedInt(3844)), pause, CStr(ToBoxedInt(1522))}), False, -1, 100, 200)
+                                        SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CType(ActiveSession, GameSession).GetPlayerTurnSML(_targetPlayerIndex), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(3772)), pause, CStr(ToBoxedInt(3886)), pause, CStr(ToBoxedInt(3844)), pause, CStr(ToBoxedInt(1522))}), False, -1, 100, 200)
                                         jumpAnnounced = True
                                     End If
                                 Case 2
                                     If Not CType(ActiveSession, GameSession).GreenSectorShutdown Then
-                                        SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CType(ActiveSession, GameSession).GetPlayerTurnSML(_targetPlayer), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(3772)), pause, CStr(ToBoxedInt(3918)), pause, CStr(ToBoxedInt(3844)), pause, CStr(ToBoxedInt(1522))}), False, -1, 100, 200)
+                                        SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CType(ActiveSession, GameSession).GetPlayerTurnSML(_targetPlayerIndex), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(3772)), pause, CStr(ToBoxedInt(3918)), pause, CStr(ToBoxedInt(3844)), pause, CStr(ToBoxedInt(1522))}), False, -1, 100, 200)
                                         jumpAnnounced = True
                                     End If
                                 Case 3
                                     If Not CType(ActiveSession, GameSession).BlueSectorShutdown Then
-                                        SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CType(ActiveSession, GameSession).GetPlayerTurnSML(_targetPlayer), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(3772)), pause, CStr(ToBoxedInt(3948)), pause, CStr(ToBoxedInt(3844)), pause, CStr(ToBoxedInt(1522))}), False, -1, 100, 200)
+                                        SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CType(ActiveSession, GameSession).GetPlayerTurnSML(_targetPlayerIndex), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(3772)), pause, CStr(ToBoxedInt(3948)), pause, CStr(ToBoxedInt(3844)), pause, CStr(ToBoxedInt(1522))}), False, -1, 100, 200)
                                         jumpAnnounced = True
                                     End If
                             End Select
@@ -868,9 +868,373 @@ Namespace WldeeskG2qrrbp8ON9
             ' Every steal outcome ends the turn and adds the same bonus of 10 as the other
             ' challenge outcomes.
             AdvanceTurn(ActiveSession)
-            ScheduleAction(DelayedAction.MainMenu)
+            RunTurn(DelayedAction.MainMenu)
             _timeBonus += 10
         End Sub
+
+#Region "Start"
+        ''' <summary>
+        ''' The TCP port the server listens on. The client connects to the same port.
+        ''' </summary>
+        Public Const ServerPort As Integer = 17130
+
+        Private ReadOnly _gate As New Object
+        Private ReadOnly _timer As New System.Timers.Timer(1000) With {.AutoReset = False}
+        Private ReadOnly _clients As New List(Of Winsock_Orcas.Winsock)
+        Private _retryCount, _inputRetryCount, _receiveIndex, _pollCount, _failedAttempts, _shutdownCheckCount, _timeBonus As Integer
+        Private _lastResponse As Object
+        Private _timeMessage As String = ""
+        Private _probeMessage As String = ""
+        Private _sectorMessage As String = ""
+
+        ''' <summary>
+        ''' Starts the server. The argument /slacktime gives each game five more minutes. Every
+        ''' connection gets an id from 1 upward, and everything it sends goes to
+        ''' HandleClientMessage. The timer and the connections take turns through one lock.
+        ''' </summary>
+        Public Sub Main(ByVal args As String())
+            Dim listener As New System.Net.Sockets.TcpListener(System.Net.IPAddress.Any, ServerPort)
+            Dim nextId As Integer = 0
+            _sessionFlag = Array.IndexOf(args, "/slacktime") >= 0
+            _argumentBuffer = New String() {ConcatThree("", ToBoxedInt(1308), 0)}
+            AddHandler _timer.Elapsed, Sub(sender, e)
+                                           SyncLock _gate
+                                               ProcessGameTurn(sender, e)
+                                           End SyncLock
+                                       End Sub
+            StartTimer(ReadStoredValue())
+            listener.Start()
+            WriteConsoleLine("Listening on port " & ServerPort)
+            Do
+                Dim client As System.Net.Sockets.TcpClient = listener.AcceptTcpClient()
+                nextId += 1
+                Dim id As Integer = nextId
+                Dim reader As New System.Threading.Thread(Sub() ServeClient(client, id))
+                reader.IsBackground = True
+                reader.Start()
+            Loop
+        End Sub
+
+        Private Sub ServeClient(ByVal client As System.Net.Sockets.TcpClient, ByVal id As Integer)
+            Dim socket As New Winsock_Orcas.Winsock(client)
+            Dim buffer(4095) As Byte
+            Dim count As Integer
+            SyncLock _gate
+                _clients.Add(socket)
+            End SyncLock
+            Try
+                count = client.GetStream().Read(buffer, 0, buffer.Length)
+                Do While count > 0
+                    SyncLock _gate
+                        Try
+                            HandleClientMessage(GetAsciiEncoding().GetString(buffer, 0, count), id, socket)
+                        Catch ex As Exception
+                            WriteConsole(ConcatFourStrings(GetExceptionMessage(ex), ToBoxedInt(1522), GetExceptionStackTrace(ex), ToBoxedInt(1522)))
+                        End Try
+                    End SyncLock
+                    count = client.GetStream().Read(buffer, 0, buffer.Length)
+                Loop
+            Catch ex As Exception
+                ' The peer went away, or the quit command closed the connection.
+            End Try
+            CloseWinsock(socket)
+        End Sub
+
+        ''' <summary>
+        ''' Sets the player row of a client, adding it when the client has none yet.
+        ''' </summary>
+        Private Sub DispatchMessage(ByVal id As Integer, ByVal name As Object)
+            Dim rows As String() = _argumentBuffer
+            Dim index As Integer = Array.IndexOf(rows, LookupRowName(id))
+            If index = 0 And id <> 0 Then
+                index = rows.Length
+                ReDim Preserve rows(index)
+            End If
+            rows(index) = ConcatThree(name, ToBoxedInt(1308), id)
+            _argumentBuffer = rows
+        End Sub
+
+        ''' <summary>
+        ''' Sends the text to every connected client. A client whose connection has gone is
+        ''' skipped; its own reader drops it.
+        ''' </summary>
+        Private Sub SendMessageWithRetry(ByVal text As Object, ByVal clear As Boolean, ByVal target As Long, ByVal minimumDelay As Integer, ByVal maximumDelay As Integer)
+            For Each socket As Winsock_Orcas.Winsock In _clients.ToArray()
+                Try
+                    SendData(socket, EncodeText(GetAsciiEncoding(), text))
+                Catch ex As Exception
+                End Try
+            Next
+        End Sub
+
+        Private Sub SendData(ByVal socket As Winsock_Orcas.Winsock, ByVal data As Object)
+            socket.Send(data)
+        End Sub
+
+        Private Sub CloseWinsock(ByVal socket As Winsock_Orcas.Winsock)
+            SyncLock _gate
+                _clients.Remove(socket)
+            End SyncLock
+            socket.Close()
+        End Sub
+
+        Private Function ReadStoredValue() As System.Timers.Timer
+            Return _timer
+        End Function
+
+        Private Sub StopTimer(ByVal timer As System.Timers.Timer)
+            timer.Stop()
+        End Sub
+
+        Private Sub StartTimer(ByVal timer As System.Timers.Timer)
+            timer.Start()
+        End Sub
+
+        ''' <summary>
+        ''' The pause spliced between phrases, drawn anew on every call.
+        ''' </summary>
+        Private Function GetTurnDelay() As Integer
+            Return CreateRandomInt_Small(100, 200)
+        End Function
+
+        ' The relay server for client ids above 100000 and the texts below are not in the
+        ' project, so there is no relay and each text is empty.
+        Private Function ReadStoredText() As Winsock_Orcas.Winsock
+            Return Nothing
+        End Function
+
+        Private Function GetSessionReference() As String
+            Return ""
+        End Function
+
+        Private Function GetSharedSession() As String
+            Return ""
+        End Function
+
+        Private Function GetPhrase(ByVal index As Integer) As String
+            Return ""
+        End Function
+
+        Private Function GetStatusPrefix(ByVal index As Integer) As String
+            Return ""
+        End Function
+
+        Private Function GetLineSuffix(ByVal index As Integer) As String
+            Return ""
+        End Function
+
+        Private Function GetExtraField(ByVal index As Integer) As String
+            Return ""
+        End Function
+#End Region
+
+#Region "Session calls"
+        Private Function InvokeGameStatus(ByVal session As Object) As String
+            Return CType(session, GameSession).GameStatus()
+        End Function
+
+        Private Function InvokeGetRoomCode(ByVal session As Object) As String
+            Return CType(session, GameSession).GetRoomCode()
+        End Function
+
+        Private Function InvokeCountAvailableRooms(ByVal session As Object, ByVal roomColor As GameSession.Colors, ByVal playerColor As GameSession.Colors) As Integer
+            Return CType(session, GameSession).CountAvailableRooms(roomColor, playerColor)
+        End Function
+
+        Private Sub InvokeVirusJump(ByVal session As Object)
+            CType(session, GameSession).VirusJump()
+        End Sub
+
+        Private Function InvokeGetPlayersRandomOrder(ByVal session As Object) As GameSession.PlayerData()
+            Return CType(session, GameSession).GetPlayersRandomOrder()
+        End Function
+
+        Private Function GetVirusCode(ByVal session As Object) As String
+            Return CType(session, GameSession).VirusCode
+        End Function
+
+        Private Function GetRoomIndex2(ByVal session As Object, ByVal roomNumber As String) As Integer
+            Return CType(session, GameSession).GetRoomIndex(roomNumber)
+        End Function
+
+        Private Function GetRoom(ByVal session As Object, ByVal roomNumber As String, ByVal playerColor As GameSession.Colors) As GameSession.Rooms
+            Return CType(session, GameSession).GetRoom(roomNumber, playerColor)
+        End Function
+
+        Private Function GetRoomByIndex(ByVal session As Object, ByVal roomIndex As Integer, ByVal playerColor As GameSession.Colors) As GameSession.Rooms
+            Return CType(session, GameSession).GetRoom(roomIndex, playerColor)
+        End Function
+
+        Private Function GetPlayerIndex(ByVal session As Object, ByVal playerColor As GameSession.Colors, ByVal isProbe As Boolean) As Integer
+            Return CType(session, GameSession).GetPlayerIndex(playerColor, isProbe)
+        End Function
+
+        Private Sub AdvanceTurn(ByVal session As Object)
+            CType(session, GameSession).NextTurn()
+        End Sub
+#End Region
+
+#Region "Runtime calls"
+        Private Function ToBoxedInt(ByVal id As Integer) As Object
+            Return GetLocalizedString(id)
+        End Function
+
+        Private Function CompareTextValues(ByVal left As Object, ByVal right As Object, ByVal textCompare As Boolean) As Integer
+            Return Microsoft.VisualBasic.CompilerServices.Operators.CompareString(CStr(left), CStr(right), textCompare)
+        End Function
+
+        Private Function ConcatTwo(ByVal first As Object, ByVal second As Object) As String
+            Return String.Concat(first, second)
+        End Function
+
+        Private Function ConcatThree(ByVal first As Object, ByVal second As Object, ByVal third As Object) As String
+            Return String.Concat(first, second, third)
+        End Function
+
+        Private Function ConcatFourStrings(ByVal first As Object, ByVal second As Object, ByVal third As Object, ByVal fourth As Object) As String
+            Return String.Concat(first, second, third, fourth)
+        End Function
+
+        Private Function ConcatArray(ByVal values As String()) As String
+            Return String.Concat(values)
+        End Function
+
+        Private Function ConcatenateValues(ByVal first As Object, ByVal second As Object) As Object
+            Return first & second
+        End Function
+
+        Private Function ToStringValue(ByVal value As Object) As String
+            Return CStr(value)
+        End Function
+
+        Private Function ToIntValue(ByVal value As Object) As Integer
+            Return CInt(value)
+        End Function
+
+        Private Function AddValues(ByVal first As Object, ByVal second As Object) As Object
+            Return first + second
+        End Function
+
+        Private Function SelectValue(ByVal condition As Boolean, ByVal truePart As Object, ByVal falsePart As Object) As Object
+            Return IIf(condition, truePart, falsePart)
+        End Function
+
+        Private Function GetTextLength(ByVal text As Object) As Integer
+            Return Len(CStr(text))
+        End Function
+
+        Private Function ToLowerText(ByVal text As Object) As String
+            Return LCase(CStr(text))
+        End Function
+
+        Private Function TrimText(ByVal text As Object) As String
+            Return Trim(CStr(text))
+        End Function
+
+        Private Function SplitText(ByVal text As Object, ByVal delimiter As Object, ByVal limit As Integer, ByVal compare As CompareMethod) As String()
+            Return Split(CStr(text), CStr(delimiter), limit, compare)
+        End Function
+
+        Private Function ReplaceText(ByVal text As Object, ByVal find As Object, ByVal replacement As Object, ByVal start As Integer, ByVal count As Integer, ByVal compare As CompareMethod) As String
+            Return Replace(CStr(text), CStr(find), CStr(replacement), start, count, compare)
+        End Function
+
+        Private Function ReplaceAllText(ByVal text As Object, ByVal find As Object, ByVal replacement As Object) As String
+            Return CStr(text).Replace(CStr(find), CStr(replacement))
+        End Function
+
+        Private Function FindTextIndex(ByVal text As Object, ByVal find As Object, ByVal compare As CompareMethod) As Integer
+            Return InStr(CStr(text), CStr(find), compare)
+        End Function
+
+        Private Function GetLeftText(ByVal text As Object, ByVal length As Integer) As String
+            Return Left(CStr(text), length)
+        End Function
+
+        Private Function GetRightText(ByVal text As Object, ByVal length As Integer) As String
+            Return Right(CStr(text), length)
+        End Function
+
+        Private Function GetMidText(ByVal text As Object, ByVal start As Integer, ByVal length As Integer) As String
+            Return Mid(CStr(text), start, length)
+        End Function
+
+        Private Function GetArrayUpperBound(ByVal values As Array, ByVal rank As Integer) As Integer
+            Return UBound(values, rank)
+        End Function
+
+        Private Function ParseLong(ByVal value As Object) As Long
+            Return CLng(value)
+        End Function
+
+        Private Function ParseInteger(ByVal value As Object) As Integer
+            Return CInt(value)
+        End Function
+
+        Private Function ParseDouble(ByVal value As Object) As Double
+            Return CDbl(value)
+        End Function
+
+        Private Function RoundValue(ByVal value As Double) As Double
+            Return Math.Round(value)
+        End Function
+
+        Private Function FloorValue(ByVal value As Double) As Double
+            Return Math.Floor(value)
+        End Function
+
+        Private Function NextRandomValue() As Single
+            Return Rnd()
+        End Function
+
+        Private Sub RandomizeSeed()
+            Randomize()
+        End Sub
+
+        Private Function GetExceptionMessage(ByVal ex As Exception) As String
+            Return ex.Message
+        End Function
+
+        Private Function GetExceptionStackTrace(ByVal ex As Exception) As String
+            Return ex.StackTrace
+        End Function
+
+        Private Sub WriteConsole(ByVal text As Object)
+            Console.Write(text)
+        End Sub
+
+        Private Sub WriteConsoleLine(ByVal text As Object)
+            Console.WriteLine(text)
+        End Sub
+
+        Private Sub SleepThread(ByVal milliseconds As Integer)
+            System.Threading.Thread.Sleep(milliseconds)
+        End Sub
+
+        Private Sub EndApplication()
+            End
+        End Sub
+
+        Private Function EncodeText(ByVal encoding As System.Text.Encoding, ByVal text As Object) As Byte()
+            Return encoding.GetBytes(CStr(text))
+        End Function
+
+        Private Function GetAsciiEncoding() As System.Text.Encoding
+            Return System.Text.Encoding.ASCII
+        End Function
+
+        Private Function GetPlayerName(ByVal text As Object) As String
+            Return CStr(text)
+        End Function
+
+        Private Function FormatText(ByVal text As Object) As String
+            Return Format(text)
+        End Function
+
+        Private Function FormatColorName(ByVal text As Object) As String
+            Return Format(text)
+        End Function
+#End Region
 
     End Module
 End Namespace
