@@ -6,7 +6,7 @@ Public Class JoinStart
     ''' </summary>
     Private Sub JoinStart_Disposed(sender As Object, e As System.EventArgs) Handles Me.Disposed
         Dim Xml = HelperFunctions.ReadFile(Form1.App_Data & "ovemu\ovemu_config.xml")
-        Xml = HelperFunctions.SetTagValue(Xml, "playername", Form1.ChosenPlayerName)
+        Xml = HelperFunctions.ReplaceBetween(Xml, "playername", Form1.ChosenPlayerName)
         Call HelperFunctions.WriteFile(Form1.App_Data & "ovemu\ovemu_config.xml", Xml)
     End Sub
 
@@ -88,7 +88,7 @@ Public Class JoinStart
         ' The language file is read again on every call. A missing key returns the key name
         ' itself, never an empty label.
         Dim Xml = HelperFunctions.ReadFile(Form1.App_Path & "LANG\" & Language & "\interface.xml")
-        Dim result = HelperFunctions.FindTagValue(Xml, LangItem)
+        Dim result = HelperFunctions.ExtractBetween(Xml, LangItem)
         If result = "" Then
             result = LangItem ' just so we know what it was missing
         End If

@@ -2,7 +2,7 @@ Namespace Helpers
     ''' <summary>
     ''' Helper functions for arrays, random numbers, time values and tagged text.
     ''' </summary>
-    Module VbHelpers
+    Public Module VbHelpers
         ''' <summary>
         ''' Removes the element at the given index and shrinks the array by one.
         ''' </summary>
@@ -254,21 +254,21 @@ Namespace Helpers
             ' characters.
             endIndex = InStr(CStr(source).ToLower(), closeTag.ToLower(), CompareMethod.Text) + CStr(tag).Length + 3
             length = CInt(endIndex - startIndex)
-            block = Mid(CStr(source), CInt(startIndex), length)
-
-            tail = ""
-            If CStr(source).Length > endIndex Then
-                ' The tail is the text after the closing tag. It is cut off before the block is
-                ' replaced and added back afterwards.
-                tail = Mid(CStr(source), CInt(endIndex), CStr(source).Length)
-            End If
-
-            replaced = Replace(CStr(source), tail, "", 1, -1, CompareMethod.Binary)
-            ' The block is cut from the source in its own casing, so this case-sensitive Replace
-            ' finds it. A count of -1 replaces every copy, not only the first.
-            replaced = Replace(replaced, block, openTag & CStr(value) & closeTag, 1, -1, CompareMethod.Binary)
-
             Try
+                block = Mid(CStr(source), CInt(startIndex), length)
+
+                tail = ""
+                If CStr(source).Length > endIndex Then
+                    ' The tail is the text after the closing tag. It is cut off before the block is
+                    ' replaced and added back afterwards.
+                    tail = Mid(CStr(source), CInt(endIndex), CStr(source).Length)
+                End If
+
+                replaced = Replace(CStr(source), tail, "", 1, -1, CompareMethod.Binary)
+                ' The block is cut from the source in its own casing, so this case-sensitive Replace
+                ' finds it. A count of -1 replaces every copy, not only the first.
+                replaced = Replace(replaced, block, openTag & CStr(value) & closeTag, 1, -1, CompareMethod.Binary)
+
                 result = replaced & tail
             Catch ex As Exception
                 result = ""
@@ -317,6 +317,26 @@ Namespace Helpers
             End Select
 
             Return result
+        End Function
+
+        ''' <summary>
+        ''' Gives back the text of a file, or an empty string when there is no such file.
+        ''' </summary>
+        Public Function ReadFile(ByVal path As String) As String
+            If Not System.IO.File.Exists(path) Then Return ""
+            Return System.IO.File.ReadAllText(path)
+        End Function
+
+        ''' <summary>
+        ''' Writes the text to a file, creating the file's folder first.
+        ''' </summary>
+        Public Sub WriteFile(ByVal path As String, ByVal text As String)
+            System.IO.Directory.CreateDirectory(System.IO.Path.GetDirectoryName(path))
+            System.IO.File.WriteAllText(path, text)
+        End Sub
+
+        Public Function MsgBox(ByVal prompt As Object, ByVal buttons As MsgBoxStyle, ByVal title As Object) As MsgBoxResult
+            Return Interaction.MsgBox(prompt, buttons, title)
         End Function
 
         Friend Function GetLocalizedString(ByVal id As Integer) As Object
