@@ -1092,7 +1092,7 @@ Namespace WldeeskG2qrrbp8ON9
         End Function
 
         Private Function ConcatFourStrings(ByVal first As Object, ByVal second As Object, ByVal third As Object, ByVal fourth As Object) As String
-            Return String.Concat(first, second, third, fourth)
+            Return String.Concat(CStr(first), CStr(second), CStr(third), CStr(fourth))
         End Function
 
         Private Function ConcatArray(ByVal values As String()) As String
