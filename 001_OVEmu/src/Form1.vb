@@ -49,7 +49,7 @@ Public Class Form1
     ''' Starts the server program beside the client and joins it once it listens.
     ''' </summary>
     Public Sub NewHostedGame(ByVal AddFiveMinutes As Boolean)
-        _hostedServer = Process.Start(System.IO.Path.Combine(Application.StartupPath, "App.exe"), If(AddFiveMinutes, "/slacktime", ""))
+        _hostedServer = Process.Start(App_Path & "App.exe", If(AddFiveMinutes, "/slacktime", ""))
         For attempt As Integer = 1 To 50
             Try
                 Using probe As New System.Net.Sockets.TcpClient(ChosenAddress, ServerPort)
