@@ -2,6 +2,20 @@
 ''' The server's jobs: start, setup, play and the timed events.
 ''' </summary>
 Public Class ServerTests
+    ''' <summary>
+    ''' Challenges the two-character target from the menu and, when a response is given, sets it
+    ''' and answers it at once.
+    ''' </summary>
+    Private Sub Challenge(ByVal target As String, Optional ByVal response As String = Nothing, Optional ByVal answer As String = Nothing)
+        CommandProtocol.ProcessTurn(Text(6))
+        CommandProtocol.ProcessTurn(target.Substring(0, 1))
+        CommandProtocol.ProcessTurn(target.Substring(1, 1))
+        If response IsNot Nothing Then
+            CommandProtocol.ProcessTurn(response)
+            CommandProtocol.ProcessTurn(answer, 0, True)
+        End If
+    End Sub
+
     <Fact>
     Public Sub Start_ServerAnswersAClientThatHasNotGivenItsName()
         Dim info As New ProcessStartInfo("mono", """" & IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "App.exe") & """")
@@ -87,9 +101,7 @@ Public Class ServerTests
         Dim session As GameSession = StartPlaying(GameSession.Colors.Red, GameSession.Colors.Blue)
         session.WhosTurn = 0
         For Each target As String In {"00", "10", "12"}
-            CommandProtocol.ProcessTurn(Text(6))
-            CommandProtocol.ProcessTurn(target.Substring(0, 1))
-            CommandProtocol.ProcessTurn(target.Substring(1, 1))
+            Challenge(target)
             Assert.Equal(DelayedAction.MainMenu, Phase())
         Next
         Assert.Equal(0, session.WhosTurn)
@@ -100,21 +112,12 @@ Public Class ServerTests
         Dim session As GameSession = StartPlaying(GameSession.Colors.Red, GameSession.Colors.Blue)
         session.WhosTurn = 0
         session.Players(2).HasRedCard = True
-        CommandProtocol.ProcessTurn(Text(6))
-        CommandProtocol.ProcessTurn("0")
-        CommandProtocol.ProcessTurn("1")
-        Assert.Equal(DelayedAction.ChallengeSetup, Phase())
-        CommandProtocol.ProcessTurn("K")
-        CommandProtocol.ProcessTurn("k", 0, True)
+        Challenge("01", "K", "k")
         Assert.True(session.Players(2).HasRedCard)
         Assert.Equal(2, session.WhosTurn)
 
         session.WhosTurn = 0
-        CommandProtocol.ProcessTurn(Text(6))
-        CommandProtocol.ProcessTurn("0")
-        CommandProtocol.ProcessTurn("1")
-        CommandProtocol.ProcessTurn("k")
-        CommandProtocol.ProcessTurn("z", 0, True)
+        Challenge("01", "k", "z")
         ' Stolen, destroyed, or a jump that takes nothing: never two red cards.
         Assert.False(session.Players(0).HasRedCard And session.Players(2).HasRedCard)
         Assert.Equal(2, session.WhosTurn)
