@@ -494,7 +494,9 @@ Namespace WldeeskG2qrrbp8ON9
                         RunTurn(DelayedAction.MainMenu)
                         Exit Sub
                     End If
-                    jumpAnnounced = True
+                    ' The room this player checked last gives nothing. With stolen set, falling
+                    ' out of the Select skips the steal loop below and only ends the turn.
+                    stolen = True
 
                 Case DelayedAction.EnterSequence
                     _commandLabel = ConcatTwo(_commandLabel, command)
@@ -731,7 +733,8 @@ Namespace WldeeskG2qrrbp8ON9
                     Exit Sub
             End Select
 
-            ' Steal loop, reached only by leaving the phase switch without Exit Sub. Each pass
+            ' Steal loop, reached only by leaving the phase switch without Exit Sub, and run only
+            ' after a failed challenge defence, which leaves stolen False. Each pass
             ' re-seeds and may set destroyItem. Once set, destroyItem is never cleared inside the
             ' loop, so every later draw in the same turn destroys instead of transferring.
             Do While Not stolen
