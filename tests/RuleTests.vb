@@ -40,6 +40,18 @@ Public Class RuleTests
     End Sub
 
     <Fact>
+    Public Sub ReplaceBetween_KeepsTheTextBeforeTheTag()
+        ' The text after the closing tag, here "me" & Text(884) & a line break, also ends the
+        ' first line. The stand-in's tags are wider than the code counts, so only the text
+        ' before the tag is checked.
+        Dim first As String = Text(878) & "theme" & Text(884) & "dark" & Text(890) & "theme" & Text(884) & vbLf
+        Dim name As String = Text(878) & "playername" & Text(884) & "Alice" & Text(890) & "playername" & Text(884) & vbLf
+        Dim result As String = ReplaceBetween(first & name, "playername", "Bob")
+        Assert.StartsWith(first, result)
+        Assert.Contains("Bob", result)
+    End Sub
+
+    <Fact>
     Public Sub LookupRowName_FallsBackToRowZero()
         SetPrivate(Nothing, "_argumentBuffer", New String() {Text(1308) & "0"})
         CallProtocol("DispatchMessage", 5, "Alice")

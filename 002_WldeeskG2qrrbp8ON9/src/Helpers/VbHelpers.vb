@@ -264,7 +264,7 @@ Namespace Helpers
                     tail = Mid(CStr(source), CInt(endIndex), CStr(source).Length)
                 End If
 
-                replaced = Replace(CStr(source), tail, "", 1, -1, CompareMethod.Binary)
+                replaced = Left(CStr(source), CStr(source).Length - tail.Length)
                 ' The block is cut from the source in its own casing, so this case-sensitive Replace
                 ' finds it. A count of -1 replaces every copy, not only the first.
                 replaced = Replace(replaced, block, openTag & CStr(value) & closeTag, 1, -1, CompareMethod.Binary)
