@@ -18,6 +18,19 @@ Public Class RuleTests
     End Sub
 
     <Fact>
+    Public Sub GetUnixTimestamp_IsTheSameInEveryTimeZone()
+        Dim zone As String = Environment.GetEnvironmentVariable("TZ")
+        Environment.SetEnvironmentVariable("TZ", "Asia/Tokyo")
+        TimeZoneInfo.ClearCachedData()
+        Try
+            Assert.InRange(GetUnixTimestamp() - DateTimeOffset.UtcNow.ToUnixTimeSeconds(), -2, 2)
+        Finally
+            Environment.SetEnvironmentVariable("TZ", zone)
+            TimeZoneInfo.ClearCachedData()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub RemoveAtAndTrimFront_ShrinkTheArray()
         Dim items As Integer() = {1, 2, 3, 4, 5}
         RemoveAt(items, 1)

@@ -145,7 +145,7 @@ Namespace Helpers
         Public Function GetUnixTimestamp() As Long
             ' CLng rounds the fractional seconds to the nearest whole second rather than
             ' truncating them.
-            Return CLng((DateTime.Now - New DateTime(1970, 1, 1)).TotalSeconds)
+            Return CLng((DateTime.UtcNow - New DateTime(1970, 1, 1)).TotalSeconds)
         End Function
 
         ''' <summary>
