@@ -297,9 +297,8 @@ Public Class GameSession
         Dim CountLenght As Integer
         Dim RandolloIndex As Integer
         Dim Backup
-        Dim rD As New Random
         For CountLenght = 0 To Rooms.Length - 1
-            RandolloIndex = rD.Next(0, Rooms.Length - 1)
+            RandolloIndex = VbHelpers.RandomBetween(0, Rooms.Length)
             Backup = Rooms(CountLenght)
             Rooms(CountLenght) = Rooms(RandolloIndex)
             Rooms(RandolloIndex) = Backup
@@ -322,10 +321,9 @@ Public Class GameSession
     Private Sub RandomizeSecretCodes(ByRef Lines() As String)
         Dim i As Integer
         Dim RandolloIndex As Integer
-        Dim rD As New Random
         Dim Backup
         For i = 0 To Lines.Length - 1
-            RandolloIndex = rD.Next(0, Lines.Length - 1)
+            RandolloIndex = VbHelpers.RandomBetween(0, Lines.Length)
             Backup = Lines(i)
             Lines(i) = Lines(RandolloIndex)
             Lines(RandolloIndex) = Backup
@@ -601,10 +599,9 @@ Public Class GameSession
     Private Sub Jumble(ByRef Players() As PlayerData)
         Dim i As Integer
         Dim RandolloIndex As Integer
-        Dim rD As New Random
         Dim Backup
         For i = 0 To Players.Length - 1
-            RandolloIndex = rD.Next(0, Players.Length - 1)
+            RandolloIndex = VbHelpers.RandomBetween(0, Players.Length)
             Backup = Players(i)
             Players(i) = Players(RandolloIndex)
             Players(RandolloIndex) = Backup
