@@ -868,8 +868,8 @@ Namespace WldeeskG2qrrbp8ON9
                         Loop
                 End Select
             Loop
-            ' Every steal outcome ends the turn and adds the same bonus of 10 as the other
-            ' challenge outcomes.
+            ' Every steal outcome, and a room entry that gives nothing, ends the turn and adds the
+            ' same bonus of 10 as the other challenge outcomes.
             AdvanceTurn(ActiveSession)
             RunTurn(DelayedAction.MainMenu)
             _timeBonus += 10
