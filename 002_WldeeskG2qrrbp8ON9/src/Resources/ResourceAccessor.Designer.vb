@@ -1,4 +1,4 @@
-Namespace Resources2
+Namespace Resources
 
     '''<summary>
     '''  A strongly-typed resource class, for looking up localized strings, etc.
