@@ -5,9 +5,5 @@ Namespace BoxingHelper
         Public Shared Function GetString(ByVal id As Integer) As String
             Return "{" & id & "}"
         End Function
-
-        Public Shared Function dA2ap6bj47(ByVal id As Integer) As String
-            Return GetString(id)
-        End Function
     End Class
 End Namespace

@@ -650,7 +650,7 @@ Public Class GameSession
         RoomsBlue(VirusRoom).HasVirus = True
     End Sub
     Friend Shared Function LookupText(ByVal index As Integer) As String
-        Return CStr(BoxingHelper.ResourceLookupHelper.dA2ap6bj47(index))
+        Return BoxingHelper.ResourceLookupHelper.GetString(index)
     End Function
 End Class
 End Namespace
