@@ -50,7 +50,7 @@ Public Class ServerTests
                 ReadUntil(client, Text(prompt))
             Next
         End Using
-        Assert.Equal(DelayedAction.PromptingIP, Phase())
+        Assert.Equal(DelayedAction.SelectMode, Phase())
         Assert.Null(CommandProtocol.ActiveSession)
     End Sub
 
@@ -173,7 +173,7 @@ Public Class ServerTests
         CallProtocol("ProcessGameTurn", Nothing, Nothing)
         Assert.True(GetPrivate(Nothing, "_nextActionTicks") >= GetUnixTimestamp() - 1)
         session.WhosTurn = 0
-        CommandProtocol.RunTurn(DelayedAction.TurnPending)
+        CommandProtocol.RunTurn(DelayedAction.EnterSequence)
         SetPrivate(Nothing, "_nextActionTicks", GetUnixTimestamp() - 20)
         CallProtocol("ProcessGameTurn", Nothing, Nothing)
         Assert.Equal(DelayedAction.MainMenu, Phase())

@@ -35,7 +35,7 @@ Namespace WldeeskG2qrrbp8ON9
             ' True only when no entry was accepted, because the array still holds just its initial
             ' empty string.
             If UBound(entries) = 0 And entries(0) = "" Then
-                _currentPhase = DelayedAction.PromptingIP
+                _currentPhase = DelayedAction.SelectMode
                 SendMessageWithRetry(GetStatusPrefix(1) & ToBoxedInt(6034), False, -1L, 100, 200)
                 SendMessageWithRetry(ToBoxedInt(6178), False, -1L, 100, 200)
                 ' Returns with the timer still stopped, since StartTimer below runs only when a
@@ -48,7 +48,7 @@ Namespace WldeeskG2qrrbp8ON9
             _level = CInt(ParseLong(TrimText(Split(FormatMinutes(CType(ActiveSession, OVEMU_Server.GameSession).GameEndTime - GetUnixTimestamp()), ToBoxedInt(478))(0))))
             SendMessageWithRetry(GetStatusPrefix(0) & ToBoxedInt(1522), False, -1L, 100, 200)
             SleepThread(250)
-            RunTurn(DelayedAction.PromptingMap)
+            RunTurn(DelayedAction.MainMenu)
             StartTimer(ReadStoredValue())
         End Sub
     End Module

@@ -26,17 +26,17 @@ Namespace WldeeskG2qrrbp8ON9
             ' The timer stays stopped while the replies are sent. Every exception inside the Try
             ' is caught below, so the restart at the end still runs when a reply fails.
             StopTimer(ReadStoredValue())
-            ' One delay is chosen per turn, and every message below reuses it, except in case 11,
-            ' which draws fresh delays.
+            ' One delay is chosen per turn, and every message below reuses it, except in
+            ' ChallengeSetup, which draws fresh delays.
             delay = GetTurnDelay()
             delayText = CStr(TrimText(delay.ToString()))
-            ' The base for the next action time is the current moment. Case 6 may push it later.
+            ' The base for the next action time is the current moment. MainMenu may push it later.
             _nextActionTicks = GetUnixTimestamp()
             _currentPhase = e
             _commandLabel = ""
             Try
                 Select Case e
-                    Case 6
+                    Case DelayedAction.MainMenu
                         SendMessageWithRetry(ConcatTwo(InvokeGameStatus(ActiveSession), ToBoxedInt(1522)), False, -1, 100, 200)
                         sessionData = ""
                         sessionData = CStr(GetSharedSession())
@@ -89,18 +89,18 @@ Namespace WldeeskG2qrrbp8ON9
                         End If
                         SendMessageWithRetry(ConcatArray(New String() {announcement, CStr(ToBoxedInt(5166)), CType(ActiveSession, GameSession).GetPlayerTurnSML_BSAT(-1), CStr(ToBoxedInt(1522)), sessionData, CStr(ToBoxedInt(1522))}), False, -1, 100, 200)
 
-                    Case 5
+                    Case DelayedAction.FourthEntry
                         _hintText = ""
                         SendMessageWithRetry(ToBoxedInt(5276), False, -1, 100, 200)
 
-                    Case 9
+                    Case DelayedAction.ChooseTarget
                         SendMessageWithRetry(ToBoxedInt(5740), False, -1, 100, 200)
 
-                    Case 4
+                    Case DelayedAction.ThirdEntry
                         _lastSummary = ""
                         SendMessageWithRetry(ToBoxedInt(5460), False, -1, 100, 200)
 
-                    Case 7
+                    Case DelayedAction.EnterRoom
                         ' Values other than 0 and 1 send nothing, so this phase may stay silent.
                         choice = CreateRandomInt_Small(0, 2)
                         If choice = 0 Then
@@ -109,7 +109,7 @@ Namespace WldeeskG2qrrbp8ON9
                             SendMessageWithRetry(ToBoxedInt(5608), False, -1, 100, 200)
                         End If
 
-                    Case 8
+                    Case DelayedAction.EnterSequence
                         ' Probes keep the base of 2 moves. Other players get 2 with at most one
                         ' item and 3 with two or three items.
                         turnMoves = 2
@@ -138,8 +138,8 @@ Namespace WldeeskG2qrrbp8ON9
                         ' of SelectValue.
                         SendMessageWithRetry(ToStringValue(ConcatenateValues(ConcatenateValues(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CType(ActiveSession, GameSession).GetPlayerTurnSML(-1), CStr(ToBoxedInt(528)), delayText, CStr(ToBoxedInt(5656)), delayText, CStr(ToBoxedInt(3598)), CStr(TrimText(_remainingMoves.ToString())), CStr(ToBoxedInt(528)), delayText, CStr(ToBoxedInt(5702))}), SelectValue(_remainingMoves = 1, ConcatTwo(ToBoxedInt(528), delayText), ConcatTwo(ToBoxedInt(5732), delayText))), ToBoxedInt(1522))), False, -1, 100, 200)
 
-                    Case 12
-                        ' This uses the same move rule as case 8, but applied to
+                    Case DelayedAction.ChallengeResponse
+                        ' This uses the same move rule as EnterSequence, but applied to
                         ' _targetPlayerIndex, with a different random draw for the lost move.
                         targetMoves = 2
                         If Not CType(ActiveSession, GameSession).Players(_targetPlayerIndex).IsProbe Then
@@ -164,20 +164,20 @@ Namespace WldeeskG2qrrbp8ON9
                         End If
                         SendMessageWithRetry(ToStringValue(ConcatenateValues(ConcatenateValues(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CType(ActiveSession, GameSession).GetPlayerTurnSML(_targetPlayerIndex), CStr(ToBoxedInt(528)), delayText, CStr(ToBoxedInt(5656)), delayText, CStr(ToBoxedInt(3598)), CStr(TrimText(_remainingMoves.ToString())), CStr(ToBoxedInt(528)), delayText, CStr(ToBoxedInt(5702))}), SelectValue(_remainingMoves = 1, ConcatTwo(ToBoxedInt(528), delayText), ConcatTwo(ToBoxedInt(5732), delayText))), ToBoxedInt(1522))), False, -1, 100, 200)
 
-                    Case 2
+                    Case DelayedAction.FirstEntry
                         _cachedOpeningText = ""
                         SendMessageWithRetry(ToBoxedInt(5188), False, -1, 100, 200)
 
-                    Case 3
+                    Case DelayedAction.SecondEntry
                         _lastInput = ""
                         SendMessageWithRetry(ToBoxedInt(5366), False, -1, 100, 200)
 
-                    Case 1
+                    Case DelayedAction.SelectMode
                         SendMessageWithRetry(ToBoxedInt(5062), False, -1, 100, 200)
 
-                    Case 11
+                    Case DelayedAction.ChallengeSetup
                         SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CType(ActiveSession, GameSession).GetPlayerTurnSML(-1), CStr(ToBoxedInt(528)), delayText, CStr(ToBoxedInt(5824)), delayText, CStr(ToBoxedInt(5868)), CType(ActiveSession, GameSession).GetPlayerTurnSML(_targetPlayerIndex), CStr(ToBoxedInt(528)), delayText, CStr(ToBoxedInt(1522))}), False, -1, 100, 200)
-                        ' Each of the three case-11 messages gets its own delay, because delayText
+                        ' Each of the three ChallengeSetup messages gets its own delay, because delayText
                         ' is replaced before each later send.
                         reply = GetTurnDelay()
                         delayText = CStr(TrimText(reply.ToString()))

@@ -17,69 +17,69 @@ Namespace WldeeskG2qrrbp8ON9
             Static warnedOneMinute As Boolean = False
 
             Try
-                If _currentPhase = DelayedAction.Opening Or _currentPhase = DelayedAction.Hint Or _currentPhase = DelayedAction.Input Or _currentPhase = DelayedAction.Summary Then
+                If _currentPhase = DelayedAction.FirstEntry Or _currentPhase = DelayedAction.FourthEntry Or _currentPhase = DelayedAction.SecondEntry Or _currentPhase = DelayedAction.ThirdEntry Then
                     ' A setup phase counts as stalled after more than 15 ticks without action. It
                     ' is only retried when no command label is pending.
                     If GetUnixTimestamp() - _nextActionTicks > 15 Then
                         If _commandLabel = "" Then
                             ' Each stalled phase raises its own counter, then tries the other
-                            ' phases in a fixed cycle: Opening, Input, Summary, Hint, and back to
-                            ' Opening. The stalled phase is tried last. A phase qualifies only
+                            ' phases in a fixed cycle: first, second, third, fourth entry, and back
+                            ' to the first. The stalled phase is tried last. A phase qualifies only
                             ' while its counter is under 2 and its text is shorter than 2
                             ' characters. If none qualify, the game state is reset. Example:
-                            ' Opening stalls, _retryCount goes from 0 to 1, and with _inputRetryCount 0
-                            ' and an empty _lastInput, Input is scheduled next. These counters are
+                            ' FirstEntry stalls, _retryCount goes from 0 to 1, and with _inputRetryCount 0
+                            ' and an empty _lastInput, SecondEntry is scheduled next. These counters are
                             ' never lowered here.
                             Select Case _currentPhase
-                                Case DelayedAction.Opening
+                                Case DelayedAction.FirstEntry
                                     _retryCount = _retryCount + 1
                                     If _inputRetryCount < 2 And GetTextLength(_lastInput) < 2 Then
-                                        RunTurn(DelayedAction.Input)
+                                        RunTurn(DelayedAction.SecondEntry)
                                     ElseIf _receiveIndex < 2 And GetTextLength(_lastSummary) < 2 Then
-                                        RunTurn(DelayedAction.Summary)
+                                        RunTurn(DelayedAction.ThirdEntry)
                                     ElseIf _pollCount < 2 And GetTextLength(_hintText) < 2 Then
-                                        RunTurn(DelayedAction.Hint)
+                                        RunTurn(DelayedAction.FourthEntry)
                                     ElseIf _retryCount < 2 And GetTextLength(_cachedOpeningText) < 2 Then
-                                        RunTurn(DelayedAction.Opening)
+                                        RunTurn(DelayedAction.FirstEntry)
                                     Else
                                         RunSetup()
                                     End If
-                                Case DelayedAction.Input
+                                Case DelayedAction.SecondEntry
                                     _inputRetryCount = _inputRetryCount + 1
                                     If _receiveIndex < 2 And GetTextLength(_lastSummary) < 2 Then
-                                        RunTurn(DelayedAction.Summary)
+                                        RunTurn(DelayedAction.ThirdEntry)
                                     ElseIf _pollCount < 2 And GetTextLength(_hintText) < 2 Then
-                                        RunTurn(DelayedAction.Hint)
+                                        RunTurn(DelayedAction.FourthEntry)
                                     ElseIf _retryCount < 2 And GetTextLength(_cachedOpeningText) < 2 Then
-                                        RunTurn(DelayedAction.Opening)
+                                        RunTurn(DelayedAction.FirstEntry)
                                     ElseIf _inputRetryCount < 2 And GetTextLength(_lastInput) < 2 Then
-                                        RunTurn(DelayedAction.Input)
+                                        RunTurn(DelayedAction.SecondEntry)
                                     Else
                                         RunSetup()
                                     End If
-                                Case DelayedAction.Summary
+                                Case DelayedAction.ThirdEntry
                                     _receiveIndex = _receiveIndex + 1
                                     If _pollCount < 2 And GetTextLength(_hintText) < 2 Then
-                                        RunTurn(DelayedAction.Hint)
+                                        RunTurn(DelayedAction.FourthEntry)
                                     ElseIf _retryCount < 2 And GetTextLength(_cachedOpeningText) < 2 Then
-                                        RunTurn(DelayedAction.Opening)
+                                        RunTurn(DelayedAction.FirstEntry)
                                     ElseIf _inputRetryCount < 2 And GetTextLength(_lastInput) < 2 Then
-                                        RunTurn(DelayedAction.Input)
+                                        RunTurn(DelayedAction.SecondEntry)
                                     ElseIf _receiveIndex < 2 And GetTextLength(_lastSummary) < 2 Then
-                                        RunTurn(DelayedAction.Summary)
+                                        RunTurn(DelayedAction.ThirdEntry)
                                     Else
                                         RunSetup()
                                     End If
-                                Case DelayedAction.Hint
+                                Case DelayedAction.FourthEntry
                                     _pollCount = _pollCount + 1
                                     If _retryCount < 2 And GetTextLength(_cachedOpeningText) < 2 Then
-                                        RunTurn(DelayedAction.Opening)
+                                        RunTurn(DelayedAction.FirstEntry)
                                     ElseIf _inputRetryCount < 2 And GetTextLength(_lastInput) < 2 Then
-                                        RunTurn(DelayedAction.Input)
+                                        RunTurn(DelayedAction.SecondEntry)
                                     ElseIf _receiveIndex < 2 And GetTextLength(_lastSummary) < 2 Then
-                                        RunTurn(DelayedAction.Summary)
+                                        RunTurn(DelayedAction.ThirdEntry)
                                     ElseIf _pollCount < 2 And GetTextLength(_hintText) < 2 Then
-                                        RunTurn(DelayedAction.Hint)
+                                        RunTurn(DelayedAction.FourthEntry)
                                     Else
                                         RunSetup()
                                     End If
@@ -94,11 +94,11 @@ Namespace WldeeskG2qrrbp8ON9
                         Dim remainingTime As Long = CType(ActiveSession, GameSession).GameEndTime - GetUnixTimestamp()
                         Dim timeMessageSent As Boolean = False
 
-                        ' A message queued on an earlier tick goes out only in the Playing phase
+                        ' A message queued on an earlier tick goes out only in the MainMenu phase
                         ' with no command label pending. Otherwise it waits, and a later
                         ' assignment can replace it.
                         If _timeMessage <> "" Then
-                            If _currentPhase = DelayedAction.Playing Then
+                            If _currentPhase = DelayedAction.MainMenu Then
                                 If _commandLabel = "" Then
                                     SendMessageWithRetry(_timeMessage, False, -1, 100, 200)
                                     _timeMessage = ""
@@ -163,7 +163,7 @@ Namespace WldeeskG2qrrbp8ON9
 
                             Dim probeMessageSent As Boolean = False
                             If _probeMessage <> "" Then
-                                If _currentPhase = DelayedAction.Playing Then
+                                If _currentPhase = DelayedAction.MainMenu Then
                                     If _commandLabel = "" Then
                                         SendMessageWithRetry(_probeMessage, False, -1, 100, 200)
                                         probeMessageSent = True
@@ -171,7 +171,7 @@ Namespace WldeeskG2qrrbp8ON9
                                         ' order red, yellow, green, blue, and the first match
                                         ' wins. Clearing ProbeFound removes that colour from later
                                         ' counts. If the current turn belongs to a probe of that
-                                        ' colour, the turn is advanced and Playing is rescheduled.
+                                        ' colour, the turn is advanced and MainMenu is rescheduled.
                                         If FindTextIndex(ToLowerText(_probeMessage), ToBoxedInt(24), CompareMethod.Binary) > 0 Then
                                             For redIndex As Integer = 0 To GetArrayUpperBound(CType(ActiveSession, GameSession).Players, 1) Step 2
                                                 If CType(ActiveSession, GameSession).Players(redIndex).Color = GameSession.Colors.Red Then
@@ -180,7 +180,7 @@ Namespace WldeeskG2qrrbp8ON9
                                             Next
                                             If CType(ActiveSession, GameSession).Players(CType(ActiveSession, GameSession).WhosTurn).IsProbe And CType(ActiveSession, GameSession).Players(CType(ActiveSession, GameSession).WhosTurn).Color = GameSession.Colors.Red Then
                                                 AdvanceTurn(ActiveSession)
-                                                RunTurn(DelayedAction.Playing)
+                                                RunTurn(DelayedAction.MainMenu)
                                             End If
                                         ElseIf FindTextIndex(ToLowerText(_probeMessage), ToBoxedInt(534), CompareMethod.Binary) > 0 Then
                                             For yellowIndex As Integer = 0 To GetArrayUpperBound(CType(ActiveSession, GameSession).Players, 1) Step 2
@@ -190,7 +190,7 @@ Namespace WldeeskG2qrrbp8ON9
                                             Next
                                             If CType(ActiveSession, GameSession).Players(CType(ActiveSession, GameSession).WhosTurn).IsProbe And CType(ActiveSession, GameSession).Players(CType(ActiveSession, GameSession).WhosTurn).Color = GameSession.Colors.Yellow Then
                                                 AdvanceTurn(ActiveSession)
-                                                RunTurn(DelayedAction.Playing)
+                                                RunTurn(DelayedAction.MainMenu)
                                             End If
                                         ElseIf FindTextIndex(ToLowerText(_probeMessage), ToBoxedInt(550), CompareMethod.Binary) > 0 Then
                                             For greenIndex As Integer = 0 To GetArrayUpperBound(CType(ActiveSession, GameSession).Players, 1) Step 2
@@ -200,7 +200,7 @@ Namespace WldeeskG2qrrbp8ON9
                                             Next
                                             If CType(ActiveSession, GameSession).Players(CType(ActiveSession, GameSession).WhosTurn).IsProbe And CType(ActiveSession, GameSession).Players(CType(ActiveSession, GameSession).WhosTurn).Color = GameSession.Colors.Green Then
                                                 AdvanceTurn(ActiveSession)
-                                                RunTurn(DelayedAction.Playing)
+                                                RunTurn(DelayedAction.MainMenu)
                                             End If
                                         ElseIf FindTextIndex(ToLowerText(_probeMessage), ToBoxedInt(564), CompareMethod.Binary) > 0 Then
                                             For blueIndex As Integer = 0 To GetArrayUpperBound(CType(ActiveSession, GameSession).Players, 1) Step 2
@@ -210,7 +210,7 @@ Namespace WldeeskG2qrrbp8ON9
                                             Next
                                             If CType(ActiveSession, GameSession).Players(CType(ActiveSession, GameSession).WhosTurn).IsProbe And CType(ActiveSession, GameSession).Players(CType(ActiveSession, GameSession).WhosTurn).Color = GameSession.Colors.Blue Then
                                                 AdvanceTurn(ActiveSession)
-                                                RunTurn(DelayedAction.Playing)
+                                                RunTurn(DelayedAction.MainMenu)
                                             End If
                                         End If
                                         _probeMessage = ""
@@ -264,7 +264,7 @@ Namespace WldeeskG2qrrbp8ON9
 
                             Dim sectorMessageSent As Boolean = False
                             If _sectorMessage <> "" Then
-                                If _currentPhase = DelayedAction.Playing Then
+                                If _currentPhase = DelayedAction.MainMenu Then
                                     If _commandLabel = "" Then
                                         SendMessageWithRetry(_sectorMessage, False, -1, 100, 200)
                                         sectorMessageSent = True
@@ -341,18 +341,18 @@ Namespace WldeeskG2qrrbp8ON9
                             SendMessageWithRetry(ToBoxedInt(6178), False, -1, 100, 200)
                         End If
 
-                        ' During the first 30 ticks after the game starts, a quiet Playing phase
+                        ' During the first 30 ticks after the game starts, a quiet MainMenu phase
                         ' is left alone. After that, more than 10 ticks without action reschedules
                         ' it.
                         If GetUnixTimestamp() - CType(ActiveSession, GameSession).GameStartTime > 30 Then
-                            If _currentPhase = DelayedAction.Playing And GetUnixTimestamp() - _nextActionTicks > 10 Then
-                                RunTurn(DelayedAction.Playing)
+                            If _currentPhase = DelayedAction.MainMenu And GetUnixTimestamp() - _nextActionTicks > 10 Then
+                                RunTurn(DelayedAction.MainMenu)
                             End If
                         End If
 
                         ' A pending round or turn is pushed forward after more than 10 ticks
                         ' without action.
-                        If _currentPhase = DelayedAction.RoundPending Or _currentPhase = DelayedAction.TurnPending Then
+                        If _currentPhase = DelayedAction.ChallengeResponse Or _currentPhase = DelayedAction.EnterSequence Then
                             If GetUnixTimestamp() - _nextActionTicks > 10 Then
                                 ProcessTurn("", 0, True)
                             End If
@@ -361,7 +361,7 @@ Namespace WldeeskG2qrrbp8ON9
                         ' Status is sent only on ticks where the elapsed time is an exact multiple
                         ' of 20. It is also limited to phases outside the listed set.
                         If elapsedTime Mod 20 = 0 Then
-                            If Not (_currentPhase = DelayedAction.Playing Or _currentPhase = DelayedAction.None Or _currentPhase = DelayedAction.Opening Or _currentPhase = DelayedAction.Hint Or _currentPhase = DelayedAction.Summary Or _currentPhase = DelayedAction.Input Or _currentPhase = DelayedAction.Waiting) Then
+                            If Not (_currentPhase = DelayedAction.MainMenu Or _currentPhase = DelayedAction.None Or _currentPhase = DelayedAction.FirstEntry Or _currentPhase = DelayedAction.FourthEntry Or _currentPhase = DelayedAction.ThirdEntry Or _currentPhase = DelayedAction.SecondEntry Or _currentPhase = DelayedAction.Finished) Then
                                 SendMessageWithRetry(ConcatTwo(InvokeGameStatus(ActiveSession), ToBoxedInt(1522)), False, -1, 100, 200)
                             End If
                         End If

@@ -1,7 +1,6 @@
 Namespace WldeeskG2qrrbp8ON9
     ''' <summary>
-    ''' The phases that RunTurn sets and ProcessTurn dispatches on. The second names are the same
-    ''' phases under the names the timer code uses.
+    ''' The phases that RunTurn sets and ProcessTurn dispatches on.
     ''' </summary>
     Public Enum DelayedAction
         None = 0
@@ -18,15 +17,5 @@ Namespace WldeeskG2qrrbp8ON9
         ChallengeSetup = 11
         ChallengeResponse = 12
         Finished = 13
-        PromptingIP = SelectMode
-        Opening = FirstEntry
-        Input = SecondEntry
-        Summary = ThirdEntry
-        Hint = FourthEntry
-        Playing = MainMenu
-        PromptingMap = MainMenu
-        TurnPending = EnterSequence
-        RoundPending = ChallengeResponse
-        Waiting = Finished
     End Enum
 End Namespace
