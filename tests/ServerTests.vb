@@ -60,13 +60,13 @@ Public Class ServerTests
         CommandProtocol.ProcessTurn(Text(2036))
         CommandProtocol.ProcessTurn(Text(2036))
         CommandProtocol.ProcessTurn(Text(6))
-        Assert.Equal(1, GetPrivate(Nothing, "_sessionOption"))
+        Assert.Equal(1, GetPrivate(Nothing, "_difficulty"))
         ResetServer()
         For skip As Integer = 1 To 3
             CommandProtocol.ProcessTurn(Text(2036))
         Next
         CommandProtocol.ProcessTurn(Text(6))
-        Assert.Equal(4, GetPrivate(Nothing, "_sessionOption"))
+        Assert.Equal(4, GetPrivate(Nothing, "_difficulty"))
         Assert.Equal(DelayedAction.FirstEntry, Phase())
     End Sub
 
@@ -159,22 +159,22 @@ Public Class ServerTests
     Public Sub Timer_StalledSetupEntryMovesOn()
         ResetServer()
         CommandProtocol.ProcessTurn(Text(0))
-        SetPrivate(Nothing, "_nextActionTicks", GetUnixTimestamp() - 20)
+        SetPrivate(Nothing, "_lastActionTime", GetUnixTimestamp() - 20)
         CallProtocol("ProcessGameTurn", Nothing, Nothing)
         Assert.Equal(DelayedAction.SecondEntry, Phase())
-        Assert.Equal(1, GetPrivate(Nothing, "_retryCount"))
+        Assert.Equal(1, GetPrivate(Nothing, "_firstEntrySkips"))
     End Sub
 
     <Fact>
     Public Sub Timer_QuietGameIsPromptedAndPendingEntryFinished()
         Dim session As GameSession = StartPlaying(GameSession.Colors.Red, GameSession.Colors.Blue)
         session.GameStartTime = GetUnixTimestamp() - 60
-        SetPrivate(Nothing, "_nextActionTicks", GetUnixTimestamp() - 20)
+        SetPrivate(Nothing, "_lastActionTime", GetUnixTimestamp() - 20)
         CallProtocol("ProcessGameTurn", Nothing, Nothing)
-        Assert.True(GetPrivate(Nothing, "_nextActionTicks") >= GetUnixTimestamp() - 1)
+        Assert.True(GetPrivate(Nothing, "_lastActionTime") >= GetUnixTimestamp() - 1)
         session.WhosTurn = 0
         CommandProtocol.RunTurn(DelayedAction.EnterSequence)
-        SetPrivate(Nothing, "_nextActionTicks", GetUnixTimestamp() - 20)
+        SetPrivate(Nothing, "_lastActionTime", GetUnixTimestamp() - 20)
         CallProtocol("ProcessGameTurn", Nothing, Nothing)
         Assert.Equal(DelayedAction.MainMenu, Phase())
         Assert.Equal(2, session.WhosTurn)

@@ -1,7 +1,7 @@
 Namespace WldeeskG2qrrbp8ON9
     Partial Module CommandProtocol
-        Dim _sessionOption, _level As Integer
-        Dim _sessionFlag As Boolean
+        Dim _difficulty, _level As Integer
+        Dim _slacktime As Boolean
 
         Public Sub RunSetup()
             Dim entries() As String
@@ -11,20 +11,20 @@ Namespace WldeeskG2qrrbp8ON9
             entries(0) = ""
             ' Only values exactly two characters long are added, and the order of these checks
             ' fixes the order of entries.
-            If GetTextLength(_cachedOpeningText) = 2 Then
-                entries(UBound(entries)) = ToBoxedInt(24) & _cachedOpeningText
+            If GetTextLength(_firstEntry) = 2 Then
+                entries(UBound(entries)) = ToBoxedInt(24) & _firstEntry
                 ReDim Preserve entries(UBound(entries) + 1)
             End If
-            If GetTextLength(_lastInput) = 2 Then
-                entries(UBound(entries)) = ToBoxedInt(34) & _lastInput
+            If GetTextLength(_secondEntry) = 2 Then
+                entries(UBound(entries)) = ToBoxedInt(34) & _secondEntry
                 ReDim Preserve entries(UBound(entries) + 1)
             End If
-            If GetTextLength(_lastSummary) = 2 Then
-                entries(UBound(entries)) = ToBoxedInt(44) & _lastSummary
+            If GetTextLength(_thirdEntry) = 2 Then
+                entries(UBound(entries)) = ToBoxedInt(44) & _thirdEntry
                 ReDim Preserve entries(UBound(entries) + 1)
             End If
-            If GetTextLength(_hintText) = 2 Then
-                entries(UBound(entries)) = ToBoxedInt(54) & _hintText
+            If GetTextLength(_fourthEntry) = 2 Then
+                entries(UBound(entries)) = ToBoxedInt(54) & _fourthEntry
                 ReDim Preserve entries(UBound(entries) + 1)
             End If
             ' Each accepted entry leaves an empty slot after it. This drops that trailing slot, so
@@ -42,7 +42,7 @@ Namespace WldeeskG2qrrbp8ON9
                 ' session opens.
                 Return
             End If
-            ActiveSession = New OVEMU_Server.GameSession(entries, _sessionOption, _sessionFlag)
+            ActiveSession = New OVEMU_Server.GameSession(entries, _difficulty, _slacktime)
             SendMessageWithRetry(DirectCast(ToBoxedInt(6222), String) & DirectCast(GetSessionReference(), String) & DirectCast(ToBoxedInt(6256), String) & DirectCast(GetStatusText(TrimText(Split(FormatMinutes(CType(ActiveSession, OVEMU_Server.GameSession).GameEndTime - GetUnixTimestamp()), ToBoxedInt(478))(0))), String) & DirectCast(ToBoxedInt(6284), String), False, -1L, 100, 200)
             ' Keeps only the text before the first separator, the same figure announced above.
             _level = CInt(ParseLong(TrimText(Split(FormatMinutes(CType(ActiveSession, OVEMU_Server.GameSession).GameEndTime - GetUnixTimestamp()), ToBoxedInt(478))(0))))

@@ -4,15 +4,15 @@ Namespace WldeeskG2qrrbp8ON9
     Partial Module CommandProtocol
 
         Private _currentPhase As DelayedAction
-        Private _cachedOpeningText As Object
-        Private _lastInput As Object
-        Private _lastSummary As Object
-        Private _hintText As Object
+        Private _firstEntry As Object
+        Private _secondEntry As Object
+        Private _thirdEntry As Object
+        Private _fourthEntry As Object
         Private _isBusy As Boolean
         Private _commandLabel As Object
         Private _targetPlayerIndex As Integer
         Private _enableRetry As Boolean
-        Private _nextActionTicks As Long
+        Private _lastActionTime As Long
         Private _remainingMoves As Integer
         Public ActiveSession As Object
 
@@ -30,8 +30,8 @@ Namespace WldeeskG2qrrbp8ON9
             ' ChallengeSetup, which draws fresh delays.
             delay = GetTurnDelay()
             delayText = CStr(TrimText(delay.ToString()))
-            ' The base for the next action time is the current moment. MainMenu may push it later.
-            _nextActionTicks = GetUnixTimestamp()
+            ' The last action time is the current moment. MainMenu may push it later.
+            _lastActionTime = GetUnixTimestamp()
             _currentPhase = e
             _commandLabel = ""
             Try
@@ -43,10 +43,10 @@ Namespace WldeeskG2qrrbp8ON9
                         ' A split with more than four parts adds 2, and more than eight parts adds
                         ' 4 in total.
                         If GetArrayUpperBound(SplitText(sessionData, ToBoxedInt(5056), -1, CompareMethod.Binary), 1) > 3 Then
-                            _nextActionTicks += 2
+                            _lastActionTime += 2
                         End If
                         If GetArrayUpperBound(SplitText(sessionData, ToBoxedInt(5056), -1, CompareMethod.Binary), 1) > 7 Then
-                            _nextActionTicks += 2
+                            _lastActionTime += 2
                         End If
                         ' The retry flag is consumed once. While it is set, the extra field is not
                         ' appended, and JumpyVirus is set only if the bot is also busy.
@@ -90,14 +90,14 @@ Namespace WldeeskG2qrrbp8ON9
                         SendMessageWithRetry(ConcatArray(New String() {announcement, CStr(ToBoxedInt(5166)), CType(ActiveSession, GameSession).GetPlayerTurnSML_BSAT(-1), CStr(ToBoxedInt(1522)), sessionData, CStr(ToBoxedInt(1522))}), False, -1, 100, 200)
 
                     Case DelayedAction.FourthEntry
-                        _hintText = ""
+                        _fourthEntry = ""
                         SendMessageWithRetry(ToBoxedInt(5276), False, -1, 100, 200)
 
                     Case DelayedAction.ChooseTarget
                         SendMessageWithRetry(ToBoxedInt(5740), False, -1, 100, 200)
 
                     Case DelayedAction.ThirdEntry
-                        _lastSummary = ""
+                        _thirdEntry = ""
                         SendMessageWithRetry(ToBoxedInt(5460), False, -1, 100, 200)
 
                     Case DelayedAction.EnterRoom
@@ -165,11 +165,11 @@ Namespace WldeeskG2qrrbp8ON9
                         SendMessageWithRetry(ToStringValue(ConcatenateValues(ConcatenateValues(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CType(ActiveSession, GameSession).GetPlayerTurnSML(_targetPlayerIndex), CStr(ToBoxedInt(528)), delayText, CStr(ToBoxedInt(5656)), delayText, CStr(ToBoxedInt(3598)), CStr(TrimText(_remainingMoves.ToString())), CStr(ToBoxedInt(528)), delayText, CStr(ToBoxedInt(5702))}), SelectValue(_remainingMoves = 1, ConcatTwo(ToBoxedInt(528), delayText), ConcatTwo(ToBoxedInt(5732), delayText))), ToBoxedInt(1522))), False, -1, 100, 200)
 
                     Case DelayedAction.FirstEntry
-                        _cachedOpeningText = ""
+                        _firstEntry = ""
                         SendMessageWithRetry(ToBoxedInt(5188), False, -1, 100, 200)
 
                     Case DelayedAction.SecondEntry
-                        _lastInput = ""
+                        _secondEntry = ""
                         SendMessageWithRetry(ToBoxedInt(5366), False, -1, 100, 200)
 
                     Case DelayedAction.SelectMode

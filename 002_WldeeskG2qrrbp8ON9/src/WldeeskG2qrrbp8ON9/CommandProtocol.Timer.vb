@@ -20,65 +20,65 @@ Namespace WldeeskG2qrrbp8ON9
                 If _currentPhase = DelayedAction.FirstEntry Or _currentPhase = DelayedAction.FourthEntry Or _currentPhase = DelayedAction.SecondEntry Or _currentPhase = DelayedAction.ThirdEntry Then
                     ' A setup phase counts as stalled after more than 15 ticks without action. It
                     ' is only retried when no command label is pending.
-                    If GetUnixTimestamp() - _nextActionTicks > 15 Then
+                    If GetUnixTimestamp() - _lastActionTime > 15 Then
                         If _commandLabel = "" Then
                             ' Each stalled phase raises its own counter, then tries the other
                             ' phases in a fixed cycle: first, second, third, fourth entry, and back
                             ' to the first. The stalled phase is tried last. A phase qualifies only
                             ' while its counter is under 2 and its text is shorter than 2
                             ' characters. If none qualify, the game state is reset. Example:
-                            ' FirstEntry stalls, _retryCount goes from 0 to 1, and with _inputRetryCount 0
-                            ' and an empty _lastInput, SecondEntry is scheduled next. These counters are
-                            ' never lowered here.
+                            ' FirstEntry stalls, _firstEntrySkips goes from 0 to 1, and with
+                            ' _secondEntrySkips 0 and an empty _secondEntry, SecondEntry is
+                            ' scheduled next. These counters are never lowered here.
                             Select Case _currentPhase
                                 Case DelayedAction.FirstEntry
-                                    _retryCount = _retryCount + 1
-                                    If _inputRetryCount < 2 And GetTextLength(_lastInput) < 2 Then
+                                    _firstEntrySkips = _firstEntrySkips + 1
+                                    If _secondEntrySkips < 2 And GetTextLength(_secondEntry) < 2 Then
                                         RunTurn(DelayedAction.SecondEntry)
-                                    ElseIf _receiveIndex < 2 And GetTextLength(_lastSummary) < 2 Then
+                                    ElseIf _thirdEntrySkips < 2 And GetTextLength(_thirdEntry) < 2 Then
                                         RunTurn(DelayedAction.ThirdEntry)
-                                    ElseIf _pollCount < 2 And GetTextLength(_hintText) < 2 Then
+                                    ElseIf _fourthEntrySkips < 2 And GetTextLength(_fourthEntry) < 2 Then
                                         RunTurn(DelayedAction.FourthEntry)
-                                    ElseIf _retryCount < 2 And GetTextLength(_cachedOpeningText) < 2 Then
+                                    ElseIf _firstEntrySkips < 2 And GetTextLength(_firstEntry) < 2 Then
                                         RunTurn(DelayedAction.FirstEntry)
                                     Else
                                         RunSetup()
                                     End If
                                 Case DelayedAction.SecondEntry
-                                    _inputRetryCount = _inputRetryCount + 1
-                                    If _receiveIndex < 2 And GetTextLength(_lastSummary) < 2 Then
+                                    _secondEntrySkips = _secondEntrySkips + 1
+                                    If _thirdEntrySkips < 2 And GetTextLength(_thirdEntry) < 2 Then
                                         RunTurn(DelayedAction.ThirdEntry)
-                                    ElseIf _pollCount < 2 And GetTextLength(_hintText) < 2 Then
+                                    ElseIf _fourthEntrySkips < 2 And GetTextLength(_fourthEntry) < 2 Then
                                         RunTurn(DelayedAction.FourthEntry)
-                                    ElseIf _retryCount < 2 And GetTextLength(_cachedOpeningText) < 2 Then
+                                    ElseIf _firstEntrySkips < 2 And GetTextLength(_firstEntry) < 2 Then
                                         RunTurn(DelayedAction.FirstEntry)
-                                    ElseIf _inputRetryCount < 2 And GetTextLength(_lastInput) < 2 Then
+                                    ElseIf _secondEntrySkips < 2 And GetTextLength(_secondEntry) < 2 Then
                                         RunTurn(DelayedAction.SecondEntry)
                                     Else
                                         RunSetup()
                                     End If
                                 Case DelayedAction.ThirdEntry
-                                    _receiveIndex = _receiveIndex + 1
-                                    If _pollCount < 2 And GetTextLength(_hintText) < 2 Then
+                                    _thirdEntrySkips = _thirdEntrySkips + 1
+                                    If _fourthEntrySkips < 2 And GetTextLength(_fourthEntry) < 2 Then
                                         RunTurn(DelayedAction.FourthEntry)
-                                    ElseIf _retryCount < 2 And GetTextLength(_cachedOpeningText) < 2 Then
+                                    ElseIf _firstEntrySkips < 2 And GetTextLength(_firstEntry) < 2 Then
                                         RunTurn(DelayedAction.FirstEntry)
-                                    ElseIf _inputRetryCount < 2 And GetTextLength(_lastInput) < 2 Then
+                                    ElseIf _secondEntrySkips < 2 And GetTextLength(_secondEntry) < 2 Then
                                         RunTurn(DelayedAction.SecondEntry)
-                                    ElseIf _receiveIndex < 2 And GetTextLength(_lastSummary) < 2 Then
+                                    ElseIf _thirdEntrySkips < 2 And GetTextLength(_thirdEntry) < 2 Then
                                         RunTurn(DelayedAction.ThirdEntry)
                                     Else
                                         RunSetup()
                                     End If
                                 Case DelayedAction.FourthEntry
-                                    _pollCount = _pollCount + 1
-                                    If _retryCount < 2 And GetTextLength(_cachedOpeningText) < 2 Then
+                                    _fourthEntrySkips = _fourthEntrySkips + 1
+                                    If _firstEntrySkips < 2 And GetTextLength(_firstEntry) < 2 Then
                                         RunTurn(DelayedAction.FirstEntry)
-                                    ElseIf _inputRetryCount < 2 And GetTextLength(_lastInput) < 2 Then
+                                    ElseIf _secondEntrySkips < 2 And GetTextLength(_secondEntry) < 2 Then
                                         RunTurn(DelayedAction.SecondEntry)
-                                    ElseIf _receiveIndex < 2 And GetTextLength(_lastSummary) < 2 Then
+                                    ElseIf _thirdEntrySkips < 2 And GetTextLength(_thirdEntry) < 2 Then
                                         RunTurn(DelayedAction.ThirdEntry)
-                                    ElseIf _pollCount < 2 And GetTextLength(_hintText) < 2 Then
+                                    ElseIf _fourthEntrySkips < 2 And GetTextLength(_fourthEntry) < 2 Then
                                         RunTurn(DelayedAction.FourthEntry)
                                     Else
                                         RunSetup()
@@ -345,7 +345,7 @@ Namespace WldeeskG2qrrbp8ON9
                         ' is left alone. After that, more than 10 ticks without action reschedules
                         ' it.
                         If GetUnixTimestamp() - CType(ActiveSession, GameSession).GameStartTime > 30 Then
-                            If _currentPhase = DelayedAction.MainMenu And GetUnixTimestamp() - _nextActionTicks > 10 Then
+                            If _currentPhase = DelayedAction.MainMenu And GetUnixTimestamp() - _lastActionTime > 10 Then
                                 RunTurn(DelayedAction.MainMenu)
                             End If
                         End If
@@ -353,7 +353,7 @@ Namespace WldeeskG2qrrbp8ON9
                         ' A pending round or turn is pushed forward after more than 10 ticks
                         ' without action.
                         If _currentPhase = DelayedAction.ChallengeResponse Or _currentPhase = DelayedAction.EnterSequence Then
-                            If GetUnixTimestamp() - _nextActionTicks > 10 Then
+                            If GetUnixTimestamp() - _lastActionTime > 10 Then
                                 ProcessTurn("", 0, True)
                             End If
                         End If

@@ -56,14 +56,14 @@ Namespace WldeeskG2qrrbp8ON9
                 SendMessageWithRetry(ToBoxedInt(484), False, -1, 100, 200)
                 SendMessageWithRetry("", True, -1, 100, 200)
                 SendMessageWithRetry(ToBoxedInt(1950), False, -1, 100, 200)
-                _cachedOpeningText = ""
-                _lastInput = ""
-                _lastSummary = ""
-                _hintText = ""
-                _retryCount = 0
-                _inputRetryCount = 0
-                _receiveIndex = 0
-                _pollCount = 0
+                _firstEntry = ""
+                _secondEntry = ""
+                _thirdEntry = ""
+                _fourthEntry = ""
+                _firstEntrySkips = 0
+                _secondEntrySkips = 0
+                _thirdEntrySkips = 0
+                _fourthEntrySkips = 0
                 _commandLabel = ""
                 _targetPlayerIndex = -1
                 _lastResponse = ""
@@ -91,15 +91,15 @@ Namespace WldeeskG2qrrbp8ON9
                         SendMessageWithRetry(ConcatThree(ToBoxedInt(2042), LookupRowName(CInt(source)), ToBoxedInt(2056)), False, -1, 100, 200)
                         ' The three choices map to modes 0-2, or to 3-5 once _isBusy is set. For
                         ' example, the second choice gives 1, or 4 when busy.
-                        _sessionOption = ToIntValue(AddValues(0, SelectValue(_isBusy, 3, 0)))
+                        _difficulty = ToIntValue(AddValues(0, SelectValue(_isBusy, 3, 0)))
                         modeChosen = True
                     ElseIf CompareTextValues(modeInput, ToBoxedInt(6), False) = 0 Then
                         SendMessageWithRetry(ConcatThree(ToBoxedInt(2042), LookupRowName(CInt(source)), ToBoxedInt(2146)), False, -1, 100, 200)
-                        _sessionOption = ToIntValue(AddValues(1, SelectValue(_isBusy, 3, 0)))
+                        _difficulty = ToIntValue(AddValues(1, SelectValue(_isBusy, 3, 0)))
                         modeChosen = True
                     ElseIf CompareTextValues(modeInput, ToBoxedInt(12), False) = 0 Then
                         SendMessageWithRetry(ConcatThree(ToBoxedInt(2042), LookupRowName(CInt(source)), ToBoxedInt(2234)), False, -1, 100, 200)
-                        _sessionOption = ToIntValue(AddValues(2, SelectValue(_isBusy, 3, 0)))
+                        _difficulty = ToIntValue(AddValues(2, SelectValue(_isBusy, 3, 0)))
                         modeChosen = True
                     ElseIf CompareTextValues(modeInput, ToBoxedInt(2036), False) = 0 Then
                         ' _failedAttempts is only cleared by the reset command, so from the third
@@ -129,25 +129,25 @@ Namespace WldeeskG2qrrbp8ON9
                     SendMessageWithRetry(ToStringValue(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatThree(ToBoxedInt(2042), LookupRowName(CInt(source)), ToBoxedInt(2380)), SelectValue(CompareTextValues(ToLowerText(command), ToBoxedInt(2036), False) = 0, command, ToBoxedInt(2404))), ToBoxedInt(1522)), ToBoxedInt(2426)), ToBoxedInt(1522))), False, -1, 100, 200)
                     ' Each setup entry collects exactly two characters in its own buffer. The skip
                     ' token empties the buffer and counts one skip for that entry.
-                    _cachedOpeningText = ConcatTwo(_cachedOpeningText, command)
-                    If Not (GetTextLength(_cachedOpeningText) = 2 Or CompareTextValues(ToLowerText(command), ToBoxedInt(2036), False) = 0) Then
+                    _firstEntry = ConcatTwo(_firstEntry, command)
+                    If Not (GetTextLength(_firstEntry) = 2 Or CompareTextValues(ToLowerText(command), ToBoxedInt(2036), False) = 0) Then
                         Exit Sub
                     End If
                     If CompareTextValues(ToLowerText(command), ToBoxedInt(2036), False) = 0 Then
-                        _cachedOpeningText = ""
-                        _retryCount += 1
+                        _firstEntry = ""
+                        _firstEntrySkips += 1
                     End If
                     ' Round-robin over the four entries, starting with the one after this entry
                     ' and ending with this one. An entry is still open while its buffer holds
                     ' fewer than 2 characters and it has been skipped fewer than 2 times. When
                     ' none is open, the game state is reset.
-                    If _inputRetryCount < 2 And GetTextLength(_lastInput) < 2 Then
+                    If _secondEntrySkips < 2 And GetTextLength(_secondEntry) < 2 Then
                         RunTurn(DelayedAction.SecondEntry)
-                    ElseIf _receiveIndex < 2 And GetTextLength(_lastSummary) < 2 Then
+                    ElseIf _thirdEntrySkips < 2 And GetTextLength(_thirdEntry) < 2 Then
                         RunTurn(DelayedAction.ThirdEntry)
-                    ElseIf _pollCount < 2 And GetTextLength(_hintText) < 2 Then
+                    ElseIf _fourthEntrySkips < 2 And GetTextLength(_fourthEntry) < 2 Then
                         RunTurn(DelayedAction.FourthEntry)
-                    ElseIf _retryCount < 2 And GetTextLength(_cachedOpeningText) < 2 Then
+                    ElseIf _firstEntrySkips < 2 And GetTextLength(_firstEntry) < 2 Then
                         RunTurn(DelayedAction.FirstEntry)
                     Else
                         RunSetup()
@@ -155,29 +155,29 @@ Namespace WldeeskG2qrrbp8ON9
                     Exit Sub
 
                 Case DelayedAction.SecondEntry
-                    ' Same acceptance rule as the first entry, using _lastInput and
-                    ' _inputRetryCount.
+                    ' Same acceptance rule as the first entry, using _secondEntry and
+                    ' _secondEntrySkips.
                     If Not (CompareTextValues(command, ToBoxedInt(0), False) = 0 Or CompareTextValues(command, ToBoxedInt(6), False) = 0 Or CompareTextValues(command, ToBoxedInt(12), False) = 0 Or CompareTextValues(ToLowerText(command), ToBoxedInt(2036), False) = 0) Then
                         Exit Sub
                     End If
                     SendMessageWithRetry(ToStringValue(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatThree(ToBoxedInt(2042), LookupRowName(CInt(source)), ToBoxedInt(2380)), SelectValue(CompareTextValues(ToLowerText(command), ToBoxedInt(2036), False) = 0, command, ToBoxedInt(2404))), ToBoxedInt(1522)), ToBoxedInt(2426)), ToBoxedInt(1522))), False, -1, 100, 200)
-                    _lastInput = ConcatTwo(_lastInput, command)
-                    If Not (GetTextLength(_lastInput) = 2 Or CompareTextValues(ToLowerText(command), ToBoxedInt(2036), False) = 0) Then
+                    _secondEntry = ConcatTwo(_secondEntry, command)
+                    If Not (GetTextLength(_secondEntry) = 2 Or CompareTextValues(ToLowerText(command), ToBoxedInt(2036), False) = 0) Then
                         Exit Sub
                     End If
                     If CompareTextValues(ToLowerText(command), ToBoxedInt(2036), False) = 0 Then
-                        _lastInput = ""
-                        _inputRetryCount += 1
+                        _secondEntry = ""
+                        _secondEntrySkips += 1
                     End If
                     ' Same rotation as the first entry, starting from the third entry and ending
                     ' with this one.
-                    If _receiveIndex < 2 And GetTextLength(_lastSummary) < 2 Then
+                    If _thirdEntrySkips < 2 And GetTextLength(_thirdEntry) < 2 Then
                         RunTurn(DelayedAction.ThirdEntry)
-                    ElseIf _pollCount < 2 And GetTextLength(_hintText) < 2 Then
+                    ElseIf _fourthEntrySkips < 2 And GetTextLength(_fourthEntry) < 2 Then
                         RunTurn(DelayedAction.FourthEntry)
-                    ElseIf _retryCount < 2 And GetTextLength(_cachedOpeningText) < 2 Then
+                    ElseIf _firstEntrySkips < 2 And GetTextLength(_firstEntry) < 2 Then
                         RunTurn(DelayedAction.FirstEntry)
-                    ElseIf _inputRetryCount < 2 And GetTextLength(_lastInput) < 2 Then
+                    ElseIf _secondEntrySkips < 2 And GetTextLength(_secondEntry) < 2 Then
                         RunTurn(DelayedAction.SecondEntry)
                     Else
                         RunSetup()
@@ -185,27 +185,27 @@ Namespace WldeeskG2qrrbp8ON9
                     Exit Sub
 
                 Case DelayedAction.ThirdEntry
-                    ' Same acceptance rule, using _lastSummary and _receiveIndex.
+                    ' Same acceptance rule, using _thirdEntry and _thirdEntrySkips.
                     If Not (CompareTextValues(command, ToBoxedInt(0), False) = 0 Or CompareTextValues(command, ToBoxedInt(6), False) = 0 Or CompareTextValues(command, ToBoxedInt(12), False) = 0 Or CompareTextValues(ToLowerText(command), ToBoxedInt(2036), False) = 0) Then
                         Exit Sub
                     End If
                     SendMessageWithRetry(ToStringValue(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatThree(ToBoxedInt(2042), LookupRowName(CInt(source)), ToBoxedInt(2380)), SelectValue(CompareTextValues(ToLowerText(command), ToBoxedInt(2036), False) = 0, command, ToBoxedInt(2404))), ToBoxedInt(1522)), ToBoxedInt(2426)), ToBoxedInt(1522))), False, -1, 100, 200)
-                    _lastSummary = ConcatTwo(_lastSummary, command)
-                    If Not (GetTextLength(_lastSummary) = 2 Or CompareTextValues(ToLowerText(command), ToBoxedInt(2036), False) = 0) Then
+                    _thirdEntry = ConcatTwo(_thirdEntry, command)
+                    If Not (GetTextLength(_thirdEntry) = 2 Or CompareTextValues(ToLowerText(command), ToBoxedInt(2036), False) = 0) Then
                         Exit Sub
                     End If
                     If CompareTextValues(ToLowerText(command), ToBoxedInt(2036), False) = 0 Then
-                        _lastSummary = ""
-                        _receiveIndex += 1
+                        _thirdEntry = ""
+                        _thirdEntrySkips += 1
                     End If
                     ' Same rotation, starting from the fourth entry and wrapping back to this one.
-                    If _pollCount < 2 And GetTextLength(_hintText) < 2 Then
+                    If _fourthEntrySkips < 2 And GetTextLength(_fourthEntry) < 2 Then
                         RunTurn(DelayedAction.FourthEntry)
-                    ElseIf _retryCount < 2 And GetTextLength(_cachedOpeningText) < 2 Then
+                    ElseIf _firstEntrySkips < 2 And GetTextLength(_firstEntry) < 2 Then
                         RunTurn(DelayedAction.FirstEntry)
-                    ElseIf _inputRetryCount < 2 And GetTextLength(_lastInput) < 2 Then
+                    ElseIf _secondEntrySkips < 2 And GetTextLength(_secondEntry) < 2 Then
                         RunTurn(DelayedAction.SecondEntry)
-                    ElseIf _receiveIndex < 2 And GetTextLength(_lastSummary) < 2 Then
+                    ElseIf _thirdEntrySkips < 2 And GetTextLength(_thirdEntry) < 2 Then
                         RunTurn(DelayedAction.ThirdEntry)
                     Else
                         RunSetup()
@@ -213,27 +213,27 @@ Namespace WldeeskG2qrrbp8ON9
                     Exit Sub
 
                 Case DelayedAction.FourthEntry
-                    ' Same acceptance rule, using _hintText and _pollCount.
+                    ' Same acceptance rule, using _fourthEntry and _fourthEntrySkips.
                     If Not (CompareTextValues(command, ToBoxedInt(0), False) = 0 Or CompareTextValues(command, ToBoxedInt(6), False) = 0 Or CompareTextValues(command, ToBoxedInt(12), False) = 0 Or CompareTextValues(ToLowerText(command), ToBoxedInt(2036), False) = 0) Then
                         Exit Sub
                     End If
                     SendMessageWithRetry(ToStringValue(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatThree(ToBoxedInt(2042), LookupRowName(CInt(source)), ToBoxedInt(2380)), SelectValue(CompareTextValues(ToLowerText(command), ToBoxedInt(2036), False) = 0, command, ToBoxedInt(2404))), ToBoxedInt(1522)), ToBoxedInt(2426)), ToBoxedInt(1522))), False, -1, 100, 200)
-                    _hintText = ConcatTwo(_hintText, command)
-                    If Not (GetTextLength(_hintText) = 2 Or CompareTextValues(ToLowerText(command), ToBoxedInt(2036), False) = 0) Then
+                    _fourthEntry = ConcatTwo(_fourthEntry, command)
+                    If Not (GetTextLength(_fourthEntry) = 2 Or CompareTextValues(ToLowerText(command), ToBoxedInt(2036), False) = 0) Then
                         Exit Sub
                     End If
                     If CompareTextValues(ToLowerText(command), ToBoxedInt(2036), False) = 0 Then
-                        _hintText = ""
-                        _pollCount += 1
+                        _fourthEntry = ""
+                        _fourthEntrySkips += 1
                     End If
                     ' Same rotation, wrapping from the first entry round to this one.
-                    If _retryCount < 2 And GetTextLength(_cachedOpeningText) < 2 Then
+                    If _firstEntrySkips < 2 And GetTextLength(_firstEntry) < 2 Then
                         RunTurn(DelayedAction.FirstEntry)
-                    ElseIf _inputRetryCount < 2 And GetTextLength(_lastInput) < 2 Then
+                    ElseIf _secondEntrySkips < 2 And GetTextLength(_secondEntry) < 2 Then
                         RunTurn(DelayedAction.SecondEntry)
-                    ElseIf _receiveIndex < 2 And GetTextLength(_lastSummary) < 2 Then
+                    ElseIf _thirdEntrySkips < 2 And GetTextLength(_thirdEntry) < 2 Then
                         RunTurn(DelayedAction.ThirdEntry)
-                    ElseIf _pollCount < 2 And GetTextLength(_hintText) < 2 Then
+                    ElseIf _fourthEntrySkips < 2 And GetTextLength(_fourthEntry) < 2 Then
                         RunTurn(DelayedAction.FourthEntry)
                     Else
                         RunSetup()
@@ -884,7 +884,7 @@ Namespace WldeeskG2qrrbp8ON9
         Private ReadOnly _gate As New Object
         Private ReadOnly _timer As New System.Timers.Timer(1000) With {.AutoReset = False}
         Private ReadOnly _clients As New List(Of Winsock_Orcas.Winsock)
-        Private _retryCount, _inputRetryCount, _receiveIndex, _pollCount, _failedAttempts, _shutdownCheckCount, _timeBonus As Integer
+        Private _firstEntrySkips, _secondEntrySkips, _thirdEntrySkips, _fourthEntrySkips, _failedAttempts, _shutdownCheckCount, _timeBonus As Integer
         Private _lastResponse As Object
         Private _timeMessage As String = ""
         Private _probeMessage As String = ""
@@ -898,7 +898,7 @@ Namespace WldeeskG2qrrbp8ON9
         Public Sub Main(ByVal args As String())
             Dim listener As New System.Net.Sockets.TcpListener(System.Net.IPAddress.Any, ServerPort)
             Dim nextId As Integer = 0
-            _sessionFlag = Array.IndexOf(args, "/slacktime") >= 0
+            _slacktime = Array.IndexOf(args, "/slacktime") >= 0
             _argumentBuffer = New String() {ConcatThree("", ToBoxedInt(1308), 0)}
             AddHandler _timer.Elapsed, Sub(sender, e)
                                            SyncLock _gate
