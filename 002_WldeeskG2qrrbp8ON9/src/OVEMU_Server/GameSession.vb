@@ -186,7 +186,7 @@ Public Class GameSession
         ' every colour, which VirusRoom and the HasVirus updates rely on. Pass 0 goes to green, 1
         ' to red, 2 to blue and 3 to yellow.
         For ShuffleCount = 0 To 4
-            Rando_Sort(RoomsCombined)
+            ShuffleRooms(RoomsCombined)
             ' There are four rooms each of Color red, yellow and blue. The first three of each
             ' colour met in shuffled order stay positive and the fourth turns negative, so 3 of 4
             ' are positive.
@@ -293,20 +293,20 @@ Public Class GameSession
         RoomsCombined(RoomIndex).Number = RoomNumber
         RoomsCombined(RoomIndex).Sector = RoomColor
     End Sub
-    Private Sub Rando_Sort(ByRef Rooms() As GameSession.Rooms)
-        Dim CountLenght As Integer
-        Dim RandolloIndex As Integer
+    Private Sub ShuffleRooms(ByRef Rooms() As GameSession.Rooms)
+        Dim i As Integer
+        Dim RandomIndex As Integer
         Dim Backup
-        For CountLenght = 0 To Rooms.Length - 1
-            RandolloIndex = VbHelpers.RandomBetween(0, Rooms.Length)
-            Backup = Rooms(CountLenght)
-            Rooms(CountLenght) = Rooms(RandolloIndex)
-            Rooms(RandolloIndex) = Backup
+        For i = 0 To Rooms.Length - 1
+            RandomIndex = VbHelpers.RandomBetween(0, Rooms.Length)
+            Backup = Rooms(i)
+            Rooms(i) = Rooms(RandomIndex)
+            Rooms(RandomIndex) = Backup
         Next
     End Sub
     ''' <summary>
     ''' Puts every room back at the index GetRoomIndex gives for its Number, so the array returns to
-    ''' room-number order after Rando_Sort. The only effect of shuffling is which rooms got
+    ''' room-number order after ShuffleRooms. The only effect of shuffling is which rooms got
     ''' IsPositive. This depends on every room number mapping to a distinct index from 0 to 23; two
     ''' numbers that collide would overwrite one another here.
     ''' </summary>
@@ -320,13 +320,13 @@ Public Class GameSession
     End Sub
     Private Sub RandomizeSecretCodes(ByRef Lines() As String)
         Dim i As Integer
-        Dim RandolloIndex As Integer
+        Dim RandomIndex As Integer
         Dim Backup
         For i = 0 To Lines.Length - 1
-            RandolloIndex = VbHelpers.RandomBetween(0, Lines.Length)
+            RandomIndex = VbHelpers.RandomBetween(0, Lines.Length)
             Backup = Lines(i)
-            Lines(i) = Lines(RandolloIndex)
-            Lines(RandolloIndex) = Backup
+            Lines(i) = Lines(RandomIndex)
+            Lines(RandomIndex) = Backup
         Next
     End Sub
     Public Function GetRoomIndex(ByVal Roomnumber As String) As Integer
@@ -598,13 +598,13 @@ Public Class GameSession
     End Function
     Private Sub Jumble(ByRef Players() As PlayerData)
         Dim i As Integer
-        Dim RandolloIndex As Integer
+        Dim RandomIndex As Integer
         Dim Backup
         For i = 0 To Players.Length - 1
-            RandolloIndex = VbHelpers.RandomBetween(0, Players.Length)
+            RandomIndex = VbHelpers.RandomBetween(0, Players.Length)
             Backup = Players(i)
-            Players(i) = Players(RandolloIndex)
-            Players(RandolloIndex) = Backup
+            Players(i) = Players(RandomIndex)
+            Players(RandomIndex) = Backup
         Next
     End Sub
     ''' <summary>

@@ -279,7 +279,7 @@ Namespace WldeeskG2qrrbp8ON9
                     _commandLabel = ""
                     ' Valid room indices are 0-23. A higher index reports an error and returns to
                     ' the menu without using up the turn.
-                    If GetRoomIndex2(ActiveSession, roomCode) > 23 Then
+                    If GetRoomIndex(ActiveSession, roomCode) > 23 Then
                         SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(2746)), pause, CStr(ToBoxedInt(2812)), GetPhrase(1), CStr(ToBoxedInt(1522))}), False, -1, 100, 200)
                         RunTurn(DelayedAction.MainMenu)
                         Exit Sub
@@ -307,7 +307,7 @@ Namespace WldeeskG2qrrbp8ON9
                     End If
                     ' A denied entry still records the room as last checked and ends the turn.
                     If Not canEnter Then
-                        CType(ActiveSession, GameSession).Players(player).LastCheckedRoom = GetRoomIndex2(ActiveSession, roomCode)
+                        CType(ActiveSession, GameSession).Players(player).LastCheckedRoom = GetRoomIndex(ActiveSession, roomCode)
                         SendMessageWithRetry(ToBoxedInt(3976), False, -1, 100, 200)
                         AdvanceTurn(ActiveSession)
                         RunTurn(DelayedAction.MainMenu)
@@ -343,7 +343,7 @@ Namespace WldeeskG2qrrbp8ON9
                     ' A shut-down sector is treated like a locked room: the room is recorded and
                     ' the turn ends.
                     If sectorClosed Then
-                        CType(ActiveSession, GameSession).Players(player).LastCheckedRoom = GetRoomIndex2(ActiveSession, roomCode)
+                        CType(ActiveSession, GameSession).Players(player).LastCheckedRoom = GetRoomIndex(ActiveSession, roomCode)
                         SendMessageWithRetry(ToBoxedInt(3976), False, -1, 100, 200)
                         AdvanceTurn(ActiveSession)
                         RunTurn(DelayedAction.MainMenu)
@@ -354,7 +354,7 @@ Namespace WldeeskG2qrrbp8ON9
                         ' but the turn is not advanced until the sequence has been judged.
                         If CreateRandomInt_Small(0, 2) = 1 Then
                             SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3542)), pause, CStr(ToBoxedInt(3598)), room.Number, CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(3630))}), False, -1, 100, 200)
-                            CType(ActiveSession, GameSession).Players(player).LastCheckedRoom = GetRoomIndex2(ActiveSession, roomCode)
+                            CType(ActiveSession, GameSession).Players(player).LastCheckedRoom = GetRoomIndex(ActiveSession, roomCode)
                             RunTurn(DelayedAction.EnterSequence)
                             Exit Sub
                         End If
@@ -387,7 +387,7 @@ Namespace WldeeskG2qrrbp8ON9
                                     End If
                             End Select
                         Loop
-                        CType(ActiveSession, GameSession).Players(player).LastCheckedRoom = GetRoomIndex2(ActiveSession, roomCode)
+                        CType(ActiveSession, GameSession).Players(player).LastCheckedRoom = GetRoomIndex(ActiveSession, roomCode)
                         ' The room code is spoken with every occurrence of the separator text
                         ' removed.
                         SendMessageWithRetry(ConcatThree(ToBoxedInt(3482), ReplaceText(InvokeGetRoomCode(ActiveSession), ToBoxedInt(478), "", 1, -1, CompareMethod.Binary), ToBoxedInt(1522)), False, -1, 100, 200)
@@ -400,7 +400,7 @@ Namespace WldeeskG2qrrbp8ON9
                     End If
                     ' Items are awarded only when this room differs from the room this player last
                     ' checked.
-                    If CType(ActiveSession, GameSession).Players(player).LastCheckedRoom <> GetRoomIndex2(ActiveSession, roomCode) Then
+                    If CType(ActiveSession, GameSession).Players(player).LastCheckedRoom <> GetRoomIndex(ActiveSession, roomCode) Then
                         attempts = 0
                         itemGiven = False
                         ' At most five draws that hit an item already held. A draw of 0 with 600
@@ -487,7 +487,7 @@ Namespace WldeeskG2qrrbp8ON9
                         If Not itemGiven Then
                             SendMessageWithRetry(ToBoxedInt(2874), False, -1, 100, 200)
                         End If
-                        CType(ActiveSession, GameSession).Players(player).LastCheckedRoom = GetRoomIndex2(ActiveSession, roomCode)
+                        CType(ActiveSession, GameSession).Players(player).LastCheckedRoom = GetRoomIndex(ActiveSession, roomCode)
                         InvokeGetRoomCode(ActiveSession)
                         SendMessageWithRetry(ConcatThree(ToBoxedInt(3482), ReplaceText(InvokeGetRoomCode(ActiveSession), ToBoxedInt(478), "", 1, -1, CompareMethod.Binary), ToBoxedInt(1522)), False, -1, 100, 200)
                         AdvanceTurn(ActiveSession)
@@ -1056,7 +1056,7 @@ Namespace WldeeskG2qrrbp8ON9
             Return CType(session, GameSession).VirusCode
         End Function
 
-        Private Function GetRoomIndex2(ByVal session As Object, ByVal roomNumber As String) As Integer
+        Private Function GetRoomIndex(ByVal session As Object, ByVal roomNumber As String) As Integer
             Return CType(session, GameSession).GetRoomIndex(roomNumber)
         End Function
 
