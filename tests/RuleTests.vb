@@ -66,12 +66,12 @@ Public Class RuleTests
 
     <Fact>
     Public Sub LookupRowName_FallsBackToRowZero()
-        SetPrivate(Nothing, "_argumentBuffer", New String() {Text(1308) & "0"})
-        CallProtocol("DispatchMessage", 5, "Alice")
-        CallProtocol("DispatchMessage", 5, "Bob")
+        SetPrivate(Nothing, "_clientRows", New String() {Text(1308) & "0"})
+        CallProtocol("SetClientRow", 5, "Alice")
+        CallProtocol("SetClientRow", 5, "Bob")
         Assert.Equal("Bob" & Text(1308) & "5", CallProtocol("LookupRowName", 5))
         Assert.Equal(Text(1308) & "0", CallProtocol("LookupRowName", 9))
-        Assert.Equal(2, CType(GetPrivate(Nothing, "_argumentBuffer"), String()).Length)
+        Assert.Equal(2, CType(GetPrivate(Nothing, "_clientRows"), String()).Length)
     End Sub
 
     <Fact>

@@ -39,7 +39,7 @@ Public Class ServerTests
     Public Sub Setup_EveryEntrySkippedReportsAndStaysInSetup()
         ResetServer()
         Using client As TcpClient = JoinClient(1)
-            CallProtocol("DispatchMessage", 1, "Alice")
+            CallProtocol("SetClientRow", 1, "Alice")
             Send(client, Text(1530))
             ReadUntil(client, Text(1950))
             Send(client, Text(0))

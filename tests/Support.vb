@@ -33,7 +33,7 @@ Module Support
     ''' Resets the game as a player's reset command does, with the player list Sub Main starts.
     ''' </summary>
     Sub ResetServer()
-        SetPrivate(Nothing, "_argumentBuffer", New String() {Text(1308) & "0"})
+        SetPrivate(Nothing, "_clientRows", New String() {Text(1308) & "0"})
         CommandProtocol.ProcessTurn(Text(1530))
     End Sub
 

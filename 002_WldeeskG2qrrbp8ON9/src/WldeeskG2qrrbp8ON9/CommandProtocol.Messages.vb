@@ -3,7 +3,7 @@ Partial Module CommandProtocol
 #Region "Messages"
 
 
-    Dim _argumentBuffer
+    Dim _clientRows
 
     ''' <summary>
     ''' Routes one incoming line by the second field of clientId. When a socket is passed, replies
@@ -19,7 +19,7 @@ Partial Module CommandProtocol
             If CompareTextValues(GetLeftText(ToLowerText(message), 1), ToBoxedInt(9052), False) = 0 Then
                 ' An empty or one-character message only sends the 9070 marker back and stops.
                 If GetTextLength(message) <= 1 Then
-                    DispatchMessage(ParseInteger(clientId), ToBoxedInt(9070))
+                    SetClientRow(ParseInteger(clientId), ToBoxedInt(9070))
                     Exit Sub
                 End If
                 ' A line that does not end in the two-character terminator is relayed raw, with
@@ -27,7 +27,7 @@ Partial Module CommandProtocol
                 ' answered.
                 If CompareTextValues(GetRightText(message, 2), ToBoxedInt(1522), False) <> 0 Then
                     rawText = message
-                    DispatchMessage(ParseInteger(clientId), ConcatTwo(ToBoxedInt(9070), GetRightText(rawText, GetTextLength(rawText) - 1)))
+                    SetClientRow(ParseInteger(clientId), ConcatTwo(ToBoxedInt(9070), GetRightText(rawText, GetTextLength(rawText) - 1)))
                     Exit Sub
                 End If
                 ' The terminator goes first, then each marker. Every pass covers the whole string
@@ -39,7 +39,7 @@ Partial Module CommandProtocol
                 cleaned = ReplaceText(cleaned, ToBoxedInt(9070), "", 1, -1, CompareMethod.Binary)
                 cleaned = ReplaceText(cleaned, ToBoxedInt(9076), "", 1, -1, CompareMethod.Binary)
                 ' Drops the first character, so 6 cleaned characters send the last 5.
-                DispatchMessage(ParseInteger(clientId), GetRightText(cleaned, GetTextLength(cleaned) - 1))
+                SetClientRow(ParseInteger(clientId), GetRightText(cleaned, GetTextLength(cleaned) - 1))
                 ' The same 100000 threshold picks the console suffix here and the reply route
                 ' below.
                 If ParseLong(clientId) <= 100000 Then
@@ -76,7 +76,7 @@ Partial Module CommandProtocol
                     chatText = ReplaceText(chatText, ToBoxedInt(9064), "", 1, -1, CompareMethod.Binary)
                     chatText = ReplaceText(chatText, ToBoxedInt(9070), "", 1, -1, CompareMethod.Binary)
                     chatText = ReplaceText(chatText, ToBoxedInt(9076), "", 1, -1, CompareMethod.Binary)
-                    DispatchMessage(ParseInteger(clientId), GetLeftText(chatText, 25))
+                    SetClientRow(ParseInteger(clientId), GetLeftText(chatText, 25))
                     If ParseLong(clientId) <= 100000 Then
                         WriteConsoleLine(ConcatTwo(LookupRowName(ParseInteger(clientId)), ToBoxedInt(9120)))
                     Else
@@ -89,7 +89,7 @@ Partial Module CommandProtocol
                     chatText = ReplaceText(chatText, ToBoxedInt(9064), "", 1, -1, CompareMethod.Binary)
                     chatText = ReplaceText(chatText, ToBoxedInt(9070), "", 1, -1, CompareMethod.Binary)
                     chatText = ReplaceText(chatText, ToBoxedInt(9076), "", 1, -1, CompareMethod.Binary)
-                    DispatchMessage(ParseInteger(clientId), chatText)
+                    SetClientRow(ParseInteger(clientId), chatText)
                     If ParseLong(clientId) <= 100000 Then
                         WriteConsoleLine(ConcatTwo(LookupRowName(ParseInteger(clientId)), ToBoxedInt(9120)))
                     Else
@@ -97,7 +97,7 @@ Partial Module CommandProtocol
                     End If
                 Else
                     ' Short text with no terminator is relayed uncleaned and not logged.
-                    DispatchMessage(ParseInteger(clientId), chatText)
+                    SetClientRow(ParseInteger(clientId), chatText)
                 End If
                 If CompareTextValues(GetLeftText(LookupRowName(ParseInteger(clientId)), 1), ToBoxedInt(9070), False) = 0 Then
                     Exit Sub
@@ -129,16 +129,16 @@ Partial Module CommandProtocol
         Dim rowText As String
         Dim upperBound As Integer
         Dim found As Boolean = False
-        upperBound = GetArrayUpperBound(_argumentBuffer, 1)
+        upperBound = GetArrayUpperBound(_clientRows, 1)
         For index As Integer = 0 To upperBound
-            If ParseLong(SplitText(_argumentBuffer(index), ToBoxedInt(1308), -1, CompareMethod.Binary)(1)) = id Then
-                rowText = _argumentBuffer(index)
+            If ParseLong(SplitText(_clientRows(index), ToBoxedInt(1308), -1, CompareMethod.Binary)(1)) = id Then
+                rowText = _clientRows(index)
                 found = True
                 Exit For
             End If
         Next
         If Not found Then
-            rowText = _argumentBuffer(0)
+            rowText = _clientRows(0)
         End If
         Return rowText
     End Function

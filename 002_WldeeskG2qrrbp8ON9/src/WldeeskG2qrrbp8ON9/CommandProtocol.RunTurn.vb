@@ -9,7 +9,7 @@ Namespace WldeeskG2qrrbp8ON9
         Private _thirdEntry As Object
         Private _fourthEntry As Object
         Private _isBusy As Boolean
-        Private _commandLabel As Object
+        Private _entryBuffer As Object
         Private _targetPlayerIndex As Integer
         Private _enableRetry As Boolean
         Private _lastActionTime As Long
@@ -33,7 +33,7 @@ Namespace WldeeskG2qrrbp8ON9
             ' The last action time is the current moment. MainMenu may push it later.
             _lastActionTime = GetUnixTimestamp()
             _currentPhase = e
-            _commandLabel = ""
+            _entryBuffer = ""
             Try
                 Select Case e
                     Case DelayedAction.MainMenu

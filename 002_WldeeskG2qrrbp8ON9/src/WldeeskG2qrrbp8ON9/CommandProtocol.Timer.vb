@@ -19,9 +19,9 @@ Namespace WldeeskG2qrrbp8ON9
             Try
                 If _currentPhase = DelayedAction.FirstEntry Or _currentPhase = DelayedAction.FourthEntry Or _currentPhase = DelayedAction.SecondEntry Or _currentPhase = DelayedAction.ThirdEntry Then
                     ' A setup phase counts as stalled after more than 15 ticks without action. It
-                    ' is only retried when no command label is pending.
+                    ' is only retried when no entry is half typed.
                     If GetUnixTimestamp() - _lastActionTime > 15 Then
-                        If _commandLabel = "" Then
+                        If _entryBuffer = "" Then
                             ' Each stalled phase raises its own counter, then tries the other
                             ' phases in a fixed cycle: first, second, third, fourth entry, and back
                             ' to the first. The stalled phase is tried last. A phase qualifies only
@@ -95,11 +95,11 @@ Namespace WldeeskG2qrrbp8ON9
                         Dim timeMessageSent As Boolean = False
 
                         ' A message queued on an earlier tick goes out only in the MainMenu phase
-                        ' with no command label pending. Otherwise it waits, and a later
+                        ' with no entry half typed. Otherwise it waits, and a later
                         ' assignment can replace it.
                         If _timeMessage <> "" Then
                             If _currentPhase = DelayedAction.MainMenu Then
-                                If _commandLabel = "" Then
+                                If _entryBuffer = "" Then
                                     SendMessageWithRetry(_timeMessage, False, -1, 100, 200)
                                     _timeMessage = ""
                                     timeMessageSent = True
@@ -164,7 +164,7 @@ Namespace WldeeskG2qrrbp8ON9
                             Dim probeMessageSent As Boolean = False
                             If _probeMessage <> "" Then
                                 If _currentPhase = DelayedAction.MainMenu Then
-                                    If _commandLabel = "" Then
+                                    If _entryBuffer = "" Then
                                         SendMessageWithRetry(_probeMessage, False, -1, 100, 200)
                                         probeMessageSent = True
                                         ' The message is lowercased and tested for colours in the
@@ -265,7 +265,7 @@ Namespace WldeeskG2qrrbp8ON9
                             Dim sectorMessageSent As Boolean = False
                             If _sectorMessage <> "" Then
                                 If _currentPhase = DelayedAction.MainMenu Then
-                                    If _commandLabel = "" Then
+                                    If _entryBuffer = "" Then
                                         SendMessageWithRetry(_sectorMessage, False, -1, 100, 200)
                                         sectorMessageSent = True
                                         ' A sector is marked as shut down only once its message

@@ -64,7 +64,7 @@ Namespace WldeeskG2qrrbp8ON9
                 _secondEntrySkips = 0
                 _thirdEntrySkips = 0
                 _fourthEntrySkips = 0
-                _commandLabel = ""
+                _entryBuffer = ""
                 _targetPlayerIndex = -1
                 _lastResponse = ""
                 _enableRetry = True
@@ -268,15 +268,15 @@ Namespace WldeeskG2qrrbp8ON9
                         End If
                         Exit Sub
                     End If
-                    _commandLabel = ConcatTwo(_commandLabel, command)
+                    _entryBuffer = ConcatTwo(_entryBuffer, command)
                     SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(2042)), CStr(LookupRowName(CInt(source))), CStr(ToBoxedInt(2380)), CStr(command), CStr(ToBoxedInt(2818)), CStr(GetStatusText(command)), CStr(ToBoxedInt(1522))}), False, -1, 100, 200)
                     ' Waits until three characters have been collected. The buffer is cleared
                     ' before validation, so a rejected code starts fresh.
-                    If GetTextLength(_commandLabel) <> 3 Then
+                    If GetTextLength(_entryBuffer) <> 3 Then
                         Exit Sub
                     End If
-                    roomCode = CStr(_commandLabel)
-                    _commandLabel = ""
+                    roomCode = CStr(_entryBuffer)
+                    _entryBuffer = ""
                     ' Valid room indices are 0-23. A higher index reports an error and returns to
                     ' the menu without using up the turn.
                     If GetRoomIndex(ActiveSession, roomCode) > 23 Then
@@ -499,19 +499,19 @@ Namespace WldeeskG2qrrbp8ON9
                     stolen = True
 
                 Case DelayedAction.EnterSequence
-                    _commandLabel = ConcatTwo(_commandLabel, command)
+                    _entryBuffer = ConcatTwo(_entryBuffer, command)
                     If Not immediate Then
                         SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(2042)), CStr(LookupRowName(CInt(source))), CStr(ToBoxedInt(2380)), CStr(command), CStr(ToBoxedInt(2710))}), False, -1, 100, 200)
                     End If
                     ' Collects characters until their count equals _remainingMoves, or until an
                     ' immediate call ends the entry early.
-                    If Not (GetTextLength(_commandLabel) = _remainingMoves Or immediate) Then
+                    If Not (GetTextLength(_entryBuffer) = _remainingMoves Or immediate) Then
                         Exit Sub
                     End If
                     ' The skip token inside the entered text is replaced before matching, and the
                     ' buffer is cleared so the next entry starts empty.
-                    Dim entered As Object = ReplaceText(ToLowerText(_commandLabel), ToBoxedInt(2036), ToBoxedInt(4416), 1, -1, CompareMethod.Binary)
-                    _commandLabel = ""
+                    Dim entered As Object = ReplaceText(ToLowerText(_entryBuffer), ToBoxedInt(2036), ToBoxedInt(4416), 1, -1, CompareMethod.Binary)
+                    _entryBuffer = ""
                     roll = CreateRandomInt_Small(0, 4)
                     ' Success means the entered text contains the rolled digit. Only a failure
                     ' costs the player anything.
@@ -632,18 +632,18 @@ Namespace WldeeskG2qrrbp8ON9
                     ' The skip token cancels target selection and empties the buffer, without
                     ' using up the turn.
                     If CompareTextValues(ToLowerText(command), ToBoxedInt(2036), False) = 0 Then
-                        _commandLabel = ""
+                        _entryBuffer = ""
                         RunTurn(DelayedAction.MainMenu)
                         Exit Sub
                     End If
-                    _commandLabel = ConcatTwo(_commandLabel, command)
+                    _entryBuffer = ConcatTwo(_entryBuffer, command)
                     ' The target is given as two characters. The buffer is cleared before
                     ' validation.
-                    If GetTextLength(_commandLabel) <> 2 Then
+                    If GetTextLength(_entryBuffer) <> 2 Then
                         Exit Sub
                     End If
-                    Dim entered As Object = _commandLabel
-                    _commandLabel = ""
+                    Dim entered As Object = _entryBuffer
+                    _entryBuffer = ""
                     number = DecodeTwoDigits(entered)
                     ' Values 0-3 select red, blue, green or yellow with False, and 4-7 select the
                     ' same colours with True. Any other value means no target.
@@ -687,17 +687,17 @@ Namespace WldeeskG2qrrbp8ON9
                     Exit Sub
 
                 Case DelayedAction.ChallengeResponse
-                    _commandLabel = ConcatTwo(_commandLabel, command)
+                    _entryBuffer = ConcatTwo(_entryBuffer, command)
                     If Not immediate Then
                         SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(2042)), CStr(LookupRowName(CInt(source))), CStr(ToBoxedInt(2380)), CStr(command), CStr(ToBoxedInt(2710))}), False, -1, 100, 200)
                     End If
                     ' Same length rule as the sequence entry: _remainingMoves characters, or
                     ' immediate.
-                    If Not (GetTextLength(_commandLabel) = _remainingMoves Or immediate) Then
+                    If Not (GetTextLength(_entryBuffer) = _remainingMoves Or immediate) Then
                         Exit Sub
                     End If
-                    Dim entered As Object = _commandLabel
-                    _commandLabel = ""
+                    Dim entered As Object = _entryBuffer
+                    _entryBuffer = ""
                     ' When the entered text contains the stored response, the challenge ends with
                     ' no steal. The turn still advances and the bonus is still added.
                     If FindTextIndex(ToLowerText(entered), ToLowerText(_lastResponse), CompareMethod.Binary) > 0 Then
@@ -899,7 +899,7 @@ Namespace WldeeskG2qrrbp8ON9
             Dim listener As New System.Net.Sockets.TcpListener(System.Net.IPAddress.Any, ServerPort)
             Dim nextId As Integer = 0
             _slacktime = Array.IndexOf(args, "/slacktime") >= 0
-            _argumentBuffer = New String() {ConcatThree("", ToBoxedInt(1308), 0)}
+            _clientRows = New String() {ConcatThree("", ToBoxedInt(1308), 0)}
             AddHandler _timer.Elapsed, Sub(sender, e)
                                            SyncLock _gate
                                                ProcessGameTurn(sender, e)
@@ -946,15 +946,15 @@ Namespace WldeeskG2qrrbp8ON9
         ''' <summary>
         ''' Sets the player row of a client, adding it when the client has none yet.
         ''' </summary>
-        Private Sub DispatchMessage(ByVal id As Integer, ByVal name As Object)
-            Dim rows As String() = _argumentBuffer
+        Private Sub SetClientRow(ByVal id As Integer, ByVal name As Object)
+            Dim rows As String() = _clientRows
             Dim index As Integer = Array.IndexOf(rows, LookupRowName(id))
             If index = 0 And id <> 0 Then
                 index = rows.Length
                 ReDim Preserve rows(index)
             End If
             rows(index) = ConcatThree(name, ToBoxedInt(1308), id)
-            _argumentBuffer = rows
+            _clientRows = rows
         End Sub
 
         ''' <summary>
