@@ -43,7 +43,7 @@ Namespace WldeeskG2qrrbp8ON9
                 Return
             End If
             ActiveSession = New OVEMU_Server.GameSession(entries, _difficulty, _slacktime)
-            SendMessageWithRetry(DirectCast(ToBoxedInt(6222), String) & DirectCast(GetSessionReference(), String) & DirectCast(ToBoxedInt(6256), String) & DirectCast(GetStatusText(TrimText(Split(FormatMinutes(CType(ActiveSession, OVEMU_Server.GameSession).GameEndTime - GetUnixTimestamp()), ToBoxedInt(478))(0))), String) & DirectCast(ToBoxedInt(6284), String), False, -1L, 100, 200)
+            SendMessageWithRetry(DirectCast(ToBoxedInt(6222), String) & GetSessionReference() & DirectCast(ToBoxedInt(6256), String) & GetStatusText(TrimText(Split(FormatMinutes(CType(ActiveSession, OVEMU_Server.GameSession).GameEndTime - GetUnixTimestamp()), ToBoxedInt(478))(0))) & DirectCast(ToBoxedInt(6284), String), False, -1L, 100, 200)
             ' Keeps only the text before the first separator, the same figure announced above.
             _level = CInt(ParseLong(TrimText(Split(FormatMinutes(CType(ActiveSession, OVEMU_Server.GameSession).GameEndTime - GetUnixTimestamp()), ToBoxedInt(478))(0))))
             SendMessageWithRetry(GetStatusPrefix(0) & ToBoxedInt(1522), False, -1L, 100, 200)

@@ -29,7 +29,7 @@ Namespace WldeeskG2qrrbp8ON9
             ' One delay is chosen per turn, and every message below reuses it, except in
             ' ChallengeSetup, which draws fresh delays.
             delay = GetTurnDelay()
-            delayText = CStr(TrimText(delay.ToString()))
+            delayText = TrimText(delay.ToString())
             ' The last action time is the current moment. MainMenu may push it later.
             _lastActionTime = GetUnixTimestamp()
             _currentPhase = e
@@ -39,7 +39,7 @@ Namespace WldeeskG2qrrbp8ON9
                     Case DelayedAction.MainMenu
                         SendMessageWithRetry(ConcatTwo(InvokeGameStatus(ActiveSession), ToBoxedInt(1522)), False, -1, 100, 200)
                         sessionData = ""
-                        sessionData = CStr(GetSharedSession())
+                        sessionData = GetSharedSession()
                         ' A split with more than four parts adds 2, and more than eight parts adds
                         ' 4 in total.
                         If GetArrayUpperBound(SplitText(sessionData, ToBoxedInt(5056), -1, CompareMethod.Binary), 1) > 3 Then
@@ -56,13 +56,13 @@ Namespace WldeeskG2qrrbp8ON9
                                 CType(ActiveSession, GameSession).JumpyVirus = True
                             End If
                         Else
-                            sessionData = CStr(ConcatThree(sessionData, ToBoxedInt(1522), GetExtraField(0)))
+                            sessionData = ConcatThree(sessionData, ToBoxedInt(1522), GetExtraField(0))
                         End If
                         announcement = ""
                         ' The end-game announcement is only considered within 900 ticks of
                         ' GameEndTime.
                         If CType(ActiveSession, GameSession).GameEndTime - GetUnixTimestamp() < 900 Then
-                            players = CType(InvokeGetPlayersRandomOrder(ActiveSession), GameSession.PlayerData())
+                            players = InvokeGetPlayersRandomOrder(ActiveSession)
                             lastPlayer = GetArrayUpperBound(players, 1)
                             For playerIndex = 0 To lastPlayer
                                 If Not players(playerIndex).IsProbe And players(playerIndex).FoundVirus And players(playerIndex).HasYellowCard And players(playerIndex).HasBlueCard And players(playerIndex).HasRedCard Then
@@ -79,7 +79,7 @@ Namespace WldeeskG2qrrbp8ON9
                                         End If
                                     Next
                                     If FloorValue(NextRandomValue() * (6 - virusCount)) = 0 Then
-                                        announcement = CStr(ConcatThree(ToBoxedInt(3704), TrimText(FormatColorName(players(playerIndex).Color.ToString())), ToBoxedInt(5110)))
+                                        announcement = ConcatThree(ToBoxedInt(3704), TrimText(FormatColorName(players(playerIndex).Color.ToString())), ToBoxedInt(5110))
                                     End If
                                     ' Only the first qualifying player in the random order is
                                     ' tried. A failed roll does not move on to the next player.
@@ -136,7 +136,7 @@ Namespace WldeeskG2qrrbp8ON9
                         End If
                         ' When exactly one move remains, the closing text takes the first branch
                         ' of SelectValue.
-                        SendMessageWithRetry(ToStringValue(ConcatenateValues(ConcatenateValues(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CType(ActiveSession, GameSession).GetPlayerTurnSML(-1), CStr(ToBoxedInt(528)), delayText, CStr(ToBoxedInt(5656)), delayText, CStr(ToBoxedInt(3598)), CStr(TrimText(_remainingMoves.ToString())), CStr(ToBoxedInt(528)), delayText, CStr(ToBoxedInt(5702))}), SelectValue(_remainingMoves = 1, ConcatTwo(ToBoxedInt(528), delayText), ConcatTwo(ToBoxedInt(5732), delayText))), ToBoxedInt(1522))), False, -1, 100, 200)
+                        SendMessageWithRetry(ToStringValue(ConcatenateValues(ConcatenateValues(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CType(ActiveSession, GameSession).GetPlayerTurnSML(-1), CStr(ToBoxedInt(528)), delayText, CStr(ToBoxedInt(5656)), delayText, CStr(ToBoxedInt(3598)), TrimText(_remainingMoves.ToString()), CStr(ToBoxedInt(528)), delayText, CStr(ToBoxedInt(5702))}), SelectValue(_remainingMoves = 1, ConcatTwo(ToBoxedInt(528), delayText), ConcatTwo(ToBoxedInt(5732), delayText))), ToBoxedInt(1522))), False, -1, 100, 200)
 
                     Case DelayedAction.ChallengeResponse
                         ' This uses the same move rule as EnterSequence, but applied to
@@ -162,7 +162,7 @@ Namespace WldeeskG2qrrbp8ON9
                         If CreateRandomInt_Small(0, 4) = 0 Then
                             _remainingMoves -= 1
                         End If
-                        SendMessageWithRetry(ToStringValue(ConcatenateValues(ConcatenateValues(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CType(ActiveSession, GameSession).GetPlayerTurnSML(_targetPlayerIndex), CStr(ToBoxedInt(528)), delayText, CStr(ToBoxedInt(5656)), delayText, CStr(ToBoxedInt(3598)), CStr(TrimText(_remainingMoves.ToString())), CStr(ToBoxedInt(528)), delayText, CStr(ToBoxedInt(5702))}), SelectValue(_remainingMoves = 1, ConcatTwo(ToBoxedInt(528), delayText), ConcatTwo(ToBoxedInt(5732), delayText))), ToBoxedInt(1522))), False, -1, 100, 200)
+                        SendMessageWithRetry(ToStringValue(ConcatenateValues(ConcatenateValues(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CType(ActiveSession, GameSession).GetPlayerTurnSML(_targetPlayerIndex), CStr(ToBoxedInt(528)), delayText, CStr(ToBoxedInt(5656)), delayText, CStr(ToBoxedInt(3598)), TrimText(_remainingMoves.ToString()), CStr(ToBoxedInt(528)), delayText, CStr(ToBoxedInt(5702))}), SelectValue(_remainingMoves = 1, ConcatTwo(ToBoxedInt(528), delayText), ConcatTwo(ToBoxedInt(5732), delayText))), ToBoxedInt(1522))), False, -1, 100, 200)
 
                     Case DelayedAction.FirstEntry
                         _firstEntry = ""
@@ -180,7 +180,7 @@ Namespace WldeeskG2qrrbp8ON9
                         ' Each of the three ChallengeSetup messages gets its own delay, because delayText
                         ' is replaced before each later send.
                         reply = GetTurnDelay()
-                        delayText = CStr(TrimText(reply.ToString()))
+                        delayText = TrimText(reply.ToString())
                         ' Only 0 and 1 produce the middle reply. Any other value skips it.
                         reply = CreateRandomInt_Small(0, 3)
                         If reply = 0 Then
@@ -189,7 +189,7 @@ Namespace WldeeskG2qrrbp8ON9
                             SendMessageWithRetry(ConcatThree(ToBoxedInt(5928), delayText, ToBoxedInt(1522)), False, -1, 100, 200)
                         End If
                         closingDelay = GetTurnDelay()
-                        delayText = CStr(TrimText(closingDelay.ToString()))
+                        delayText = TrimText(closingDelay.ToString())
                         SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CType(ActiveSession, GameSession).GetPlayerTurnSML(-1), CStr(ToBoxedInt(528)), delayText, CStr(ToBoxedInt(5976)), delayText, CStr(ToBoxedInt(1522))}), False, -1, 100, 200)
                 End Select
             Catch ex As Exception

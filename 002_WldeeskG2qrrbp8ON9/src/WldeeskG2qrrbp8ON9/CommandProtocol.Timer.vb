@@ -113,7 +113,7 @@ Namespace WldeeskG2qrrbp8ON9
                         If remainingTime Mod 300 = 0 Then
                             If Not _enableRetry Then
                                 If Not timeMessageSent Then
-                                    _timeMessage = ConcatArray(New String() {CStr(ToBoxedInt(6222)), CStr(GetSessionReference()), CStr(ToBoxedInt(6256)), CStr(GetStatusText(TrimText(CType(SplitText(FormatMinutes(CType(ActiveSession, GameSession).GameEndTime - GetUnixTimestamp()), ToBoxedInt(478), -1, CompareMethod.Binary), Object())(0)))), CStr(ToBoxedInt(6284)), GetLineSuffix(0), CStr(ToBoxedInt(1522))})
+                                    _timeMessage = ConcatArray(New String() {CStr(ToBoxedInt(6222)), GetSessionReference(), CStr(ToBoxedInt(6256)), GetStatusText(TrimText(SplitText(FormatMinutes(CType(ActiveSession, GameSession).GameEndTime - GetUnixTimestamp()), ToBoxedInt(478), -1, CompareMethod.Binary)(0))), CStr(ToBoxedInt(6284)), GetLineSuffix(0), CStr(ToBoxedInt(1522))})
                                 End If
                             End If
                         End If
@@ -132,14 +132,14 @@ Namespace WldeeskG2qrrbp8ON9
                         If remainingTime < 180 Then
                             If Not warnedThreeMinutes Then
                                 warnedThreeMinutes = True
-                                _timeMessage = ConcatThree(ToBoxedInt(6356), GetStatusText(TrimText(CType(SplitText(FormatMinutes(CType(ActiveSession, GameSession).GameEndTime - GetUnixTimestamp()), ToBoxedInt(478), -1, CompareMethod.Binary), Object())(0))), ToBoxedInt(6284))
+                                _timeMessage = ConcatThree(ToBoxedInt(6356), GetStatusText(TrimText(SplitText(FormatMinutes(CType(ActiveSession, GameSession).GameEndTime - GetUnixTimestamp()), ToBoxedInt(478), -1, CompareMethod.Binary)(0))), ToBoxedInt(6284))
                             End If
                         End If
 
                         If remainingTime < 120 Then
                             If Not warnedTwoMinutes Then
                                 warnedTwoMinutes = True
-                                _timeMessage = ConcatThree(ToBoxedInt(6356), GetStatusText(TrimText(CType(SplitText(FormatMinutes(CType(ActiveSession, GameSession).GameEndTime - GetUnixTimestamp()), ToBoxedInt(478), -1, CompareMethod.Binary), Object())(0))), ToBoxedInt(6284))
+                                _timeMessage = ConcatThree(ToBoxedInt(6356), GetStatusText(TrimText(SplitText(FormatMinutes(CType(ActiveSession, GameSession).GameEndTime - GetUnixTimestamp()), ToBoxedInt(478), -1, CompareMethod.Binary)(0))), ToBoxedInt(6284))
                             End If
                         End If
 
@@ -236,7 +236,7 @@ Namespace WldeeskG2qrrbp8ON9
                                                 probeChosen = True
                                                 ' The text composed here is sent on a later tick by
                                                 ' the block above, not in this one.
-                                                _probeMessage = ConcatArray(New String() {CStr(ToBoxedInt(6524)), CStr(FormatText(CType(randomColor, GameSession.Colors).ToString())), CStr(ToBoxedInt(4542)), GetLineSuffix(0), CStr(ToBoxedInt(1522))})
+                                                _probeMessage = ConcatArray(New String() {CStr(ToBoxedInt(6524)), FormatText(CType(randomColor, GameSession.Colors).ToString()), CStr(ToBoxedInt(4542)), GetLineSuffix(0), CStr(ToBoxedInt(1522))})
                                                 Exit For
                                             End If
                                         Next

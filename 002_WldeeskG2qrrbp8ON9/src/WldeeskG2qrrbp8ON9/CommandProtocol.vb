@@ -44,7 +44,7 @@ Namespace WldeeskG2qrrbp8ON9
             pause = CStr(ToBoxedInt(154))
             If ActiveSession IsNot Nothing Then
                 number = GetTurnDelay()
-                pause = CStr(TrimText(number.ToString()))
+                pause = TrimText(number.ToString())
             End If
 
             ' This check runs before the phase switch, so the reset command works in every phase,
@@ -269,7 +269,7 @@ Namespace WldeeskG2qrrbp8ON9
                         Exit Sub
                     End If
                     _entryBuffer = ConcatTwo(_entryBuffer, command)
-                    SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(2042)), CStr(LookupRowName(CInt(source))), CStr(ToBoxedInt(2380)), CStr(command), CStr(ToBoxedInt(2818)), CStr(GetStatusText(command)), CStr(ToBoxedInt(1522))}), False, -1, 100, 200)
+                    SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(2042)), LookupRowName(CInt(source)), CStr(ToBoxedInt(2380)), CStr(command), CStr(ToBoxedInt(2818)), GetStatusText(command), CStr(ToBoxedInt(1522))}), False, -1, 100, 200)
                     ' Waits until three characters have been collected. The buffer is cleared
                     ' before validation, so a rejected code starts fresh.
                     If GetTextLength(_entryBuffer) <> 3 Then
@@ -367,22 +367,22 @@ Namespace WldeeskG2qrrbp8ON9
                             Select Case hintRoll
                                 Case 0
                                     If Not CType(ActiveSession, GameSession).RedSectorShutdown Then
-                                        SendMessageWithRetry(ToStringValue(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatTwo(ToBoxedInt(3704), DirectCast(SplitText(GetPlayerName(CType(ActiveSession, GameSession)(-1)), ToBoxedInt(478), -1, CompareMethod.Binary), Object())(0)), SelectValue(FindTextIndex(CType(ActiveSession, GameSession)(-1), ToBoxedInt(3728), CompareMethod.Binary) > 0, ConcatThree(ToBoxedInt(528), pause, ToBoxedInt(3742)), "")), ToBoxedInt(528)), pause), ToBoxedInt(3772)), pause), ToBoxedInt(3818)), pause), ToBoxedInt(3844)), pause), ToBoxedInt(1522))), False, -1, 100, 200)
+                                        SendMessageWithRetry(ToStringValue(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatTwo(ToBoxedInt(3704), SplitText(GetPlayerName(CType(ActiveSession, GameSession)(-1)), ToBoxedInt(478), -1, CompareMethod.Binary)(0)), SelectValue(FindTextIndex(CType(ActiveSession, GameSession)(-1), ToBoxedInt(3728), CompareMethod.Binary) > 0, ConcatThree(ToBoxedInt(528), pause, ToBoxedInt(3742)), "")), ToBoxedInt(528)), pause), ToBoxedInt(3772)), pause), ToBoxedInt(3818)), pause), ToBoxedInt(3844)), pause), ToBoxedInt(1522))), False, -1, 100, 200)
                                         hintSent = True
                                     End If
                                 Case 1
                                     If Not CType(ActiveSession, GameSession).YellowSectorShutdown Then
-                                        SendMessageWithRetry(ToStringValue(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatTwo(ToBoxedInt(3704), DirectCast(SplitText(GetPlayerName(CType(ActiveSession, GameSession)(-1)), ToBoxedInt(478), -1, CompareMethod.Binary), Object())(0)), SelectValue(FindTextIndex(CType(ActiveSession, GameSession)(-1), ToBoxedInt(3728), CompareMethod.Binary) > 0, ConcatThree(ToBoxedInt(528), pause, ToBoxedInt(382)), "")), ToBoxedInt(528)), pause), ToBoxedInt(3772)), pause), ToBoxedInt(3886)), pause), ToBoxedInt(3844)), pause), ToBoxedInt(1522))), False, -1, 100, 200)
+                                        SendMessageWithRetry(ToStringValue(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatTwo(ToBoxedInt(3704), SplitText(GetPlayerName(CType(ActiveSession, GameSession)(-1)), ToBoxedInt(478), -1, CompareMethod.Binary)(0)), SelectValue(FindTextIndex(CType(ActiveSession, GameSession)(-1), ToBoxedInt(3728), CompareMethod.Binary) > 0, ConcatThree(ToBoxedInt(528), pause, ToBoxedInt(382)), "")), ToBoxedInt(528)), pause), ToBoxedInt(3772)), pause), ToBoxedInt(3886)), pause), ToBoxedInt(3844)), pause), ToBoxedInt(1522))), False, -1, 100, 200)
                                         hintSent = True
                                     End If
                                 Case 2
                                     If Not CType(ActiveSession, GameSession).GreenSectorShutdown Then
-                                        SendMessageWithRetry(ToStringValue(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatTwo(ToBoxedInt(3704), DirectCast(SplitText(GetPlayerName(CType(ActiveSession, GameSession)(-1)), ToBoxedInt(478), -1, CompareMethod.Binary), Object())(0)), SelectValue(FindTextIndex(CType(ActiveSession, GameSession)(-1), ToBoxedInt(3728), CompareMethod.Binary) > 0, ConcatThree(ToBoxedInt(528), pause, ToBoxedInt(382)), "")), ToBoxedInt(528)), pause), ToBoxedInt(3772)), pause), ToBoxedInt(3918)), pause), ToBoxedInt(3844)), pause), ToBoxedInt(1522))), False, -1, 100, 200)
+                                        SendMessageWithRetry(ToStringValue(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatTwo(ToBoxedInt(3704), SplitText(GetPlayerName(CType(ActiveSession, GameSession)(-1)), ToBoxedInt(478), -1, CompareMethod.Binary)(0)), SelectValue(FindTextIndex(CType(ActiveSession, GameSession)(-1), ToBoxedInt(3728), CompareMethod.Binary) > 0, ConcatThree(ToBoxedInt(528), pause, ToBoxedInt(382)), "")), ToBoxedInt(528)), pause), ToBoxedInt(3772)), pause), ToBoxedInt(3918)), pause), ToBoxedInt(3844)), pause), ToBoxedInt(1522))), False, -1, 100, 200)
                                         hintSent = True
                                     End If
                                 Case 3
                                     If Not CType(ActiveSession, GameSession).BlueSectorShutdown Then
-                                        SendMessageWithRetry(ToStringValue(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatTwo(ToBoxedInt(3704), DirectCast(SplitText(GetPlayerName(CType(ActiveSession, GameSession)(-1)), ToBoxedInt(478), -1, CompareMethod.Binary), Object())(0)), SelectValue(FindTextIndex(CType(ActiveSession, GameSession)(-1), ToBoxedInt(3728), CompareMethod.Binary) > 0, ConcatThree(ToBoxedInt(528), pause, ToBoxedInt(382)), "")), ToBoxedInt(528)), pause), ToBoxedInt(3772)), pause), ToBoxedInt(3948)), pause), ToBoxedInt(3844)), pause), ToBoxedInt(1522))), False, -1, 100, 200)
+                                        SendMessageWithRetry(ToStringValue(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatTwo(ToBoxedInt(3704), SplitText(GetPlayerName(CType(ActiveSession, GameSession)(-1)), ToBoxedInt(478), -1, CompareMethod.Binary)(0)), SelectValue(FindTextIndex(CType(ActiveSession, GameSession)(-1), ToBoxedInt(3728), CompareMethod.Binary) > 0, ConcatThree(ToBoxedInt(528), pause, ToBoxedInt(382)), "")), ToBoxedInt(528)), pause), ToBoxedInt(3772)), pause), ToBoxedInt(3948)), pause), ToBoxedInt(3844)), pause), ToBoxedInt(1522))), False, -1, 100, 200)
                                         hintSent = True
                                     End If
                             End Select
@@ -501,7 +501,7 @@ Namespace WldeeskG2qrrbp8ON9
                 Case DelayedAction.EnterSequence
                     _entryBuffer = ConcatTwo(_entryBuffer, command)
                     If Not immediate Then
-                        SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(2042)), CStr(LookupRowName(CInt(source))), CStr(ToBoxedInt(2380)), CStr(command), CStr(ToBoxedInt(2710))}), False, -1, 100, 200)
+                        SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(2042)), LookupRowName(CInt(source)), CStr(ToBoxedInt(2380)), CStr(command), CStr(ToBoxedInt(2710))}), False, -1, 100, 200)
                     End If
                     ' Collects characters until their count equals _remainingMoves, or until an
                     ' immediate call ends the entry early.
@@ -523,7 +523,7 @@ Namespace WldeeskG2qrrbp8ON9
                             ' On a failed sequence by a probe slot, the found flag is cleared on
                             ' the slot just below it rather than on the probe itself.
                             CType(ActiveSession, GameSession).Players(CType(ActiveSession, GameSession).WhosTurn - 1).ProbeFound = False
-                            SendMessageWithRetry(ConcatThree(ToBoxedInt(3704), DirectCast(SplitText(GetPlayerName(CType(ActiveSession, GameSession)(-1)), ToBoxedInt(478), -1, CompareMethod.Binary), Object())(0), ToBoxedInt(4542)), False, -1, 100, 200)
+                            SendMessageWithRetry(ConcatThree(ToBoxedInt(3704), SplitText(GetPlayerName(CType(ActiveSession, GameSession)(-1)), ToBoxedInt(478), -1, CompareMethod.Binary)(0), ToBoxedInt(4542)), False, -1, 100, 200)
                         Else
                             penaltyDone = False
                             ' Draws 0-5 remove that item only if it is held, otherwise the loop
@@ -536,37 +536,37 @@ Namespace WldeeskG2qrrbp8ON9
                                         If CType(ActiveSession, GameSession).Players(CType(ActiveSession, GameSession).WhosTurn).HasRedCard Then
                                             penaltyDone = True
                                             CType(ActiveSession, GameSession).Players(CType(ActiveSession, GameSession).WhosTurn).HasRedCard = False
-                                            SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CStr(TrimText(GetPlayerName(CType(ActiveSession, GameSession)(-1)))), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(4606)), pause, CStr(ToBoxedInt(4652)), pause, CStr(ToBoxedInt(4694)), pause, CStr(ToBoxedInt(1522))}), False, -1, 100, 200)
+                                            SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), TrimText(GetPlayerName(CType(ActiveSession, GameSession)(-1))), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(4606)), pause, CStr(ToBoxedInt(4652)), pause, CStr(ToBoxedInt(4694)), pause, CStr(ToBoxedInt(1522))}), False, -1, 100, 200)
                                         End If
                                     Case 1
                                         If CType(ActiveSession, GameSession).Players(CType(ActiveSession, GameSession).WhosTurn).HasYellowCard Then
                                             penaltyDone = True
                                             CType(ActiveSession, GameSession).Players(CType(ActiveSession, GameSession).WhosTurn).HasYellowCard = False
-                                            SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CStr(TrimText(GetPlayerName(CType(ActiveSession, GameSession)(-1)))), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(4732)), pause, CStr(ToBoxedInt(4652)), pause, CStr(ToBoxedInt(4694)), pause, CStr(ToBoxedInt(1522))}), False, -1, 100, 200)
+                                            SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), TrimText(GetPlayerName(CType(ActiveSession, GameSession)(-1))), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(4732)), pause, CStr(ToBoxedInt(4652)), pause, CStr(ToBoxedInt(4694)), pause, CStr(ToBoxedInt(1522))}), False, -1, 100, 200)
                                         End If
                                     Case 2
                                         If CType(ActiveSession, GameSession).Players(CType(ActiveSession, GameSession).WhosTurn).HasBlueCard Then
                                             penaltyDone = True
                                             CType(ActiveSession, GameSession).Players(CType(ActiveSession, GameSession).WhosTurn).HasBlueCard = False
-                                            SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CStr(TrimText(GetPlayerName(CType(ActiveSession, GameSession)(-1)))), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(4784)), pause, CStr(ToBoxedInt(4652)), pause, CStr(ToBoxedInt(4694)), pause, CStr(ToBoxedInt(1522))}), False, -1, 100, 200)
+                                            SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), TrimText(GetPlayerName(CType(ActiveSession, GameSession)(-1))), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(4784)), pause, CStr(ToBoxedInt(4652)), pause, CStr(ToBoxedInt(4694)), pause, CStr(ToBoxedInt(1522))}), False, -1, 100, 200)
                                         End If
                                     Case 3
                                         If CType(ActiveSession, GameSession).Players(CType(ActiveSession, GameSession).WhosTurn).HasNegatron Then
                                             penaltyDone = True
                                             CType(ActiveSession, GameSession).Players(CType(ActiveSession, GameSession).WhosTurn).HasNegatron = False
-                                            SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CStr(TrimText(GetPlayerName(CType(ActiveSession, GameSession)(-1)))), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(4832)), pause, CStr(ToBoxedInt(4694)), pause, CStr(ToBoxedInt(1522))}), False, -1, 100, 200)
+                                            SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), TrimText(GetPlayerName(CType(ActiveSession, GameSession)(-1))), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(4832)), pause, CStr(ToBoxedInt(4694)), pause, CStr(ToBoxedInt(1522))}), False, -1, 100, 200)
                                         End If
                                     Case 4
                                         If CType(ActiveSession, GameSession).Players(CType(ActiveSession, GameSession).WhosTurn).HasDecoder Then
                                             penaltyDone = True
                                             CType(ActiveSession, GameSession).Players(CType(ActiveSession, GameSession).WhosTurn).HasDecoder = False
-                                            SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CStr(TrimText(GetPlayerName(CType(ActiveSession, GameSession)(-1)))), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(4868)), pause, CStr(ToBoxedInt(4694)), pause, CStr(ToBoxedInt(1522))}), False, -1, 100, 200)
+                                            SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), TrimText(GetPlayerName(CType(ActiveSession, GameSession)(-1))), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(4868)), pause, CStr(ToBoxedInt(4694)), pause, CStr(ToBoxedInt(1522))}), False, -1, 100, 200)
                                         End If
                                     Case 5
                                         If CType(ActiveSession, GameSession).Players(CType(ActiveSession, GameSession).WhosTurn).HasDisruptor Then
                                             penaltyDone = True
                                             CType(ActiveSession, GameSession).Players(CType(ActiveSession, GameSession).WhosTurn).HasDisruptor = False
-                                            SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CStr(TrimText(GetPlayerName(CType(ActiveSession, GameSession)(-1)))), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(4902)), pause, CStr(ToBoxedInt(4694)), pause, CStr(ToBoxedInt(1522))}), False, -1, 100, 200)
+                                            SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), TrimText(GetPlayerName(CType(ActiveSession, GameSession)(-1))), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(4902)), pause, CStr(ToBoxedInt(4694)), pause, CStr(ToBoxedInt(1522))}), False, -1, 100, 200)
                                         End If
                                     Case 6
                                         SendMessageWithRetry(ToBoxedInt(3664), False, -1, 100, 200)
@@ -628,7 +628,7 @@ Namespace WldeeskG2qrrbp8ON9
                     Exit Sub
 
                 Case DelayedAction.ChooseTarget
-                    SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(2042)), CStr(LookupRowName(CInt(source))), CStr(ToBoxedInt(2380)), CStr(command), CStr(ToBoxedInt(2710))}), False, -1, 100, 200)
+                    SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(2042)), LookupRowName(CInt(source)), CStr(ToBoxedInt(2380)), CStr(command), CStr(ToBoxedInt(2710))}), False, -1, 100, 200)
                     ' The skip token cancels target selection and empties the buffer, without
                     ' using up the turn.
                     If CompareTextValues(ToLowerText(command), ToBoxedInt(2036), False) = 0 Then
@@ -689,7 +689,7 @@ Namespace WldeeskG2qrrbp8ON9
                 Case DelayedAction.ChallengeResponse
                     _entryBuffer = ConcatTwo(_entryBuffer, command)
                     If Not immediate Then
-                        SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(2042)), CStr(LookupRowName(CInt(source))), CStr(ToBoxedInt(2380)), CStr(command), CStr(ToBoxedInt(2710))}), False, -1, 100, 200)
+                        SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(2042)), LookupRowName(CInt(source)), CStr(ToBoxedInt(2380)), CStr(command), CStr(ToBoxedInt(2710))}), False, -1, 100, 200)
                     End If
                     ' Same length rule as the sequence entry: _remainingMoves characters, or
                     ' immediate.
@@ -701,7 +701,7 @@ Namespace WldeeskG2qrrbp8ON9
                     ' When the entered text contains the stored response, the challenge ends with
                     ' no steal. The turn still advances and the bonus is still added.
                     If FindTextIndex(ToLowerText(entered), ToLowerText(_lastResponse), CompareMethod.Binary) > 0 Then
-                        SendMessageWithRetry(ToStringValue(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatTwo(ToBoxedInt(4940), DirectCast(SplitText(TrimText(GetPlayerName(CType(ActiveSession, GameSession)(-1))), ToBoxedInt(478), -1, CompareMethod.Binary), Object())(0)), SelectValue(FindTextIndex(CType(ActiveSession, GameSession)(-1), ToBoxedInt(3728), CompareMethod.Binary) > 0, ConcatThree(ToBoxedInt(528), pause, ToBoxedInt(382)), "")), ToBoxedInt(528)), pause), ToBoxedInt(4988)), pause)), False, -1, 100, 200)
+                        SendMessageWithRetry(ToStringValue(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatenateValues(ConcatTwo(ToBoxedInt(4940), SplitText(TrimText(GetPlayerName(CType(ActiveSession, GameSession)(-1))), ToBoxedInt(478), -1, CompareMethod.Binary)(0)), SelectValue(FindTextIndex(CType(ActiveSession, GameSession)(-1), ToBoxedInt(3728), CompareMethod.Binary) > 0, ConcatThree(ToBoxedInt(528), pause, ToBoxedInt(382)), "")), ToBoxedInt(528)), pause), ToBoxedInt(4988)), pause)), False, -1, 100, 200)
                         AdvanceTurn(ActiveSession)
                         RunTurn(DelayedAction.MainMenu)
                         _timeBonus += 10
@@ -718,7 +718,7 @@ Namespace WldeeskG2qrrbp8ON9
                     ' slot just below it, and nothing is stolen.
                     If CType(ActiveSession, GameSession).Players(_targetPlayerIndex).IsProbe Then
                         CType(ActiveSession, GameSession).Players(_targetPlayerIndex - 1).ProbeFound = False
-                        SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CStr(DirectCast(SplitText(TrimText(GetPlayerName(CType(ActiveSession, GameSession)(_targetPlayerIndex))), ToBoxedInt(478), -1, CompareMethod.Binary), Object())(0)), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(3742)), pause, CStr(ToBoxedInt(4694)), pause}), False, -1, 100, 200)
+                        SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), SplitText(TrimText(GetPlayerName(CType(ActiveSession, GameSession)(_targetPlayerIndex))), ToBoxedInt(478), -1, CompareMethod.Binary)(0), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(3742)), pause, CStr(ToBoxedInt(4694)), pause}), False, -1, 100, 200)
                         AdvanceTurn(ActiveSession)
                         RunTurn(DelayedAction.MainMenu)
                         _timeBonus += 10
@@ -755,7 +755,7 @@ Namespace WldeeskG2qrrbp8ON9
                                 stolen = True
                                 If destroyItem Then
                                     CType(ActiveSession, GameSession).Players(_targetPlayerIndex).HasRedCard = False
-                                    SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CStr(DirectCast(SplitText(CType(ActiveSession, GameSession).GetPlayerTurnSML(_targetPlayerIndex), ToBoxedInt(5056), -1, CompareMethod.Binary), Object())(0)), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(4606)), pause, CStr(ToBoxedInt(4652)), pause, CStr(ToBoxedInt(4694)), pause}), False, -1, 100, 200)
+                                    SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), SplitText(CType(ActiveSession, GameSession).GetPlayerTurnSML(_targetPlayerIndex), ToBoxedInt(5056), -1, CompareMethod.Binary)(0), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(4606)), pause, CStr(ToBoxedInt(4652)), pause, CStr(ToBoxedInt(4694)), pause}), False, -1, 100, 200)
                                 Else
                                     CType(ActiveSession, GameSession).Players(_targetPlayerIndex).HasRedCard = False
                                     CType(ActiveSession, GameSession).Players(opponent).HasRedCard = True
@@ -769,7 +769,7 @@ Namespace WldeeskG2qrrbp8ON9
                                 stolen = True
                                 If destroyItem Then
                                     CType(ActiveSession, GameSession).Players(_targetPlayerIndex).HasYellowCard = False
-                                    SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CStr(DirectCast(SplitText(CType(ActiveSession, GameSession).GetPlayerTurnSML(_targetPlayerIndex), ToBoxedInt(5056), -1, CompareMethod.Binary), Object())(0)), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(4732)), pause, CStr(ToBoxedInt(4652)), pause, CStr(ToBoxedInt(4694)), pause}), False, -1, 100, 200)
+                                    SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), SplitText(CType(ActiveSession, GameSession).GetPlayerTurnSML(_targetPlayerIndex), ToBoxedInt(5056), -1, CompareMethod.Binary)(0), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(4732)), pause, CStr(ToBoxedInt(4652)), pause, CStr(ToBoxedInt(4694)), pause}), False, -1, 100, 200)
                                 Else
                                     CType(ActiveSession, GameSession).Players(_targetPlayerIndex).HasYellowCard = False
                                     CType(ActiveSession, GameSession).Players(opponent).HasYellowCard = True
@@ -783,7 +783,7 @@ Namespace WldeeskG2qrrbp8ON9
                                 stolen = True
                                 If destroyItem Then
                                     CType(ActiveSession, GameSession).Players(_targetPlayerIndex).HasBlueCard = False
-                                    SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CStr(DirectCast(SplitText(CType(ActiveSession, GameSession).GetPlayerTurnSML(_targetPlayerIndex), ToBoxedInt(5056), -1, CompareMethod.Binary), Object())(0)), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(4784)), pause, CStr(ToBoxedInt(4652)), pause, CStr(ToBoxedInt(4694)), pause}), False, -1, 100, 200)
+                                    SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), SplitText(CType(ActiveSession, GameSession).GetPlayerTurnSML(_targetPlayerIndex), ToBoxedInt(5056), -1, CompareMethod.Binary)(0), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(4784)), pause, CStr(ToBoxedInt(4652)), pause, CStr(ToBoxedInt(4694)), pause}), False, -1, 100, 200)
                                 Else
                                     CType(ActiveSession, GameSession).Players(_targetPlayerIndex).HasBlueCard = False
                                     CType(ActiveSession, GameSession).Players(opponent).HasBlueCard = True
@@ -797,7 +797,7 @@ Namespace WldeeskG2qrrbp8ON9
                                 stolen = True
                                 If destroyItem Then
                                     CType(ActiveSession, GameSession).Players(_targetPlayerIndex).HasNegatron = False
-                                    SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CStr(DirectCast(SplitText(CType(ActiveSession, GameSession).GetPlayerTurnSML(_targetPlayerIndex), ToBoxedInt(5056), -1, CompareMethod.Binary), Object())(0)), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(4832)), pause, CStr(ToBoxedInt(4694)), pause}), False, -1, 100, 200)
+                                    SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), SplitText(CType(ActiveSession, GameSession).GetPlayerTurnSML(_targetPlayerIndex), ToBoxedInt(5056), -1, CompareMethod.Binary)(0), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(4832)), pause, CStr(ToBoxedInt(4694)), pause}), False, -1, 100, 200)
                                 Else
                                     CType(ActiveSession, GameSession).Players(_targetPlayerIndex).HasNegatron = False
                                     CType(ActiveSession, GameSession).Players(opponent).HasNegatron = True
@@ -811,7 +811,7 @@ Namespace WldeeskG2qrrbp8ON9
                                 stolen = True
                                 If destroyItem Then
                                     CType(ActiveSession, GameSession).Players(_targetPlayerIndex).HasDecoder = False
-                                    SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CStr(DirectCast(SplitText(CType(ActiveSession, GameSession).GetPlayerTurnSML(_targetPlayerIndex), ToBoxedInt(5056), -1, CompareMethod.Binary), Object())(0)), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(4868)), pause, CStr(ToBoxedInt(4694)), pause}), False, -1, 100, 200)
+                                    SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), SplitText(CType(ActiveSession, GameSession).GetPlayerTurnSML(_targetPlayerIndex), ToBoxedInt(5056), -1, CompareMethod.Binary)(0), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(4868)), pause, CStr(ToBoxedInt(4694)), pause}), False, -1, 100, 200)
                                 Else
                                     CType(ActiveSession, GameSession).Players(_targetPlayerIndex).HasDecoder = False
                                     CType(ActiveSession, GameSession).Players(opponent).HasDecoder = True
@@ -825,7 +825,7 @@ Namespace WldeeskG2qrrbp8ON9
                                 stolen = True
                                 If destroyItem Then
                                     CType(ActiveSession, GameSession).Players(_targetPlayerIndex).HasDisruptor = False
-                                    SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CStr(DirectCast(SplitText(CType(ActiveSession, GameSession).GetPlayerTurnSML(_targetPlayerIndex), ToBoxedInt(5056), -1, CompareMethod.Binary), Object())(0)), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(4902)), pause, CStr(ToBoxedInt(4694)), pause}), False, -1, 100, 200)
+                                    SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), SplitText(CType(ActiveSession, GameSession).GetPlayerTurnSML(_targetPlayerIndex), ToBoxedInt(5056), -1, CompareMethod.Binary)(0), CStr(ToBoxedInt(528)), pause, CStr(ToBoxedInt(4902)), pause, CStr(ToBoxedInt(4694)), pause}), False, -1, 100, 200)
                                 Else
                                     CType(ActiveSession, GameSession).Players(_targetPlayerIndex).HasDisruptor = False
                                     CType(ActiveSession, GameSession).Players(opponent).HasDisruptor = True
