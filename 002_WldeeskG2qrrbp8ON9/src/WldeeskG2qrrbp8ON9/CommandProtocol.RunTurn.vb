@@ -18,18 +18,16 @@ Namespace WldeeskG2qrrbp8ON9
 
         Public Sub RunTurn(ByVal e As DelayedAction)
             Dim delayText As String
-            Dim delay As Integer
             Dim sessionData, announcement As String
             Dim players() As GameSession.PlayerData
-            Dim lastPlayer, playerIndex, virusCount, lastSeat, seat, choice, turnMoves, reply, closingDelay, targetMoves As Integer
+            Dim lastPlayer, playerIndex, virusCount, lastSeat, seat, choice, turnMoves, reply, targetMoves As Integer
 
             ' The timer stays stopped while the replies are sent. Every exception inside the Try
             ' is caught below, so the restart at the end still runs when a reply fails.
             StopTimer(ReadStoredValue())
             ' One delay is chosen per turn, and every message below reuses it, except in
             ' ChallengeSetup, which draws fresh delays.
-            delay = GetTurnDelay()
-            delayText = TrimText(delay.ToString())
+            delayText = TrimText(GetTurnDelay().ToString())
             ' The last action time is the current moment. MainMenu may push it later.
             _lastActionTime = GetUnixTimestamp()
             _currentPhase = e
@@ -38,7 +36,6 @@ Namespace WldeeskG2qrrbp8ON9
                 Select Case e
                     Case DelayedAction.MainMenu
                         SendMessageWithRetry(ConcatTwo(InvokeGameStatus(ActiveSession), ToBoxedInt(1522)), False, -1, 100, 200)
-                        sessionData = ""
                         sessionData = GetSharedSession()
                         ' A split with more than four parts adds 2, and more than eight parts adds
                         ' 4 in total.
@@ -179,8 +176,7 @@ Namespace WldeeskG2qrrbp8ON9
                         SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CType(ActiveSession, GameSession).GetPlayerTurnSML(-1), CStr(ToBoxedInt(528)), delayText, CStr(ToBoxedInt(5824)), delayText, CStr(ToBoxedInt(5868)), CType(ActiveSession, GameSession).GetPlayerTurnSML(_targetPlayerIndex), CStr(ToBoxedInt(528)), delayText, CStr(ToBoxedInt(1522))}), False, -1, 100, 200)
                         ' Each of the three ChallengeSetup messages gets its own delay, because delayText
                         ' is replaced before each later send.
-                        reply = GetTurnDelay()
-                        delayText = TrimText(reply.ToString())
+                        delayText = TrimText(GetTurnDelay().ToString())
                         ' Only 0 and 1 produce the middle reply. Any other value skips it.
                         reply = CreateRandomInt_Small(0, 3)
                         If reply = 0 Then
@@ -188,8 +184,7 @@ Namespace WldeeskG2qrrbp8ON9
                         ElseIf reply = 1 Then
                             SendMessageWithRetry(ConcatThree(ToBoxedInt(5928), delayText, ToBoxedInt(1522)), False, -1, 100, 200)
                         End If
-                        closingDelay = GetTurnDelay()
-                        delayText = TrimText(closingDelay.ToString())
+                        delayText = TrimText(GetTurnDelay().ToString())
                         SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CType(ActiveSession, GameSession).GetPlayerTurnSML(-1), CStr(ToBoxedInt(528)), delayText, CStr(ToBoxedInt(5976)), delayText, CStr(ToBoxedInt(1522))}), False, -1, 100, 200)
                 End Select
             Catch ex As Exception

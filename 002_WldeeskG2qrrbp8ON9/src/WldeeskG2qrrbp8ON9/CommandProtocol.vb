@@ -43,8 +43,7 @@ Namespace WldeeskG2qrrbp8ON9
             ' delay when a session exists, otherwise the default.
             pause = CStr(ToBoxedInt(154))
             If ActiveSession IsNot Nothing Then
-                number = GetTurnDelay()
-                pause = TrimText(number.ToString())
+                pause = TrimText(GetTurnDelay().ToString())
             End If
 
             ' This check runs before the phase switch, so the reset command works in every phase,
