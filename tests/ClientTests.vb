@@ -48,7 +48,7 @@ Public Class ClientTests
 
     <Fact>
     Public Sub Connect_SendsTheCleanedNameAndShowsTheAnswer()
-        Dim listener As New TcpListener(IPAddress.Loopback, 17130)
+        Dim listener As New TcpListener(IPAddress.Loopback, CommandProtocol.ServerPort)
         listener.Start()
         Dim window As OVEmu.Form1 = NewWindow()
         Dim dialog As OVEmu.JoinStart = ShowWithDialog(window)

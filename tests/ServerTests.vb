@@ -24,7 +24,7 @@ Public Class ServerTests
         Dim server As Process = Process.Start(info)
         Try
             Assert.Contains("17130", server.StandardOutput.ReadLine())
-            Using client As New TcpClient("127.0.0.1", 17130)
+            Using client As New TcpClient("127.0.0.1", CommandProtocol.ServerPort)
                 client.ReceiveTimeout = 5000
                 Send(client, "hello" & vbCrLf)
                 Assert.Contains(Text(9282), ReadUntil(client, Text(9282)))
