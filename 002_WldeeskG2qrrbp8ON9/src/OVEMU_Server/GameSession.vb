@@ -340,41 +340,41 @@ Public Class GameSession
     ''' </summary>
     Default Public ReadOnly Property GetPlayerTurn(IndexOverride As Integer) As String
         Get
-            Dim Temp As Integer
-            If IndexOverride = -1 Then Temp = WhosTurn Else Temp = IndexOverride
-            Select Case Players(Temp).Color
+            Dim PlayerIndex As Integer
+            If IndexOverride = -1 Then PlayerIndex = WhosTurn Else PlayerIndex = IndexOverride
+            Select Case Players(PlayerIndex).Color
                 Case Colors.Yellow
-                    Return LookupText(356) & IIf(Players(Temp).IsProbe = True, LookupText(314), "")
+                    Return LookupText(356) & IIf(Players(PlayerIndex).IsProbe = True, LookupText(314), "")
                 Case Colors.Red
-                    Return LookupText(304) & IIf(Players(Temp).IsProbe = True, LookupText(314), "")
+                    Return LookupText(304) & IIf(Players(PlayerIndex).IsProbe = True, LookupText(314), "")
                 Case Colors.Green
-                    Return LookupText(330) & IIf(Players(Temp).IsProbe = True, LookupText(314), "")
+                    Return LookupText(330) & IIf(Players(PlayerIndex).IsProbe = True, LookupText(314), "")
                 Case Colors.Blue
-                    Return LookupText(344) & IIf(Players(Temp).IsProbe = True, LookupText(314), "")
+                    Return LookupText(344) & IIf(Players(PlayerIndex).IsProbe = True, LookupText(314), "")
             End Select
         End Get
     End Property
     Public ReadOnly Property GetPlayerTurnSML(Optional IndexOverride As Integer = -1) As String
         Get
-            Dim Temp As Integer
-            If IndexOverride = -1 Then Temp = WhosTurn Else Temp = IndexOverride
-            Select Case Players(Temp).Color
-                Case Colors.Red : Return LookupText(372) & IIf(Players(Temp).IsProbe = True, LookupText(382), "")
-                Case Colors.Yellow : Return LookupText(436) & IIf(Players(Temp).IsProbe = True, LookupText(382), "")
-                Case Colors.Green : Return LookupText(410) & IIf(Players(Temp).IsProbe = True, LookupText(382), "")
-                Case Colors.Blue : Return LookupText(424) & IIf(Players(Temp).IsProbe = True, LookupText(382), "")
+            Dim PlayerIndex As Integer
+            If IndexOverride = -1 Then PlayerIndex = WhosTurn Else PlayerIndex = IndexOverride
+            Select Case Players(PlayerIndex).Color
+                Case Colors.Red : Return LookupText(372) & IIf(Players(PlayerIndex).IsProbe = True, LookupText(382), "")
+                Case Colors.Yellow : Return LookupText(436) & IIf(Players(PlayerIndex).IsProbe = True, LookupText(382), "")
+                Case Colors.Green : Return LookupText(410) & IIf(Players(PlayerIndex).IsProbe = True, LookupText(382), "")
+                Case Colors.Blue : Return LookupText(424) & IIf(Players(PlayerIndex).IsProbe = True, LookupText(382), "")
             End Select
         End Get
     End Property
     Public ReadOnly Property GetPlayerTurnSML_BSAT(Optional IndexOverride As Integer = -1) As String
         Get
-            Dim Temp As Integer
-            If IndexOverride = -1 Then Temp = WhosTurn Else Temp = IndexOverride
-            Select Case Players(Temp).Color
-                Case Colors.Yellow : Return LookupText(436) & IIf(Players(Temp).IsProbe = True, LookupText(452), "")
-                Case Colors.Red : Return LookupText(372) & IIf(Players(Temp).IsProbe = True, LookupText(452), "")
-                Case Colors.Green : Return LookupText(410) & IIf(Players(Temp).IsProbe = True, LookupText(452), "")
-                Case Colors.Blue : Return LookupText(424) & IIf(Players(Temp).IsProbe = True, LookupText(452), "")
+            Dim PlayerIndex As Integer
+            If IndexOverride = -1 Then PlayerIndex = WhosTurn Else PlayerIndex = IndexOverride
+            Select Case Players(PlayerIndex).Color
+                Case Colors.Yellow : Return LookupText(436) & IIf(Players(PlayerIndex).IsProbe = True, LookupText(452), "")
+                Case Colors.Red : Return LookupText(372) & IIf(Players(PlayerIndex).IsProbe = True, LookupText(452), "")
+                Case Colors.Green : Return LookupText(410) & IIf(Players(PlayerIndex).IsProbe = True, LookupText(452), "")
+                Case Colors.Blue : Return LookupText(424) & IIf(Players(PlayerIndex).IsProbe = True, LookupText(452), "")
             End Select
         End Get
     End Property
@@ -471,10 +471,10 @@ Public Class GameSession
     ''' </summary>
     Public Function GameStatus() As String
         Dim ReturnString As String
-        Dim Temp As Integer
+        Dim PlayerIndex As Integer
         ReturnString = LookupText(484)
-        For Temp = 0 To UBound(Players) Step 2
-            Select Case Players(Temp).Color
+        For PlayerIndex = 0 To UBound(Players) Step 2
+            Select Case Players(PlayerIndex).Color
                 Case Colors.Red
                     ReturnString = ReturnString & LookupText(18)
                 Case Colors.Yellow
@@ -484,37 +484,37 @@ Public Class GameSession
                 Case Colors.Blue
                     ReturnString = ReturnString & LookupText(516)
             End Select
-            If Players(Temp).ProbeFound = True Then
+            If Players(PlayerIndex).ProbeFound = True Then
                 ReturnString = ReturnString & LookupText(6)
             Else
                 ReturnString = ReturnString & LookupText(0)
             End If
-            If Players(Temp).HasRedCard = True Then
+            If Players(PlayerIndex).HasRedCard = True Then
                 ReturnString = ReturnString & LookupText(6)
             Else
                 ReturnString = ReturnString & LookupText(0)
             End If
-            If Players(Temp).HasYellowCard = True Then
+            If Players(PlayerIndex).HasYellowCard = True Then
                 ReturnString = ReturnString & LookupText(6)
             Else
                 ReturnString = ReturnString & LookupText(0)
             End If
-            If Players(Temp).HasBlueCard = True Then
+            If Players(PlayerIndex).HasBlueCard = True Then
                 ReturnString = ReturnString & LookupText(6)
             Else
                 ReturnString = ReturnString & LookupText(0)
             End If
-            If Players(Temp).HasNegatron = True Then
+            If Players(PlayerIndex).HasNegatron = True Then
                 ReturnString = ReturnString & LookupText(6)
             Else
                 ReturnString = ReturnString & LookupText(0)
             End If
-            If Players(Temp).HasDecoder = True Then
+            If Players(PlayerIndex).HasDecoder = True Then
                 ReturnString = ReturnString & LookupText(6)
             Else
                 ReturnString = ReturnString & LookupText(0)
             End If
-            If Players(Temp).HasDisruptor = True Then
+            If Players(PlayerIndex).HasDisruptor = True Then
                 ReturnString = ReturnString & LookupText(6)
             Else
                 ReturnString = ReturnString & LookupText(0)
@@ -530,21 +530,21 @@ Public Class GameSession
     ''' </summary>
     Public Function CountAvailableRooms(ByVal RoomColor As Colors, ByVal PlayerColor As Colors) As Integer
         Dim AmountOfAvailableRooms As Integer
-        Dim Temp As Integer
+        Dim RoomIndex As Integer
         Dim Color As Colors
         AmountOfAvailableRooms = 0
-        For Temp = 0 To 23
-            If GetRoom(Temp, PlayerColor).Color = RoomColor Then
-                Color = GetRoom(Temp, PlayerColor).Sector
+        For RoomIndex = 0 To 23
+            If GetRoom(RoomIndex, PlayerColor).Color = RoomColor Then
+                Color = GetRoom(RoomIndex, PlayerColor).Sector
                 Select Case Color
                     Case Colors.Red
-                        If RedSectorShutdown = False And GetRoom(Temp, PlayerColor).IsPositive = True Then AmountOfAvailableRooms = AmountOfAvailableRooms + 1
+                        If RedSectorShutdown = False And GetRoom(RoomIndex, PlayerColor).IsPositive = True Then AmountOfAvailableRooms = AmountOfAvailableRooms + 1
                     Case Colors.Yellow
-                        If YellowSectorShutdown = False And GetRoom(Temp, PlayerColor).IsPositive = True Then AmountOfAvailableRooms = AmountOfAvailableRooms + 1
+                        If YellowSectorShutdown = False And GetRoom(RoomIndex, PlayerColor).IsPositive = True Then AmountOfAvailableRooms = AmountOfAvailableRooms + 1
                     Case Colors.Green
-                        If GreenSectorShutdown = False And GetRoom(Temp, PlayerColor).IsPositive = True Then AmountOfAvailableRooms = AmountOfAvailableRooms + 1
+                        If GreenSectorShutdown = False And GetRoom(RoomIndex, PlayerColor).IsPositive = True Then AmountOfAvailableRooms = AmountOfAvailableRooms + 1
                     Case Colors.Blue
-                        If BlueSectorShutdown = False And GetRoom(Temp, PlayerColor).IsPositive = True Then AmountOfAvailableRooms = AmountOfAvailableRooms + 1
+                        If BlueSectorShutdown = False And GetRoom(RoomIndex, PlayerColor).IsPositive = True Then AmountOfAvailableRooms = AmountOfAvailableRooms + 1
                 End Select
             End If
         Next
@@ -622,22 +622,22 @@ Public Class GameSession
     ''' because Sector is identical in every layout.
     ''' </summary>
     Public Sub VirusJump()
-        Dim Temp As Integer
+        Dim RoomIndex As Integer
         Dim VirusBanished As Boolean
         Dim VirusIndex As Integer
         VirusIndex = VirusRoom
-        Temp = 0
+        RoomIndex = 0
         VirusBanished = False
         Do Until VirusBanished = True
-            Temp = VbHelpers.RandomBetween(0, 24)
-            If Temp <> VirusIndex Then
-                If RoomsCombined(Temp).Sector = Colors.Red And RedSectorShutdown = False Then VirusBanished = True
-                If RoomsCombined(Temp).Sector = Colors.Yellow And YellowSectorShutdown = False Then VirusBanished = True
-                If RoomsCombined(Temp).Sector = Colors.Green And GreenSectorShutdown = False Then VirusBanished = True
-                If RoomsCombined(Temp).Sector = Colors.Blue And BlueSectorShutdown = False Then VirusBanished = True
+            RoomIndex = VbHelpers.RandomBetween(0, 24)
+            If RoomIndex <> VirusIndex Then
+                If RoomsCombined(RoomIndex).Sector = Colors.Red And RedSectorShutdown = False Then VirusBanished = True
+                If RoomsCombined(RoomIndex).Sector = Colors.Yellow And YellowSectorShutdown = False Then VirusBanished = True
+                If RoomsCombined(RoomIndex).Sector = Colors.Green And GreenSectorShutdown = False Then VirusBanished = True
+                If RoomsCombined(RoomIndex).Sector = Colors.Blue And BlueSectorShutdown = False Then VirusBanished = True
             End If
         Loop
-        VirusRoom = Temp
+        VirusRoom = RoomIndex
         ' The old room is cleared and the new one set in all four layouts so that they stay in
         ' step.
         RoomsRed(VirusIndex).HasVirus = False
