@@ -207,7 +207,7 @@ Public Class GameSession
                             RoomsCombined(RoomIndex).IsPositive = True
                         End If
                     ' The twelve green-Color rooms all start positive. The four Selects after
-                    ' Prepare_Rooms each turn one of them negative per sector.
+                    ' SortRoomsByNumber each turn one of them negative per sector.
                     Case Colors.Green
                         RoomsCombined(RoomIndex).IsPositive = True
                     Case Colors.Blue
@@ -219,7 +219,7 @@ Public Class GameSession
                         End If
                 End Select
             Next
-            Prepare_Rooms(RoomsCombined)
+            SortRoomsByNumber(RoomsCombined)
             ' Each Select covers the three green rooms of one sector. This one uses the rooms
             ' inserted at 0, 3 and 5, which are the red sector's. If the helper returns a value
             ' outside 0 to 2, that sector keeps all its green rooms positive.
@@ -271,8 +271,8 @@ Public Class GameSession
             CountHowManyInRed = 0
             CountHowManyInYellow = 0
         Next
-        ' The same index is marked in all four layouts. This is only valid because Prepare_Rooms
-        ' keeps every layout in room-number order.
+        ' The same index is marked in all four layouts. This is only valid because
+        ' SortRoomsByNumber keeps every layout in room-number order.
         VirusRoom = VbHelpers.RandomBetween(0, 24)
         RoomsYellow(VirusRoom).HasVirus = True
         RoomsBlue(VirusRoom).HasVirus = True
@@ -310,7 +310,7 @@ Public Class GameSession
     ''' IsPositive. This depends on every room number mapping to a distinct index from 0 to 23; two
     ''' numbers that collide would overwrite one another here.
     ''' </summary>
-    Private Sub Prepare_Rooms(ByRef Rooms() As GameSession.Rooms)
+    Private Sub SortRoomsByNumber(ByRef Rooms() As GameSession.Rooms)
         Dim SortedRooms() As GameSession.Rooms = New GameSession.Rooms(23) {}
         Dim NewRoom As Integer
         Rooms.CopyTo(SortedRooms, 0)
