@@ -174,8 +174,8 @@ Namespace WldeeskG2qrrbp8ON9
 
                     Case DelayedAction.ChallengeSetup
                         SendMessageWithRetry(ConcatArray(New String() {CStr(ToBoxedInt(3704)), CType(ActiveSession, GameSession).GetPlayerTurnSML(-1), CStr(ToBoxedInt(528)), delayText, CStr(ToBoxedInt(5824)), delayText, CStr(ToBoxedInt(5868)), CType(ActiveSession, GameSession).GetPlayerTurnSML(_targetPlayerIndex), CStr(ToBoxedInt(528)), delayText, CStr(ToBoxedInt(1522))}), False, -1, 100, 200)
-                        ' Each of the three ChallengeSetup messages gets its own delay, because delayText
-                        ' is replaced before each later send.
+                        ' Each of the three ChallengeSetup messages gets its own delay, because
+                        ' delayText is replaced before each later send.
                         delayText = TrimText(GetTurnDelay().ToString())
                         ' Only 0 and 1 produce the middle reply. Any other value skips it.
                         reply = CreateRandomInt_Small(0, 3)
